@@ -1,0 +1,65 @@
+-- Schema of the cashier module (PostgreSQL). Dates are kept as text (yyyy-mm-dd), as the screens send them.
+
+-- Branches and their currency.
+CREATE TABLE CSH_tBranch (
+    BrID        varchar(10)  PRIMARY KEY,
+    BrName      varchar(100) NOT NULL,
+    CyID        varchar(5)   NOT NULL
+);
+
+-- Whether denominations are asked for, under a setting key ("1" the module, else an operation id).
+CREATE TABLE CSH_tDenmReq (
+    ReqID       varchar(20)  PRIMARY KEY,
+    IsDenmReq   char(1)      NOT NULL
+);
+
+-- General accounts by type ("VLT" the branch vault).
+CREATE TABLE CSH_tGenAcct (
+    AcctType    varchar(5)   PRIMARY KEY,
+    AcctID      varchar(30)  NOT NULL
+);
+
+-- Cashier master.
+CREATE TABLE CSH_tCashierEntity (
+    BrID        varchar(10)  NOT NULL,
+    CashierID   varchar(20)  NOT NULL,
+    CashierName varchar(100),
+    PrdID       varchar(20),
+    AcctID      varchar(30),
+    CyID        varchar(5),
+    AuthYN      char(1)      NOT NULL DEFAULT 'N',
+    CrtdBy      varchar(20),
+    CrtdDt      varchar(30),
+    LstModBy    varchar(20),
+    LstModDt    varchar(30),
+    PRIMARY KEY (BrID, CashierID)
+);
+
+-- Cash details: a cashier's cash records of a day under an instrument group ("TCSH" the cash counter).
+CREATE TABLE CSH_tCshDetl (
+    CshDetlID   serial       PRIMARY KEY,
+    BrID        varchar(10)  NOT NULL,
+    BusnDt      varchar(10)  NOT NULL,
+    CshrID      varchar(20)  NOT NULL,
+    InsGrpID    varchar(20)  NOT NULL,
+    RecType     varchar(10)  NOT NULL,
+    Status      char(1)      NOT NULL DEFAULT 'O',
+    CrtdDt      varchar(30)
+);
+
+-- Denominations: DenomType "CSH" under an instrument group, "VLT" under the vault account.
+CREATE TABLE CSH_tDenomDetl (
+    DenomDetlID serial        PRIMARY KEY,
+    DenomType   varchar(5)    NOT NULL,
+    RefID       varchar(30)   NOT NULL,
+    BrID        varchar(10)   NOT NULL,
+    BusnDt      varchar(10)   NOT NULL,
+    CyID        varchar(5)    NOT NULL,
+    Denom       numeric(18,2) NOT NULL,
+    RecdCnt     integer       NOT NULL DEFAULT 0,
+    RecdAmt     numeric(18,2) NOT NULL DEFAULT 0,
+    IssdCnt     integer       NOT NULL DEFAULT 0,
+    IssdAmt     numeric(18,2) NOT NULL DEFAULT 0,
+    CrtdBy      varchar(20),
+    CrtdDt      varchar(30)
+);
