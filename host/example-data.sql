@@ -7,6 +7,8 @@ INSERT INTO CSH_tCashierEntity (BrID, CashierID, CashierName, PrdID, AcctID, CyI
 VALUES ('B1', 'C1', 'First Cashier', 'CSH01', 'A100', 'INR', 'Y', 'U1', '2026-12-01'),
        ('B1', 'C2', 'Second Cashier', 'CSH01', 'A200', 'INR', 'Y', 'U1', '2026-12-01');
 INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType) VALUES ('B1', '2026-12-15', 'C1', 'G1', 'TCSH');
+-- C1's counter is closed, so the vault can close once opened; open it with Status 'O' to see V053.
+UPDATE CSH_tCshDetl SET Status = 'C';
 INSERT INTO CSH_tDenomDetl (DenomType, RefID, BrID, BusnDt, CyID, Denom, RecdCnt, RecdAmt, IssdCnt, IssdAmt) VALUES
     ('CSH', 'G1', 'B1', '2026-12-15', 'INR', 500, 4, 2000, 0, 0),
     ('CSH', 'G1', 'B1', '2026-12-15', 'INR', 100, 10, 1000, 2, 200),

@@ -19,10 +19,11 @@ Namespace TTDataAccess.FRW.TTDataAccess
 
         Private Shared ReadOnly Registry As New Dictionary(Of String, Entry)
 
+        ' A key never set (Nothing) is the same as "".
         Private Shared Function FnGetEntry(ByVal strKey As String) As Entry
             SyncLock Registry
                 Dim objEntry As Entry = Nothing
-                If strKey IsNot Nothing AndAlso Registry.TryGetValue(strKey, objEntry) Then Return objEntry
+                If Registry.TryGetValue(If(strKey, ""), objEntry) Then Return objEntry
             End SyncLock
             Return Nothing
         End Function
@@ -30,10 +31,10 @@ Namespace TTDataAccess.FRW.TTDataAccess
         ''' <summary>Opens a connection under the key; an open key keeps its connection.</summary>
         Public Function FuncCreateConnection(ByVal strKey As String, ByVal strConn As String) As Boolean
             SyncLock Registry
-                If Registry.ContainsKey(strKey) Then Return True
+                If Registry.ContainsKey(If(strKey, "")) Then Return True
                 Dim objCon As New NpgsqlConnection(strConn)
                 objCon.Open()
-                Registry(strKey) = New Entry With {.Connection = objCon}
+                Registry(If(strKey, "")) = New Entry With {.Connection = objCon}
             End SyncLock
             Return True
         End Function
@@ -70,7 +71,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
             SyncLock Registry
                 objEntry = FnGetEntry(strKey)
                 If objEntry Is Nothing Then Return False
-                Registry.Remove(strKey)
+                Registry.Remove(If(strKey, ""))
             End SyncLock
             If objEntry.Transaction IsNot Nothing Then objEntry.Transaction.Rollback()
             objEntry.Connection.Close()

@@ -100,8 +100,15 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
             End If
             Dim objMsg As XmlElement = objDoc.CreateElement("ERRMSG")
             objRoot.AppendChild(objMsg)
-            objMsg.InnerXml = If(strErrMsg, "")
+            objMsg.InnerXml = FnMsgBody(strErrMsg)
             Return objDoc.OuterXml
+        End Function
+
+        ' Message text may come wrapped in its own <ERRMSG> element; the messages are what is inside.
+        Private Shared Function FnMsgBody(ByVal strErrMsg As String) As String
+            If strErrMsg Is Nothing Then Return ""
+            If strErrMsg.TrimStart().StartsWith("<ERRMSG") Then Return FnLoad(strErrMsg).DocumentElement.InnerXml
+            Return strErrMsg
         End Function
 
         ''' <summary>Adds one message to the message text and gives the new text back.</summary>
@@ -113,7 +120,7 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
                 objEl.InnerText = If(objPair(1), "")
                 objMsg.AppendChild(objEl)
             Next
-            strErrMsg = If(strErrMsg, "") & objMsg.OuterXml
+            strErrMsg = FnMsgBody(strErrMsg) & objMsg.OuterXml
             Return strErrMsg
         End Function
 

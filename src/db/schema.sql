@@ -63,3 +63,42 @@ CREATE TABLE CSH_tDenomDetl (
     CrtdBy      varchar(20),
     CrtdDt      varchar(30)
 );
+
+-- The vault's status of a day ("O" open, "C" closed) and its history (HDU_PK_ID the history key).
+CREATE TABLE CSH_tVaultDetls (
+    BrID        varchar(10)  NOT NULL,
+    BusnsDt     varchar(10)  NOT NULL,
+    Status      char(1)      NOT NULL,
+    CrtdBy      varchar(20),
+    CrtdDt      varchar(30),
+    LstModBy    varchar(20),
+    LstModDt    varchar(30),
+    LstApprvdBy varchar(20),
+    LstApprvdDt varchar(30),
+    Approve     char(1),
+    Reject      char(1),
+    SendToEdit  char(1),
+    PRIMARY KEY (BrID, BusnsDt)
+);
+CREATE TABLE CSH_tVaultDetls_His (
+    HDU_PK_ID   serial       PRIMARY KEY,
+    LIKE CSH_tVaultDetls
+);
+
+-- Framework: menus whose entries need a second person's authorization.
+CREATE TABLE FRW_tScrApprv (
+    MnuID       varchar(20)  PRIMARY KEY,
+    ApprvReq    char(1)      NOT NULL
+);
+
+-- Framework: entries waiting for authorization, the screen XML under menu, key and branch.
+CREATE TABLE FRW_tUnAuth (
+    HDU_PK_ID   serial       PRIMARY KEY,
+    MnuID       varchar(20)  NOT NULL,
+    ScrKey      varchar(200) NOT NULL,
+    BrID        varchar(10)  NOT NULL,
+    RecStat     varchar(5),
+    ScrXml      text         NOT NULL,
+    CrtdBy      varchar(20),
+    CrtdDt      varchar(30)
+);
