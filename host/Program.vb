@@ -32,7 +32,7 @@ Module Program
         If strSchema IsNot Nothing Then CallByName(objOM, "ScrXmlSchema", CallType.Set, File.ReadAllText(strSchema))
         If strCaption IsNot Nothing Then CallByName(objOM, "ScrXmlCaption", CallType.Set, File.ReadAllText(strCaption))
 
-        ' Arguments by the function's parameters: the XML ones get the request, Boolean ones the
+        ' Arguments by the function's parameters: the XML ones get the request, Boolean or override ones the
         ' override flag, and the other strings (control and event, or purpose) come from the line.
         Dim objMethod = objType.GetMethod(lstArgs(1))
         Dim strXml As String = File.ReadAllText(lstArgs(2))
@@ -41,6 +41,8 @@ Module Program
         For Each objPrm In objMethod.GetParameters()
             If objPrm.ParameterType Is GetType(Boolean) Then
                 lstCall.Add(blnOverride)
+            ElseIf objPrm.Name.ToUpperInvariant().Contains("OVERRIDE") Then
+                lstCall.Add(blnOverride.ToString())
             ElseIf objPrm.Name.ToUpperInvariant().Contains("XML") Then
                 lstCall.Add(strXml)
             Else

@@ -102,3 +102,38 @@ CREATE TABLE FRW_tUnAuth (
     CrtdBy      varchar(20),
     CrtdDt      varchar(30)
 );
+
+-- Cashier master: approval state and its history (HDU_PK_ID the history key).
+ALTER TABLE CSH_tCashierEntity
+    ADD COLUMN SendToEdit  char(1),
+    ADD COLUMN Approve     char(1),
+    ADD COLUMN Reject      char(1),
+    ADD COLUMN RecStat     char(1),
+    ADD COLUMN LstApprvdBy varchar(20),
+    ADD COLUMN LstApprvdDt varchar(30);
+CREATE TABLE CSH_tCashierEntity_His (
+    HDU_PK_ID   serial       PRIMARY KEY,
+    LIKE CSH_tCashierEntity
+);
+
+-- A cashier's cash balance, opened when the cashier is approved.
+CREATE TABLE CSH_tCshBaln (
+    BrID        varchar(10)   NOT NULL,
+    PrdID       varchar(20),
+    AcctID      varchar(30)   NOT NULL,
+    OpenDt      varchar(10),
+    Baln        numeric(18,2) NOT NULL DEFAULT 0,
+    CrtdBy      varchar(20),
+    PRIMARY KEY (BrID, AcctID)
+);
+
+-- Framework: drafts of screens, the screen XML under menu, key and branch.
+CREATE TABLE FRW_tDraft (
+    HDU_PK_ID   serial       PRIMARY KEY,
+    MnuID       varchar(20)  NOT NULL,
+    ScrKey      varchar(200) NOT NULL,
+    BrID        varchar(10)  NOT NULL,
+    DraftXml    text         NOT NULL,
+    CrtdBy      varchar(20),
+    CrtdDt      varchar(30)
+);

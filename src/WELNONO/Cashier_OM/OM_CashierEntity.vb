@@ -163,6 +163,7 @@ Public Class OM_CashierEntity
                 If objdal.Fn_CSH_tChkCshAcctID(struniqueid, ds.Tables("CSH_tCashierEntity").Rows(0)("BrID"), ds.Tables("CSH_tCashierEntity").Rows(0)("AcctID")) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V098", "Validation", objtll.FNReadResource("V098", strLang, "MSG"), "")
                     StrLclRet(0) = "0"
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
                 End If
                 ' The result of FnChkApprv picks the path. "0" writes the record as already
@@ -637,7 +638,7 @@ Public Class OM_CashierEntity
 
                         ' Only TBLCONTROLDEF is added here, so the select result must already
                         ' contain TBLCONTROL.
-                        dssel.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
+                        ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, dssel, strerrmsg)
                         StrLclRet(0) = "-1"
                         Return StrLclRet
@@ -706,7 +707,7 @@ Public Class OM_CashierEntity
                             dt = ds.Tables("TBLCONTROLDEF").Copy()
                             dssel.Tables.Add(dt)
 
-                            dssel.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
+                            ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, dssel, strerrmsg)
                             StrLclRet(0) = "-1"
                         End If 'fetchfromunauth

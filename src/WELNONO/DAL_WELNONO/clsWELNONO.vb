@@ -21,5 +21,40 @@ Namespace Global.WELNONO.DAL_WELNONO
             objBnkSysGen.FnChngEntColValues(Coln, "evReject", strReject)
             Return New String() {"-1", strStatus, ""}
         End Function
+        ''' <summary>Nothing to prepare: list items open their connection as they need it.</summary>
+
+        Public Sub FuncInitComp()
+        End Sub
+
+        ''' <summary>
+        ''' The items of a list by purpose: BRANCH the branches; CSHID the cashiers of a branch
+        ''' (@p_OprBrID). The values come in colValues, their parameter names in colNames.
+        ''' </summary>
+        Public Function FnRtnListItem(ByVal strUniqueID As String, ByVal strPurpose As String, ByVal colValues As Collection, ByVal colNames As Collection) As DataSet
+            Dim dicPrm As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+            If colValues IsNot Nothing AndAlso colNames IsNot Nothing Then
+                For intI As Integer = 1 To Math.Min(colValues.Count, colNames.Count)
+                    dicPrm(CStr(colNames(intI))) = colValues(intI)
+                Next
+            End If
+            Dim dsList As DataSet
+            objTxn.FuncCreateConnection(strUniqueID, New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr)
+            Try
+                Select Case strPurpose
+                    Case "BRANCH"
+                        dsList = objTxn.FuncExecDataSet(strUniqueID, "SELECT BrID AS ""ID"", BrName AS ""Name"" FROM CSH_tBranch ORDER BY BrID")
+                    Case "CSHID"
+                        dsList = objTxn.FuncExecDataSet(strUniqueID, "SELECT CashierID AS ""ID"", COALESCE(CashierName, CashierID) AS ""Name"" FROM CSH_tCashierEntity WHERE BrID = @p0 AND AuthYN = 'Y' ORDER BY CashierID", If(dicPrm.ContainsKey("@p_OprBrID"), dicPrm("@p_OprBrID"), Nothing))
+                    Case Else
+                        dsList = New DataSet
+                End Select
+            Finally
+                ' The screens that ask for lists open no connection of their own.
+                objTxn.FuncCloseConnection(strUniqueID)
+            End Try
+            dsList.DataSetName = "LIST"
+            If dsList.Tables.Count > 0 Then dsList.Tables(0).TableName = "ITEM"
+            Return dsList
+        End Function
     End Class
 End Namespace
