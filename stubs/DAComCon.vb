@@ -50,17 +50,17 @@ Namespace TTDataAccess.FRW.TTDataAccess
         End Function
 
         Public Function FuncCommitTransaction(ByVal strKey As String) As Boolean
-            Dim objEntry As Entry = FnGetEntry(strKey)
-            If objEntry Is Nothing OrElse objEntry.Transaction Is Nothing Then Return False
-            objEntry.Transaction.Commit()
-            objEntry.Transaction = Nothing
-            Return True
+            Return FnEndTransaction(strKey, True)
         End Function
 
         Public Function FuncRollbackTransaction(ByVal strKey As String) As Boolean
+            Return FnEndTransaction(strKey, False)
+        End Function
+
+        Private Shared Function FnEndTransaction(ByVal strKey As String, ByVal blnCommit As Boolean) As Boolean
             Dim objEntry As Entry = FnGetEntry(strKey)
             If objEntry Is Nothing OrElse objEntry.Transaction Is Nothing Then Return False
-            objEntry.Transaction.Rollback()
+            If blnCommit Then objEntry.Transaction.Commit() Else objEntry.Transaction.Rollback()
             objEntry.Transaction = Nothing
             Return True
         End Function

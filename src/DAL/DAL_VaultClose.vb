@@ -34,7 +34,7 @@ Namespace DAL
             Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tVaultDetls SET Status = 'C', LstModBy = @p2, LstModDt = @p3 WHERE BrID = @p0 AND BusnsDt = @p1 AND Status = 'O'",
                 strBrID, strBusnsDt, objBnkSysGen.FnRtnEntColValue(Coln, "evUsrId"), objBnkSysGen.FnRtnEntColValue(Coln, "evLogDt"))
             If intRows = 0 Then Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V017", "VALIDATION", objTDll.FNReadResource("V017", strLang, "MSG"), ""), ""}
-            objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tVaultDetls_His (BrID, BusnsDt, Status, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt, Approve, Reject, SendToEdit) SELECT BrID, BusnsDt, Status, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt, Approve, Reject, SendToEdit FROM CSH_tVaultDetls WHERE BrID = @p0 AND BusnsDt = @p1", strBrID, strBusnsDt)
+            Call New WELNONO.CSH_DAL.DAL_VaultOpening().FnInsHistory(strUniqueID, strBrID, strBusnsDt)
             Return New String() {"-1", "", ""}
         End Function
     End Class

@@ -25,7 +25,8 @@ Namespace Global.WELNONO.CSH_DAL
             Return objXMLMsg.FuncAppendMessage("", strMsgID, "Process", objTDll.FNReadResource(strMsgID, "", "MSG"), "")
         End Function
 
-        Private Sub FnInsHistory(ByVal strUniqueID As String, ByVal strBrID As Object, ByVal strBusnsDt As Object)
+        ''' <summary>Keeps the day's stored row in the history.</summary>
+        Friend Sub FnInsHistory(ByVal strUniqueID As String, ByVal strBrID As Object, ByVal strBusnsDt As Object)
             objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tVaultDetls_His (BrID, BusnsDt, Status, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt, Approve, Reject, SendToEdit) SELECT BrID, BusnsDt, Status, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt, Approve, Reject, SendToEdit FROM CSH_tVaultDetls WHERE BrID = @p0 AND BusnsDt = @p1", strBrID, strBusnsDt)
         End Sub
 
