@@ -14,3 +14,18 @@ INSERT INTO CSH_tDenomDetl (DenomType, RefID, BrID, BusnDt, CyID, Denom, RecdCnt
     ('CSH', 'G1', 'B1', '2026-12-15', 'INR', 100, 10, 1000, 2, 200),
     ('VLT', 'V100', 'B1', '2026-12-15', 'INR', 2000, 50, 100000, 0, 0),
     ('VLT', 'V100', 'B1', '2026-12-15', 'INR', 500, 100, 50000, 4, 2000);
+-- Cashier transactions: operations of the menus (HM4 receipt, HM5 payment, HM6 cash opening,
+-- HM7 cash closure), their GL heads, customer accounts S1001 (B1), S2001 (B2, for the other-branch
+-- menus) and S1003 (closed), payments needing a second person's authorization, and cashier C2's
+-- login (password "pass2") for the cash opening.
+INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, ShowApprop, EntryAllowed) VALUES
+    ('CSHRCPT', 'Cash receipt', 'HM4', 'SB01', 'RECEIPTS', 'Y', 'Y'),
+    ('CSHPAY', 'Cash payment', 'HM5', 'SB01', 'PAYMENTS', 'Y', 'N'),
+    ('CSHOPEN', 'Cash opening', 'HM6', 'CSH01', 'OPENING', 'N', 'N'),
+    ('CSHCLOSE', 'Cash closure', 'HM7', 'CSH01', 'CASHCLOSE', 'N', 'N');
+INSERT INTO SAM_tOprtnOptn VALUES ('CSHRCPT', 'Principal', 'Y', 1), ('CSHPAY', 'Principal', 'Y', 1), ('CSHOPEN', 'Cash', 'Y', 1), ('CSHCLOSE', 'Cash', 'Y', 1);
+INSERT INTO SAM_tAcct VALUES ('B1', 'SB01', 'S1001', 'Ravi Kumar', 'CUS01', 'O', '2024-01-10'),
+    ('B2', 'SB01', 'S2001', 'Asha Rao', 'CUS02', 'O', '2023-06-01'), ('B1', 'SB01', 'S1003', 'Old Account', 'CUS03', 'C', '2020-02-01');
+INSERT INTO CSH_tDenmReq VALUES ('CSHRCPT', 'Y'), ('CSHPAY', 'Y'), ('CSHOPEN', 'Y'), ('CSHCLOSE', 'Y');
+INSERT INTO FRW_tTxnApprv VALUES ('CSHPAY', 'Y');
+INSERT INTO SAM_tUser VALUES ('C2', encode(sha256('pass2'), 'hex'));

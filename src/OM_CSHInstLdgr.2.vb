@@ -77,7 +77,7 @@ Partial Public Class OM_CSHInstLdgr
                                 End If
 
                             Next
-                            strXsInt = Fn_SAM_sGetXsIntRev(StrUnqID, strMnuId, stroprID, DsApp.Tables("ApprRec").Rows(i).Item("OptnTypeID"), DsApp.Tables("ApprRec").Rows(i).Item("PrdID"))
+                            strXsInt = objDalTxn.Fn_SAM_sGetXsIntRev(StrUnqID, strMnuId, stroprID, DsApp.Tables("ApprRec").Rows(i).Item("OptnTypeID"), DsApp.Tables("ApprRec").Rows(i).Item("PrdID"))
                             ' "-1" in the first slot is the only case that fills the voucher
                             ' fields. On any other value the row stays added with just the amounts
                             ' and keys. Only the first returned row is read.

@@ -364,8 +364,8 @@ Partial Public Class OM_CSHInstLdgr
             Dim dsPrdDtl As DataSet
             Dim dsDtlXML As DataSet
             Dim InsRet() As String = New String(2) {}
-            'EnteredVariables 
-            ColnEntVar = "WUserID, WLogDateTime, WAppID, WBrID, WBusnDate"
+            Dim RmksVar As String
+            Dim dsXMLChkRslt As DataSet
             'RemarksVariables 
             RmksVar = "WAuthRemarks, WLogRemarks"
             dsXMLChkRslt = New DataSet

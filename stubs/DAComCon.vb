@@ -32,7 +32,8 @@ Namespace TTDataAccess.FRW.TTDataAccess
         Public Function FuncCreateConnection(ByVal strKey As String, ByVal strConn As String) As Boolean
             SyncLock Registry
                 If Registry.ContainsKey(If(strKey, "")) Then Return True
-                Dim objCon As New NpgsqlConnection(strConn)
+                ' A screen that has not read the configuration yet gets the configured database.
+                Dim objCon As New NpgsqlConnection(If(String.IsNullOrEmpty(strConn), New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr, strConn))
                 objCon.Open()
                 Registry(If(strKey, "")) = New Entry With {.Connection = objCon}
             End SyncLock

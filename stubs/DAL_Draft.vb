@@ -4,6 +4,10 @@ Namespace WELNONOFRW.FRW.TTDraft
     Public Class DAL_Draft
         Private objTxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
 
+        ''' <summary>Nothing to prepare: drafts run on the request's connection.</summary>
+        Public Sub FnInitComp()
+        End Sub
+
         Public Function FnInsertDraft(ByVal strUniqueID As String, ByVal strMnuID As String, ByVal strScrKey As String, ByVal strBrID As String, ByVal strRecStat As String, ByVal strXml As String, ByVal strUserID As String, ByVal strDate As String) As String()
             Dim strID As String = objTxn.FuncExecScalar(strUniqueID, "INSERT INTO FRW_tDraft (MnuID, ScrKey, BrID, DraftXml, CrtdBy, CrtdDt) VALUES (@p0, @p1, @p2, @p3, @p4, @p5) RETURNING HDU_PK_ID", strMnuID, strScrKey, strBrID, strXml, strUserID, strDate)
             Return New String() {"-1", strID, ""}

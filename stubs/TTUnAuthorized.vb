@@ -78,5 +78,54 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
             If strXml Is Nothing Then Return New String() {"0", "", ""}
             Return New String() {"-1", FnXmlTable(strXml), ""}
         End Function
+
+        ' The entry an approval XML (a HeaderDetail row: ScrID, OprtnID, BrID, InsGrpID, BusnDt,
+        ' TxnSrc, CrtdDt, CrtdBy) names, as that row.
+        Private Shared Function FnTxnRow(ByVal strApprXml As String) As DataRow
+            Return New TTDeveloper.StrManip().FnXMLToDS(strApprXml, "").Tables(0).Rows(0)
+        End Function
+
+        Private Const TxnKey As String = " WHERE BrID = @p0 AND InsGrpID = @p1 AND BusnDt = CSH_fDt(@p2)"
+
+        ''' <summary>Whether the entry's operation needs authorization: (0) "0" no, "-1" yes.</summary>
+        Public Function FnChkApprvTXN(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
+            Dim drTxn As DataRow = FnTxnRow(strApprXml)
+            Dim strReq As String = objTxn.FuncExecScalar(strUniqueID, "SELECT ApprvReq FROM FRW_tTxnApprv WHERE OprtnID = @p0", drTxn("OprtnID"))
+            Return New String() {If(strReq = "Y", "-1", "0"), "", ""}
+        End Function
+
+        ''' <summary>Queues the entry for authorization; (1) its HDU_PK_ID.</summary>
+        Public Function FnInsertUnauthTxn(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
+            Dim drTxn As DataRow = FnTxnRow(strApprXml)
+            Dim strID As String = objTxn.FuncExecScalar(strUniqueID, "INSERT INTO FRW_tUnAuthTxn (ScrID, OprtnID, BrID, InsGrpID, BusnDt, TxnSrc, CrtdBy, CrtdDt) VALUES (@p0, @p1, @p2, @p3, CSH_fDt(@p4), @p5, @p6, @p7) RETURNING HDU_PK_ID",
+                drTxn("ScrID"), drTxn("OprtnID"), drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt"), drTxn("TxnSrc"), drTxn("CrtdBy"), drTxn("CrtdDt"))
+            Return New String() {"-1", strID, ""}
+        End Function
+
+        ''' <summary>Approval of the queued entry: (0) "1" go ahead; "4" nothing waits; "3" the approver entered it.</summary>
+        Public Function FnApproveTXN(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
+            Dim drTxn As DataRow = FnTxnRow(strApprXml)
+            Dim strBy As String = objTxn.FuncExecScalar(strUniqueID, "SELECT COALESCE(CrtdBy, '') FROM FRW_tUnAuthTxn" & TxnKey, drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt"))
+            If strBy Is Nothing Then Return New String() {"4", "", ""}
+            If String.Equals(strBy, CStr(drTxn("CrtdBy")), StringComparison.OrdinalIgnoreCase) Then Return New String() {"3", "", ""}
+            Return New String() {"1", "", ""}
+        End Function
+
+        Public Function FnDeleteUnAuthTXN(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
+            Dim drTxn As DataRow = FnTxnRow(strApprXml)
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM FRW_tUnAuthTxn" & TxnKey, drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt"))
+            Return New String() {If(intRows = 0, "0", "-1"), "", ""}
+        End Function
+
+        ''' <summary>Rejection drops the queued entry.</summary>
+        Public Function FnRejectTXN(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
+            Return FnDeleteUnAuthTXN(strUniqueID, strApprXml)
+        End Function
+
+        ''' <summary>A queued entry by HDU_PK_ID: a row of OprtnID, InsGrpID and BusnDt.</summary>
+        Public Function FnGETUnAuthTXN(ByVal strUniqueID As String, ByVal strPKID As String) As String()
+            Dim ds As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT OprtnID AS ""OprtnID"", InsGrpID AS ""InsGrpID"", BusnDt AS ""BusnDt"" FROM FRW_tUnAuthTxn WHERE HDU_PK_ID::text = @p0", strPKID)
+            Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), ds.GetXml(), ""}
+        End Function
     End Class
 End Namespace

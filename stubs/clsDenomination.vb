@@ -11,8 +11,8 @@ Namespace WELNONOFRW.FRW.TTDenomination
             Dim intRows As Integer = 0
             If dsDen.Tables.Count > 0 Then
                 For Each drRow As DataRow In dsDen.Tables(0).Rows
-                    objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tDenomDetl (DenomType, RefID, BrID, BusnDt, CyID, Denom, RecdCnt, RecdAmt, IssdCnt, IssdAmt, CrtdBy, CrtdDt) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, COALESCE(@p6, '0'), COALESCE(@p7, '0'), COALESCE(@p8, '0'), COALESCE(@p9, '0'), @p10, @p11)",
-                        strType, strRefID, strBrID, strBusnDt, FnCol(drRow, "CyID"), FnCol(drRow, "Denom"), FnCol(drRow, "RecdCnt"), FnCol(drRow, "RecdAmt"), FnCol(drRow, "IssdCnt"), FnCol(drRow, "IssdAmt"), strUserID, strLogDt)
+                    objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tDenomDetl (DenomType, RefID, BrID, BusnDt, CyID, Denom, RecdCnt, RecdAmt, IssdCnt, IssdAmt, CrtdBy, CrtdDt) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11)",
+                        strType, strRefID, strBrID, strBusnDt, FnCol(drRow, "CyID"), FnCol(drRow, "Denom"), If(FnCol(drRow, "RecdCnt"), "0"), If(FnCol(drRow, "RecdAmt"), "0"), If(FnCol(drRow, "IssdCnt"), "0"), If(FnCol(drRow, "IssdAmt"), "0"), strUserID, strLogDt)
                     intRows += 1
                 Next
             End If
@@ -34,9 +34,9 @@ Namespace WELNONOFRW.FRW.TTDenomination
             Return FnInsRows(strUniqueID, strDenomXml, strAcctID, strType, strUserID, strLogDt, strBrID, strBusnDt)
         End Function
 
-        ''' <summary>The stored denominations of one reference, a row a denomination.</summary>
+        ''' <summary>The stored denominations of one reference (a cash counter's with its posted entries'), a row a denomination.</summary>
         Public Function FnGetDenomXml(ByVal strUniqueID As String, ByVal strType As String, ByVal strRefID As String, ByVal strBrID As String, ByVal strBusnDt As String) As String()
-            Dim dsDen As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT CyID AS ""CyID"", Denom AS ""Denom"", SUM(RecdCnt) AS ""RecdCnt"", SUM(RecdAmt) AS ""RecdAmt"", SUM(IssdCnt) AS ""IssdCnt"", SUM(IssdAmt) AS ""IssdAmt"" FROM CSH_tDenomDetl WHERE DenomType = @p0 AND RefID = @p1 AND BrID = @p2 AND BusnDt = @p3 GROUP BY CyID, Denom ORDER BY CyID, Denom DESC",
+            Dim dsDen As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT CyID AS ""CyID"", Denom AS ""Denom"", SUM(RecdCnt) AS ""RecdCnt"", SUM(RecdAmt) AS ""RecdAmt"", SUM(IssdCnt) AS ""IssdCnt"", SUM(IssdAmt) AS ""IssdAmt"" FROM CSH_tDenomDetl WHERE DenomType = @p0 AND RefID IN (SELECT CSH_fCounterGrps(@p1, @p2, @p3)) AND BrID = @p2 AND BusnDt = @p3 GROUP BY CyID, Denom ORDER BY CyID, Denom DESC",
                 strType, strRefID, strBrID, strBusnDt)
             If dsDen.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
             dsDen.DataSetName = "NewDataSet"

@@ -42,7 +42,7 @@ Namespace DAL
 
         ''' <summary>Cash held by currency (received less issued), rows of CyID and Total; "-1" also when there are none.</summary>
         Public Function Fn_CSH_sSelCSHDenomSum(ByVal strUniqueID As String, ByVal strType As String, ByVal strInsGrp As String, ByVal strBrID As String, ByVal strBusnDt As String) As String()
-            Dim dsSum As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT CyID AS ""CyID"", SUM(RecdAmt - IssdAmt) AS ""Total"" FROM CSH_tDenomDetl WHERE DenomType = @p0 AND RefID = @p1 AND BrID = @p2 AND BusnDt = @p3 GROUP BY CyID ORDER BY CyID", strType, strInsGrp, strBrID, strBusnDt)
+            Dim dsSum As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT CyID AS ""CyID"", SUM(RecdAmt - IssdAmt) AS ""Total"" FROM CSH_tDenomDetl WHERE DenomType = @p0 AND RefID IN (SELECT CSH_fCounterGrps(@p1, @p2, @p3)) AND BrID = @p2 AND BusnDt = @p3 GROUP BY CyID ORDER BY CyID", strType, strInsGrp, strBrID, strBusnDt)
             If dsSum.Tables(0).Rows.Count = 0 Then Return New String() {"-1", "", ""}
             dsSum.DataSetName = "NewDataSet"
             Return New String() {"-1", dsSum.GetXml(), ""}

@@ -137,3 +137,192 @@ CREATE TABLE FRW_tDraft (
     CrtdBy      varchar(20),
     CrtdDt      varchar(30)
 );
+
+-- Dates some screens send as dd-mm-yyyy, read as the yyyy-mm-dd they are kept in.
+CREATE FUNCTION CSH_fDt(text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+    SELECT CASE WHEN $1 ~ '^\d{2}-\d{2}-\d{4}$' THEN substr($1, 7, 4) || '-' || substr($1, 4, 2) || '-' || substr($1, 1, 2) ELSE $1 END
+$$;
+
+-- Operations the cashier menus offer: product, type (RECEIPTS, PAYMENTS, CLOSURE, OPENING), the
+-- settlement head whose charges apply, and flags: dues shown, cash exchange, recurring deposit
+-- (penalties apply), amount entered straight after the account.
+CREATE TABLE SAM_tOprtn (
+    OprtnID      varchar(20)  PRIMARY KEY,
+    OprtnName    varchar(100) NOT NULL,
+    MnuID        varchar(20)  NOT NULL,
+    PrdID        varchar(20),
+    OprtnType    varchar(20),
+    SetlmntID    varchar(20),
+    ShowApprop   char(1)      NOT NULL DEFAULT 'N',
+    CshExBO      char(1)      NOT NULL DEFAULT 'N',
+    IsRD         char(1)      NOT NULL DEFAULT 'N',
+    EntryAllowed char(1)      NOT NULL DEFAULT 'N'
+);
+
+-- The GL heads an operation posts to; MainHead 'Y' the one an amount goes to first.
+CREATE TABLE SAM_tOprtnOptn (
+    OprtnID      varchar(20)  NOT NULL,
+    GLHeadName   varchar(30)  NOT NULL,
+    MainHead     char(1)      NOT NULL DEFAULT 'N',
+    SlNo         integer      NOT NULL DEFAULT 1,
+    PRIMARY KEY (OprtnID, GLHeadName)
+);
+
+-- Customer accounts ("O" open, else not operative).
+CREATE TABLE SAM_tAcct (
+    BrID         varchar(10)  NOT NULL,
+    PrdID        varchar(20)  NOT NULL,
+    AcctID       varchar(30)  NOT NULL,
+    AcctName     varchar(100) NOT NULL,
+    CusID        varchar(20),
+    Status       char(1)      NOT NULL DEFAULT 'O',
+    OpenDt       varchar(10),
+    PRIMARY KEY (BrID, PrdID, AcctID)
+);
+
+-- What an account owes by option type and GL head, earlier and current, due and still pending.
+CREATE TABLE SAM_tAcctDues (
+    BrID           varchar(10)   NOT NULL,
+    PrdID          varchar(20)   NOT NULL,
+    AcctID         varchar(30)   NOT NULL,
+    OptnTypeID     varchar(5)    NOT NULL,
+    GLHeadName     varchar(30)   NOT NULL,
+    MainHead       char(1)       NOT NULL DEFAULT 'N',
+    PrevDueAmt     numeric(18,2) NOT NULL DEFAULT 0,
+    PrevPendingAmt numeric(18,2) NOT NULL DEFAULT 0,
+    CurrDueAmt     numeric(18,2) NOT NULL DEFAULT 0,
+    CurrPendingAmt numeric(18,2) NOT NULL DEFAULT 0
+);
+
+-- Penal amounts of recurring deposit accounts, by option type.
+CREATE TABLE DEP_tPenalAmt (
+    BrID           varchar(10)   NOT NULL,
+    PrdID          varchar(20)   NOT NULL,
+    AcctID         varchar(30)   NOT NULL,
+    OptnTypeID     varchar(5)    NOT NULL,
+    OverDueAmt     numeric(18,2) NOT NULL DEFAULT 0,
+    PendAmt        numeric(18,2) NOT NULL DEFAULT 0,
+    CurrDueAmt     numeric(18,2) NOT NULL DEFAULT 0,
+    CurrPendingAmt numeric(18,2) NOT NULL DEFAULT 0,
+    PrevDueAmt     numeric(18,2) NOT NULL DEFAULT 0,
+    PrevPendingAmt numeric(18,2) NOT NULL DEFAULT 0
+);
+
+-- Charges of a product under a settlement head: Amt for every CalcDays days the account has been
+-- open (CalcDays 0 a flat charge), owed under the option type.
+CREATE TABLE SAM_tPrdChrg (
+    PrdChrgID    varchar(20)   PRIMARY KEY,
+    PrdID        varchar(20)   NOT NULL,
+    SetlmntID    varchar(20)   NOT NULL,
+    OptnTypeID   varchar(5)    NOT NULL,
+    Amt          numeric(18,2) NOT NULL,
+    CalcDays     integer       NOT NULL DEFAULT 0
+);
+
+-- Where an overpaid option of an operation is reversed to (closures).
+CREATE TABLE SAM_tXsIntRev (
+    OprtnID      varchar(20)  NOT NULL,
+    OptnTypeID   varchar(5)   NOT NULL,
+    PrdID        varchar(20)  NOT NULL,
+    AOprtnID     varchar(20),
+    TxnProduct   varchar(20),
+    TxnACNo      varchar(30),
+    SetlmntID    varchar(20),
+    HeadName     varchar(50),
+    GLHeadGrp    varchar(20),
+    VchType      varchar(10),
+    GLType       varchar(10),
+    GLHead       varchar(30),
+    AutoCr       char(1),
+    IDHID        varchar(20),
+    PRIMARY KEY (OprtnID, OptnTypeID, PrdID)
+);
+
+-- Users who may confirm a cash opening or closure, with the SHA-256 of their password (hex).
+CREATE TABLE SAM_tUser (
+    UsrID        varchar(20)  PRIMARY KEY,
+    PwdHash      char(64)     NOT NULL
+);
+
+-- Instrument ledger: a line an account and GL head of each item of an entry. An entry is the
+-- instrument group (InsGrpID) of a branch and day; Status "U" waits for authorization, "A" posted,
+-- "R" rejected. LedgerType "CSH" the cash counter, "VAULT" cash between vault and cashier.
+CREATE TABLE CSH_tInstLdgr (
+    PK_ID        serial        PRIMARY KEY,
+    OprBrID      varchar(10)   NOT NULL,
+    BusnDt       varchar(10)   NOT NULL,
+    InsGrpID     integer       NOT NULL,
+    InsGrpSlNo   integer       NOT NULL,
+    TxnID        integer,
+    LedgerType   varchar(10)   NOT NULL,
+    OprID        varchar(20)   NOT NULL,
+    CshrID       varchar(20),
+    BrID         varchar(10),
+    PrdID        varchar(20),
+    AcctID       varchar(30),
+    TxnBrID      varchar(10),
+    TxnPrdID     varchar(20),
+    TxnAcctNo    varchar(30),
+    CyID         varchar(5),
+    GLHeadName   varchar(30),
+    TxnAmt       numeric(18,2) NOT NULL,
+    HeadName     varchar(50),
+    SetGLHeadID  varchar(20),
+    AOprtnID     varchar(20),
+    TxnJVNo      varchar(20),
+    InstrNo      varchar(20),
+    InstrDt      varchar(10),
+    DrawnBnk     varchar(50),
+    DrawnBr      varchar(50),
+    GLHeadIdCD   varchar(10),
+    GLHead       varchar(30),
+    ValueDt      varchar(10),
+    AvailDt      varchar(10),
+    Narration    varchar(200),
+    IDHID        varchar(20),
+    AutoCr       varchar(5),
+    Purpose      varchar(20),
+    GLHeadGrp    varchar(20),
+    VchType      varchar(10),
+    IsIDH        varchar(5),
+    TokenNo      integer       NOT NULL DEFAULT 0,
+    TmpVch       varchar(5),
+    Status       char(1)       NOT NULL DEFAULT 'U',
+    SendToEdit   char(1),
+    CrtdBy       varchar(20),
+    CrtdDt       varchar(30),
+    LstModBy     varchar(20),
+    LstModDt     varchar(30),
+    LstApprvdBy  varchar(20),
+    LstApprvdDt  varchar(30)
+);
+CREATE TABLE CSH_tInstLdgr_His (
+    HisID        serial        PRIMARY KEY,
+    LIKE CSH_tInstLdgr
+);
+
+-- Framework: operations whose entries need a second person's authorization, and the entries
+-- (instrument groups) waiting for it.
+CREATE TABLE FRW_tTxnApprv (
+    OprtnID      varchar(20)  PRIMARY KEY,
+    ApprvReq     char(1)      NOT NULL
+);
+CREATE TABLE FRW_tUnAuthTxn (
+    HDU_PK_ID    serial       PRIMARY KEY,
+    ScrID        varchar(20)  NOT NULL,
+    OprtnID      varchar(200) NOT NULL,
+    BrID         varchar(10)  NOT NULL,
+    InsGrpID     varchar(20)  NOT NULL,
+    BusnDt       varchar(10)  NOT NULL,
+    TxnSrc       varchar(20),
+    CrtdBy       varchar(20),
+    CrtdDt       varchar(30)
+);
+
+-- The instrument groups whose cash denominations a group stands for: itself and, when it is a
+-- cashier's cash counter (TCSH) of the day, every posted counter entry of that cashier and day.
+CREATE FUNCTION CSH_fCounterGrps(text, text, text) RETURNS SETOF text LANGUAGE sql STABLE AS $$
+    SELECT $1 UNION
+    SELECT l.InsGrpID::text FROM CSH_tCshDetl c JOIN CSH_tInstLdgr l ON l.CshrID = c.CshrID AND l.OprBrID = c.BrID AND l.BusnDt = c.BusnDt
+    WHERE c.InsGrpID = $1 AND c.BrID = $2 AND c.BusnDt = $3 AND c.RecType = 'TCSH' AND l.LedgerType = 'CSH' AND l.Status = 'A'
+$$;
