@@ -58,7 +58,7 @@ Partial Public Class OM_CSHInstLdgr_can
                                         Exit For
                                     End If
                                 Next
-                                strBOArr = Fn_SAM_sGetXsIntRev(StrUnqID, strMnuId, stroprID, DsApp.Tables("ApprRec").Rows(j)("OptnTypeID"), DsApp.Tables("ApprRec").Rows(j)("PrdID"))
+                                strBOArr = objDalTxn.Fn_SAM_sGetXsIntRev(StrUnqID, strMnuId, stroprID, DsApp.Tables("ApprRec").Rows(j)("OptnTypeID"), DsApp.Tables("ApprRec").Rows(j)("PrdID"))
                                 ' "-1" in element 0 is the only result that fills the posting
                                 ' fields. With any other result, the row stays added but has only
                                 ' the amounts and keys set above.

@@ -19,7 +19,7 @@ Partial Public Class OM_CSHInstLdgr_can
         Try
             strConn = objBConfg.GetCnStr
             objTxn.FuncCreateConnection(strUniqueID, strConn)
-            Dim strValue(2), strErrmsg As String
+            Dim strValue(2), strBOXml As String
             Dim strFullOprID As String
             Dim CshGrdRecCnt As Integer
             dsApproval = New DataSet
@@ -96,12 +96,12 @@ Partial Public Class OM_CSHInstLdgr_can
                             Else
                                 ' For other menus, BOXML gets only the first element of the
                                 ' transaction detail.
-                                strErrmsg = FnGetTxnDetForEdit()(0)
-                                dsCsh.Tables("TBLCONTROL").Rows(0)("BOXML") = strErrmsg
+                                strBOXml = FnGetTxnDetForEdit()(0)
+                                dsCsh.Tables("TBLCONTROL").Rows(0)("BOXML") = strBOXml
                             End If
 
                             If strMnuId = "HM6" Or strMnuId = "HM7" Then
-                                FnReturnDenomString(strErrmsg)
+                                FnReturnDenomString(strBOXml)
                             End If
 
                             strValue(0) = "-1"
@@ -173,7 +173,7 @@ Partial Public Class OM_CSHInstLdgr_can
     Private Function FnFetchForEdit() As String()
         Try
             Dim strTxnGrd() As String
-            Dim strChk, strErrmsg As String
+            Dim strChk, strBOXml As String
             Dim CshGrdRecCnt As Integer
             strConn = objBConfg.GetCnStr
             Dim strStatusVal(2) As String
@@ -230,12 +230,12 @@ Partial Public Class OM_CSHInstLdgr_can
                         If (strMnuId = "HM4" Or strMnuId = "HM5" Or strMnuId = "HM4_ABB") And strOperation <> "H" Then
                             dsCsh.Tables("TBLCONTROL").Rows(0)("OprtnDet_GrdXml") = FnGetXMLForGrd(strTxnGrd)
                         Else
-                            strErrmsg = FnGetTxnDetForEdit()(0)
-                            dsCsh.Tables("TBLCONTROL").Rows(0)("BOXML") = strErrmsg
+                            strBOXml = FnGetTxnDetForEdit()(0)
+                            dsCsh.Tables("TBLCONTROL").Rows(0)("BOXML") = strBOXml
                         End If
 
                         If strMnuId = "HM6" Or strMnuId = "HM7" Then
-                            FnReturnDenomString(strErrmsg)
+                            FnReturnDenomString(strBOXml)
                         End If
 
                         ' The count call replaced strStatusVal, so success is set again here.

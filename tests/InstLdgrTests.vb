@@ -1,7 +1,7 @@
 Imports WELNONO.CASHIERS.OM
 
 Public Class InstLdgrTests
-    Private Shared ReadOnly Base() As String = {
+    Friend Shared ReadOnly Base() As String = {
         "INSERT INTO CSH_tBranch VALUES ('B1', 'Main Branch', 'INR'), ('B2', 'City Branch', 'INR')",
         "INSERT INTO CSH_tGenAcct VALUES ('VLT', 'V100')",
         "INSERT INTO CSH_tCashierEntity (BrID, CashierID, CashierName, PrdID, AcctID, CyID, AuthYN) VALUES ('B1', 'C2', 'Second', 'CSH01', 'A200', 'INR', 'Y'), ('B1', 'C3', 'Third', 'CSH01', '', 'INR', 'Y')",
@@ -11,16 +11,16 @@ Public Class InstLdgrTests
         "INSERT INTO CSH_tDenmReq VALUES ('1', 'Y'), ('CSHRCPT', 'Y'), ('CSHPAY', 'Y'), ('CSHOPEN', 'Y'), ('CSHCLOSE', 'Y')",
         "INSERT INTO FRW_tTxnApprv VALUES ('CSHPAY', 'Y')",
         "INSERT INTO SAM_tUser VALUES ('C2', encode(sha256('pass2'), 'hex'))"}
-    Private Const CounterOpen As String = "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType) VALUES ('B1', '2026-12-15', 'C2', '9', 'TCSH')"
-    Private Const VaultOpen As String = "INSERT INTO CSH_tVaultDetls (BrID, BusnsDt, Status) VALUES ('B1', '2026-12-15', 'O')"
-    Private Shared ReadOnly HdrCols() As String = {"BusnDt=2026-12-15", "CshrID", "OprID", "InsGrpID=1", "BrID=B1", "PrdID", "AcctID", "CyID=INR", "CVType", "DOprID", "DAcctID", "DBrID"}
-    Private Shared ReadOnly CtlCols() As String = {"BOXML", "ChkForIDH=N", "TxnSrc", "OprBrID=B1", "IsDenmReq=Y", "OprtnName", "AppropReq", "PendingApp", "ActualApp", "HdrCnt=0", "GetGridRowsCnt=0", "CusID", "OprtnDet_GrdXml", "OprtnDetl", "CSHDenmDetl_DenomXml", "CSHDenmDetl_DenomDet", "CSHDenmDetl_CshXChg", "OprtnDet_GridRecCnt", "TotalXML", "Login", "Ctl.CshrID", "OprTag"}
-    Private Shared ReadOnly Receipt() As String = {"OprID=CSHRCPT", "PrdID=SB01", "AcctID=S1001", "CshrID=C2", "CVType=HM4,HS4"}
-    Private Shared ReadOnly Payment() As String = {"OprID=CSHPAY", "PrdID=SB01", "AcctID=S1001", "CshrID=C2"}
-    Private Shared ReadOnly Opening() As String = {"OprID=CSHOPEN", "PrdID=CSH01", "AcctID=V100", "CshrID=C2", "Login=C2;pass2"}
+    Friend Const CounterOpen As String = "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType) VALUES ('B1', '2026-12-15', 'C2', '9', 'TCSH')"
+    Friend Const VaultOpen As String = "INSERT INTO CSH_tVaultDetls (BrID, BusnsDt, Status) VALUES ('B1', '2026-12-15', 'O')"
+    Friend Shared ReadOnly HdrCols() As String = {"BusnDt=2026-12-15", "CshrID", "OprID", "InsGrpID=1", "BrID=B1", "PrdID", "AcctID", "CyID=INR", "CVType", "DOprID", "DAcctID", "DBrID"}
+    Friend Shared ReadOnly CtlCols() As String = {"BOXML", "ChkForIDH=N", "TxnSrc", "OprBrID=B1", "IsDenmReq=Y", "OprtnName", "AppropReq", "PendingApp", "ActualApp", "HdrCnt=0", "GetGridRowsCnt=0", "CusID", "OprtnDet_GrdXml", "OprtnDetl", "CSHDenmDetl_DenomXml", "CSHDenmDetl_DenomDet", "CSHDenmDetl_CshXChg", "OprtnDet_GridRecCnt", "TotalXML", "Login", "Ctl.CshrID", "OprTag"}
+    Friend Shared ReadOnly Receipt() As String = {"OprID=CSHRCPT", "PrdID=SB01", "AcctID=S1001", "CshrID=C2", "CVType=HM4,HS4"}
+    Friend Shared ReadOnly Payment() As String = {"OprID=CSHPAY", "PrdID=SB01", "AcctID=S1001", "CshrID=C2"}
+    Friend Shared ReadOnly Opening() As String = {"OprID=CSHOPEN", "PrdID=CSH01", "AcctID=V100", "CshrID=C2", "Login=C2;pass2"}
 
     ' The screen's tables with the defaults above, "Name=Value" overriding them.
-    Private Shared Function Scr(ByVal strTag As String, ByVal strMenu As String, ByVal strUser As String, ByVal ParamArray strFields() As String) As String
+    Friend Shared Function Scr(ByVal strTag As String, ByVal strMenu As String, ByVal strUser As String, ByVal ParamArray strFields() As String) As String
         Dim dicVal As New Dictionary(Of String, String)
         For Each strField As String In strFields
             dicVal(strField.Split("="c)(0)) = strField.Substring(strField.IndexOf("="c) + 1)
@@ -35,19 +35,19 @@ Public Class InstLdgrTests
         Return Req(strTag, strMenu, strData, "<EVBRCYID>INR</EVBRCYID><EVACCESSRIGHTS />").Replace("<evUsrId>U1<", "<evUsrId>" & strUser & "<")
     End Function
 
-    Private Shared Function Item(ByVal strOprID As String, ByVal strAcct As String, ByVal strAmt As String, Optional ByVal strMore As String = "") As String
+    Friend Shared Function Item(ByVal strOprID As String, ByVal strAcct As String, ByVal strAmt As String, Optional ByVal strMore As String = "") As String
         Return "BOXML=<NewDataSet>" & vbLf & vbTab & "<ITEMDET OprID=""" & strOprID & """ OprtnName=""Entry"" BrID=""B1"" PrdID=""SB01"" AcctID=""" & strAcct & """ TxnAmount=""" & strAmt & """ CyID=""INR"" InsGrpSlNo=""1"" Option=""TCSH"" TxnBranch=""B1"" CshrID="""" " & strMore & " />" & vbLf & "</NewDataSet>"
     End Function
 
-    Private Shared Function Denom(ByVal strDenom As String, ByVal strRecd As String, ByVal strIssd As String) As String
+    Friend Shared Function Denom(ByVal strDenom As String, ByVal strRecd As String, ByVal strIssd As String) As String
         Return "CSHDenmDetl_DenomXml=<NewDataSet><ITEMDET><CyID>INR</CyID><Denom>" & strDenom & "</Denom><RecdCnt>" & strRecd & "</RecdCnt><RecdAmt>" & CInt(strRecd) * CInt(strDenom) & "</RecdAmt><IssdCnt>" & strIssd & "</IssdCnt><IssdAmt>" & CInt(strIssd) * CInt(strDenom) & "</IssdAmt></ITEMDET></NewDataSet>"
     End Function
 
-    Private Shared Function Fields(ByVal strBase() As String, ByVal ParamArray strMore() As String) As String()
+    Friend Shared Function Fields(ByVal strBase() As String, ByVal ParamArray strMore() As String) As String()
         Return strBase.Concat(strMore).ToArray()
     End Function
 
-    Private Shared Sub SeedWith(ByVal ParamArray strMore() As String)
+    Friend Shared Sub SeedWith(ByVal ParamArray strMore() As String)
         Seed(Base.Concat(strMore).ToArray())
     End Sub
 
