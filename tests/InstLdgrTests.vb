@@ -128,6 +128,21 @@ Public Class InstLdgrTests
     End Sub
 
     <Fact>
+    Public Sub UIEvent_Account_AddsTheProductsChargesToDues_AndAClosureReversesAnOverpaidOption()
+        SeedWith("INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, SetlmntID) VALUES ('LNPAY', 'Loan payment', 'HM5', 'LN01', 'PAYMENTS', 'SET1'), ('LNCLOSE', 'Loan closure', 'HM5', 'LN01', 'CLOSURE', '')",
+                 "INSERT INTO SAM_tOprtnOptn VALUES ('LNPAY', 'Principal', 'Y', 1), ('LNCLOSE', 'Principal', 'Y', 1)",
+                 "INSERT INTO SAM_tAcct VALUES ('B1', 'LN01', 'L1', 'Meena', 'CUS09', 'O', '2025-06-15'), ('B1', 'LN01', 'L2', 'Gopal', 'CUS10', 'O', '2025-06-15')",
+                 "INSERT INTO SAM_tAcctDues VALUES ('B1', 'LN01', 'L1', '8', 'Principal', 'Y', 100, 100, 50, 50), ('B1', 'LN01', 'L2', '2', 'Principal', 'Y', -30, 0, 0, 0)",
+                 "INSERT INTO SAM_tPrdChrg VALUES ('CH1', 'LN01', 'SET1', '8', 10, 365)",
+                 "INSERT INTO SAM_tXsIntRev VALUES ('LNCLOSE', '2', 'LN01', 'XSREV', 'SB01', 'S1001', 'SET9', 'Excess interest', 'INT', 'JV', 'GL', 'GL500', 'N', '')")
+        Dim strRes() As String = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM5", "C2", "OprID=LNPAY", "PrdID=LN01", "AcctID=L1"), "TXTAcctID", "TextChanged")
+        Assert.Equal("164.93", Doc(Value(strRes(1), "//TBLCONTROL/ActualApp")).SelectSingleNode("//ApprRec/@OverDueAmt").Value)
+        strRes = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM5", "C2", "OprID=LNCLOSE", "PrdID=LN01", "AcctID=L2").Replace("</DATA>", "<LON_tInstLdgrHdr><CyID>INR</CyID></LON_tInstLdgrHdr></DATA>"), "TXTAcctID", "TextChanged")
+        Dim objItem As XmlNode = Doc(Value(strRes(1), "//TBLCONTROL/BOXML")).SelectSingleNode("//ITEMDET")
+        Assert.Equal("30|XSREV|S1001|Excess interest", String.Join("|", {"TxnAmount", "AOprtnID", "TxnACNo", "HeadName"}.Select(Function(a) objItem.Attributes(a).Value)))
+    End Sub
+
+    <Fact>
     Public Sub CreateNC_Receipt_IsPostedAtOnce_AndTheDenominationViewCountsIt()
         SeedWith(CounterOpen, "INSERT INTO CSH_tDenomDetl (DenomType, RefID, BrID, BusnDt, CyID, Denom, RecdCnt, RecdAmt) VALUES ('CSH', '9', 'B1', '2026-12-15', 'INR', 500, 10, 5000)")
         Dim strRes() As String = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM4", "C2", Fields(Receipt, Item("CSHRCPT", "S1001", "1500"), Denom("500", "3", "0"))), False)
