@@ -4,7 +4,6 @@
 ''' CTRL and VALUE.
 ''' </summary>
 Public Class clsDALBusnValidation
-    Private objTxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
     Private objDalTxn As New DAL.DAL_CSHInstLdgr
 
     Public Function Fn_SAM_sBusnsValdn(ByVal strUniqueID As String, ByVal strItemXML As String, ByVal strMnuID As String, ByVal strOprBrID As String) As String()

@@ -186,7 +186,7 @@ Namespace DAL
         ''' <summary>The operations of an entry: for H those posted to history, otherwise those waiting for authorization; "0" when none.</summary>
         Public Function Fn_CSH_sCSelOprtnIDVInsGID(ByVal strUniqueID As String, ByVal strOprBrID As String, ByVal strInsGrp As String, ByVal strOperation As String, ByVal strIsIDH As String, ByVal strBusnDt As String) As String()
             Dim strWhere As String = If(strOperation = "H", " FROM CSH_tInstLdgr_His WHERE", " FROM CSH_tInstLdgr WHERE Status = 'U' AND")
-            Return FnSel(strUniqueID, "SELECT OprID AS ""OprID"", MIN(PK_ID) AS ""FirstID""" & strWhere & GrpKey & " GROUP BY OprID ORDER BY 2", strOprBrID, strInsGrp, strBusnDt)
+            Return FnSel(strUniqueID, "SELECT OprID AS ""OprID""" & strWhere & GrpKey & " GROUP BY OprID ORDER BY MIN(PK_ID)", strOprBrID, strInsGrp, strBusnDt)
         End Function
 
         ''' <summary>"-1" when the entry exists: in history for "Y", else not rejected.</summary>

@@ -14,7 +14,11 @@ Namespace Global.WELNONO.DAL_WELNONO
         Public Function FnReturnRecStatusEnt(ByVal strUniqueID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strScrKey As String, ByRef Coln() As Collection, ByVal strMode As String, ByVal strBrID As String, ByVal strApprove As String, ByVal strReject As String) As String()
             ' Callers may have closed the request's connection already; the caller's Finally closes this one.
             objTxn.FuncCreateConnection(strUniqueID, New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr)
-            Dim strPending As String = objTxn.FuncExecScalar(strUniqueID, "SELECT COUNT(*) FROM FRW_tUnAuth WHERE MnuID = @p0 AND ScrKey = @p1", strMnuID, strScrKey)
+            Return FnPutRecStatus(objTxn.FuncExecScalar(strUniqueID, "SELECT COUNT(*) FROM FRW_tUnAuth WHERE MnuID = @p0 AND ScrKey = @p1", strMnuID, strScrKey), Coln, strApprove, strReject)
+        End Function
+
+        ' EVRECSTATUS "U" while something waits in the queue, else "A"; and the approve and reject flags.
+        Private Function FnPutRecStatus(ByVal strPending As String, ByRef Coln() As Collection, ByVal strApprove As String, ByVal strReject As String) As String()
             Dim strStatus As String = If(strPending = "0", "A", "U")
             objBnkSysGen.FnChngEntColValues(Coln, "EVRECSTATUS", strStatus)
             objBnkSysGen.FnChngEntColValues(Coln, "evApprove", strApprove)
@@ -31,12 +35,7 @@ Namespace Global.WELNONO.DAL_WELNONO
             Dim drTxn As DataRow = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strApprXml, "").Tables(0).Rows(0)
             objTxn.FuncCreateConnection(strUniqueID, New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr)
             Try
-                Dim strPending As String = objTxn.FuncExecScalar(strUniqueID, "SELECT COUNT(*) FROM FRW_tUnAuthTxn WHERE BrID = @p0 AND InsGrpID = @p1 AND BusnDt = CSH_fDt(@p2)", drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt"))
-                Dim strStatus As String = If(strPending = "0", "A", "U")
-                objBnkSysGen.FnChngEntColValues(Coln, "EVRECSTATUS", strStatus)
-                objBnkSysGen.FnChngEntColValues(Coln, "evApprove", strApprove)
-                objBnkSysGen.FnChngEntColValues(Coln, "evReject", strReject)
-                Return New String() {"-1", strStatus, ""}
+                Return FnPutRecStatus(objTxn.FuncExecScalar(strUniqueID, "SELECT COUNT(*) FROM FRW_tUnAuthTxn WHERE BrID = @p0 AND InsGrpID = @p1 AND BusnDt = CSH_fDt(@p2)", drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt")), Coln, strApprove, strReject)
             Finally
                 objTxn.FuncCloseConnection(strUniqueID)
             End Try
