@@ -138,6 +138,7 @@ Public Class OM_CSHDenmView
 
                 Case "N"
                     objBnkSysGen.FnChngEntColValues(ColnEntVar, "EVRECSTATUS", "")
+                    strRtnVal(0) = "-1"
                     strRtnVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCsh, strErrMsg)
                 Case "V", "U", "M", "H", "G"
 
@@ -381,12 +382,14 @@ Public Class OM_CSHDenmView
                         If dsTable.Tables(0).Rows.Count <> 0 Then
                             For intI = 0 To dsTemp.Tables(0).Rows.Count - 1
                                 Dim drWRow As DataRow
+                                If intTempI > 0 Then dsTable.Tables(0).Rows.Add(dsTable.Tables(0).NewRow())
                                 drWRow = dsTable.Tables(0).Rows(intTempI)
                                 drWRow("CyID") = dsTemp.Tables(0).Rows(intI)("CyID")
                                 ' Amount and DenAmt both start from the same Total, for example
                                 ' 500 in each.
                                 drWRow("Amount") = dsTemp.Tables(0).Rows(intI)("Total")
                                 drWRow("DenAmt") = dsTemp.Tables(0).Rows(intI)("Total")
+                                intTempI = intTempI + 1
                             Next
                             dsCsh.Tables("TBLCONTROL").Rows(0)("CSHDenmDetl_DenomDet") = objTDll.FnXMLInAttrFrmt(dsTable)
 

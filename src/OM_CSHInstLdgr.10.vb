@@ -65,7 +65,7 @@ Namespace OM
                 ' an exception is thrown.
                 objTxn.FuncCreateConnection(strUniqueID, strConn)
 
-                strIsDenmReq = objDalTxn.Fn_CSH_sISDenmReq(strUniqueID, stroprID)
+                strIsDenmReq = objDalTxn.Fn_CSH_sISDenmReq(strUniqueID, dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0)("OprID"))
                 dsCsh.Tables("TBLCONTROL").Rows(0)("IsDenmReq") = strIsDenmReq
 
                 dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0)("BusnDt") = strBusnDt

@@ -145,11 +145,11 @@ Partial Public Class OM_CSHInstLdgr
             Dim ds As DataSet
             ds = New DataSet
             ds = objTdll.FnXMLToDS(dsCsh.Tables("TBLCONTROL").Rows(0).Item("CSHDenmDetl_DenomXml"), "")
-            ' Expects the denomination XML to give at least one table. For HM6, a row with RecdCnt
-            ' 5 and RecdAmt 500 becomes IssdCnt 5 and IssdAmt 500, with both received values set
-            ' to 0. HM7 does the reverse. Rows whose source count is 0 are left unchanged, and so
-            ' is every row under other menus.
-            If ds.Tables(0).Rows.Count <> 0 Then
+            ' No denominations (nothing to move) give no table and come back as they are. For HM6,
+            ' a row with RecdCnt 5 and RecdAmt 500 becomes IssdCnt 5 and IssdAmt 500, with both
+            ' received values set to 0. HM7 does the reverse. Rows whose source count is 0 are left
+            ' unchanged, and so is every row under other menus.
+            If ds.Tables.Count <> 0 AndAlso ds.Tables(0).Rows.Count <> 0 Then
                 For inti = 0 To ds.Tables(0).Rows.Count - 1
                     With ds.Tables(0).Rows(inti)
                         If .Item("RecdCnt") <> 0 And strMnuId = "HM6" Then

@@ -23,7 +23,7 @@ Namespace OM
                 Dim rowCcy As DataRow
 
                 dsDum = objTdll.FnXMLToDS(dsCsh.Tables("TBLCONTROL").Rows(0).Item("CSHDenmDetl_DenomXml"), "")
-                If dsDum.Tables(0).Rows.Count <> 0 Then
+                If dsDum.Tables.Count <> 0 AndAlso dsDum.Tables(0).Rows.Count <> 0 Then
                     ' This loop uses the class field inti, not a local.
                     For inti = 0 To dsDum.Tables(0).Rows.Count - 1
                         rowCcy = dsDum.Tables(0).Rows(inti)
@@ -332,7 +332,7 @@ Namespace OM
                 objTxn.FuncCreateConnection(strUniqueID, strConn)
                 ' Whether denominations are required is looked up per operation ID and passed to
                 ' the screen through TBLCONTROL.
-                strIsDenmReq = objDalTxn.Fn_CSH_sISDenmReq(strUniqueID, stroprID)
+                strIsDenmReq = objDalTxn.Fn_CSH_sISDenmReq(strUniqueID, dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0)("OprID"))
                 dsCsh.Tables("TBLCONTROL").Rows(0).Item("IsDenmReq") = strIsDenmReq
 
                 'initialise business date and opr br id

@@ -436,12 +436,14 @@ Public Class OM_VaultClose
 
                                 For RCtr As Integer = 0 To DsDenmDetls1.Tables(0).Rows.Count - 1
 
+                                    If nRowCnt > 0 Then DsDenmDetls.Tables(0).Rows.Add(DsDenmDetls.Tables(0).NewRow)
                                     With DsDenmDetls.Tables(0).Rows(nRowCnt)
                                         .Item("CyID") = DsDenmDetls1.Tables(0).Rows(RCtr)("CyID")
                                         ' Amount and DenAmt both take the currency's Total.
                                         .Item("Amount") = DsDenmDetls1.Tables(0).Rows(RCtr)("Total")
                                         .Item("DenAmt") = DsDenmDetls1.Tables(0).Rows(RCtr)("Total")
                                     End With
+                                    nRowCnt = nRowCnt + 1
                                 Next
                             End If
                         End If

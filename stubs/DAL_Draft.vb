@@ -19,15 +19,18 @@ Namespace WELNONOFRW.FRW.TTDraft
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 
-        ''' <summary>(1) the XML of a table whose first column holds the draft's screen XML; no row when there is none.</summary>
+        ''' <summary>(1) the XML, with its schema, of a table whose first column holds the draft's screen XML; no row when there is none.</summary>
         Public Function FnGetDraft(ByVal strUniqueID As String, ByVal strPKID As String) As String()
             Dim ds As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT DraftXml AS ""DraftXml"", MnuID AS ""MnuID"", ScrKey AS ""ScrKey"" FROM FRW_tDraft WHERE HDU_PK_ID::text = @p0", strPKID)
-            Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), ds.GetXml(), ""}
+            Dim swXml As New StringWriter
+            ds.WriteXml(swXml, XmlWriteMode.WriteSchema)
+            Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), swXml.ToString(), ""}
         End Function
 
+        ''' <summary>"-1" once the delete has run, also when an earlier call of the same request removed the draft.</summary>
         Public Function FnDeleteDraft(ByVal strUniqueID As String, ByVal strPKID As String) As String()
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM FRW_tDraft WHERE HDU_PK_ID::text = @p0", strPKID)
-            Return New String() {If(intRows = 0, "0", "-1"), "", ""}
+            objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM FRW_tDraft WHERE HDU_PK_ID::text = @p0", strPKID)
+            Return New String() {"-1", "", ""}
         End Function
     End Class
 End Namespace

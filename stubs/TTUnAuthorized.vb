@@ -34,11 +34,11 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
             Return ds.GetXml()
         End Function
 
-        ''' <summary>What waits for the key: (0) "0" nothing, "1" an entry, (1) its screen XML.</summary>
+        ''' <summary>What waits for the key: (0) "0" nothing, "-1" an entry, (1) its screen XML.</summary>
         Public Function FnFetchFrmUnAuth(ByVal strUniqueID As String, ByVal strMnuID As String, ByVal strScrKey As String, ByVal strBrID As String) As String()
             Dim drRow As DataRow = FnPending(strUniqueID, strMnuID, strScrKey, strBrID)
             If drRow Is Nothing Then Return New String() {"0", "", ""}
-            Return New String() {"1", FnXmlTable(CStr(drRow("ScrXml"))), ""}
+            Return New String() {"-1", FnXmlTable(CStr(drRow("ScrXml"))), ""}
         End Function
 
         Public Function FnInsertUnAuth(ByVal strUniqueID As String, ByVal strMnuID As String, ByVal strScrKey As String, ByVal strBrID As String, ByVal strRecStat As String, ByVal strUserID As String, ByVal strDate As String, ByVal strXml As String) As String()
@@ -87,10 +87,10 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
 
         Private Const TxnKey As String = " WHERE BrID = @p0 AND InsGrpID = @p1 AND BusnDt = CSH_fDt(@p2)"
 
-        ''' <summary>Whether the entry's operation needs authorization: (0) "0" no, "-1" yes.</summary>
+        ''' <summary>Whether the entry needs authorization, as one of its operations ("|" between them) does: (0) "0" no, "-1" yes.</summary>
         Public Function FnChkApprvTXN(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
             Dim drTxn As DataRow = FnTxnRow(strApprXml)
-            Dim strReq As String = objTxn.FuncExecScalar(strUniqueID, "SELECT ApprvReq FROM FRW_tTxnApprv WHERE OprtnID = @p0", drTxn("OprtnID"))
+            Dim strReq As String = objTxn.FuncExecScalar(strUniqueID, "SELECT ApprvReq FROM FRW_tTxnApprv WHERE ApprvReq = 'Y' AND OprtnID = ANY (string_to_array(@p0, '|')) LIMIT 1", drTxn("OprtnID"))
             Return New String() {If(strReq = "Y", "-1", "0"), "", ""}
         End Function
 
@@ -122,10 +122,12 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
             Return FnDeleteUnAuthTXN(strUniqueID, strApprXml)
         End Function
 
-        ''' <summary>A queued entry by HDU_PK_ID: a row of OprtnID, InsGrpID and BusnDt.</summary>
+        ''' <summary>A queued entry by HDU_PK_ID: a row of OprtnID, InsGrpID and BusnDt; the XML carries its schema, so none found still parses to the table.</summary>
         Public Function FnGETUnAuthTXN(ByVal strUniqueID As String, ByVal strPKID As String) As String()
             Dim ds As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT OprtnID AS ""OprtnID"", InsGrpID AS ""InsGrpID"", BusnDt AS ""BusnDt"" FROM FRW_tUnAuthTxn WHERE HDU_PK_ID::text = @p0", strPKID)
-            Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), ds.GetXml(), ""}
+            Dim swXml As New StringWriter
+            ds.WriteXml(swXml, XmlWriteMode.WriteSchema)
+            Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), swXml.ToString(), ""}
         End Function
     End Class
 End Namespace

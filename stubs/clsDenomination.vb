@@ -24,8 +24,9 @@ Namespace WELNONOFRW.FRW.TTDenomination
             Return drRow(strCol)
         End Function
 
-        ''' <summary>Stores the denominations of an instrument group.</summary>
+        ''' <summary>Stores the denominations of an instrument group in place of those stored for it before.</summary>
         Public Function FnInsDenomDet(ByVal strUniqueID As String, ByVal strDenomXml As String, ByVal strInsGrp As String, ByVal strType As String, ByVal strUserID As String, ByVal strLogDt As String, ByVal strBrID As String, ByVal strBusnDt As String) As String()
+            objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM CSH_tDenomDetl WHERE DenomType = @p0 AND RefID = @p1 AND BrID = @p2 AND BusnDt = CSH_fDt(@p3)", strType, strInsGrp, strBrID, strBusnDt)
             Return FnInsRows(strUniqueID, strDenomXml, strInsGrp, strType, strUserID, strLogDt, strBrID, strBusnDt)
         End Function
 
@@ -36,7 +37,7 @@ Namespace WELNONOFRW.FRW.TTDenomination
 
         ''' <summary>The stored denominations of one reference (a cash counter's with its posted entries'), a row a denomination.</summary>
         Public Function FnGetDenomXml(ByVal strUniqueID As String, ByVal strType As String, ByVal strRefID As String, ByVal strBrID As String, ByVal strBusnDt As String) As String()
-            Dim dsDen As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT CyID AS ""CyID"", Denom AS ""Denom"", SUM(RecdCnt) AS ""RecdCnt"", SUM(RecdAmt) AS ""RecdAmt"", SUM(IssdCnt) AS ""IssdCnt"", SUM(IssdAmt) AS ""IssdAmt"" FROM CSH_tDenomDetl WHERE DenomType = @p0 AND RefID IN (SELECT CSH_fCounterGrps(@p1, @p2, @p3)) AND BrID = @p2 AND BusnDt = @p3 GROUP BY CyID, Denom ORDER BY CyID, Denom DESC",
+            Dim dsDen As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT CyID AS ""CyID"", Denom AS ""Denom"", SUM(RecdCnt) AS ""RecdCnt"", SUM(RecdAmt) AS ""RecdAmt"", SUM(IssdCnt) AS ""IssdCnt"", SUM(IssdAmt) AS ""IssdAmt"" FROM CSH_tDenomDetl WHERE DenomType = @p0 AND RefID IN (SELECT CSH_fCounterGrps(@p1, @p2, @p3)) AND BrID = @p2 AND BusnDt = CSH_fDt(@p3) GROUP BY CyID, Denom ORDER BY CyID, Denom DESC",
                 strType, strRefID, strBrID, strBusnDt)
             If dsDen.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
             dsDen.DataSetName = "NewDataSet"

@@ -13,12 +13,13 @@ Public Class DenmViewTests
              "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType) VALUES ('B1', '2026-12-15', 'C1', 'G7', 'TCSH')",
              "INSERT INTO CSH_tDenomDetl (DenomType, RefID, BrID, BusnDt, CyID, Denom, RecdCnt, RecdAmt, IssdCnt, IssdAmt) VALUES " &
              "('CSH', 'G7', 'B1', '2026-12-15', 'INR', 500, 2, 1000, 0, 0), ('CSH', 'G7', 'B1', '2026-12-15', 'INR', 100, 3, 300, 1, 100), " &
-             "('CSH', 'G7', 'B1', '2026-12-14', 'INR', 500, 9, 4500, 0, 0), ('VLT', 'V100', 'B1', '2026-12-15', 'INR', 2000, 10, 20000, 0, 0)")
+             "('CSH', 'G7', 'B1', '2026-12-14', 'INR', 500, 9, 4500, 0, 0), ('VLT', 'V100', 'B1', '2026-12-15', 'INR', 2000, 10, 20000, 0, 0), ('CSH', 'G7', 'B1', '2026-12-15', 'USD', 50, 2, 100, 0, 0)")
     End Sub
 
+    ' The totals of the denominations, "CyID Amount" a currency.
     Private Shared Function DenomTotal(ByVal strXml As String) As String
         Dim strDet As String = Value(strXml, "//TBLCONTROL/CSHDenmDetl_DenomDet")
-        Return Value(strDet.Replace(vbLf, "").Replace(vbTab, ""), "//ITEMDET/@Amount")
+        Return String.Join(",", Doc(strDet).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value))
     End Function
 
     <Fact>
@@ -41,9 +42,9 @@ Public Class DenmViewTests
         Assert.Equal("-1", strRes(0))
         Assert.Equal("A100", Value(strRes(1), "//TBLCONTROL/AcctID"))
         Dim strDen As String = Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml")
-        Assert.Equal(2, Doc(strDen).SelectNodes("//ITEMDET").Count)
+        Assert.Equal(3, Doc(strDen).SelectNodes("//ITEMDET").Count)
         Assert.Equal("1000.00", Value(strDen, "//ITEMDET[Denom='500.00']/RecdAmt"))
-        Assert.Equal("1200.00", DenomTotal(strRes(1)))
+        Assert.Equal("INR 1200.00,USD 100.00", DenomTotal(strRes(1)))
     End Sub
 
     <Fact>
@@ -52,7 +53,7 @@ Public Class DenmViewTests
         Dim strRes() As String = New OM_CSHDenmView().FnSetToDB(Req("E", "CDV", String.Format(Ctl, "V100", "C1")), False)
         Assert.Equal("-1", strRes(0))
         Assert.Equal("20000.00", Value(Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"), "//ITEMDET/RecdAmt"))
-        Assert.Equal("20000.00", DenomTotal(strRes(1)))
+        Assert.Equal("INR 20000.00", DenomTotal(strRes(1)))
     End Sub
 
     <Fact>
@@ -67,6 +68,7 @@ Public Class DenmViewTests
     Public Sub FetchFrmDB_N_ClearsRecordStatus()
         SeedCash()
         Dim strRes() As String = New OM_CSHDenmView().FnFetchFrmDB(Req("N", "CDV", String.Format(Ctl, "", "C1")), False)
+        Assert.Equal("-1", strRes(0))
         Assert.Equal("", Value(strRes(1), "/SCREEN/SESSION/EVRECSTATUS"))
         Assert.Equal("C1", Value(strRes(1), "//CSH_tCashierEntity/CashierID"))
     End Sub

@@ -12,7 +12,7 @@ Public Class InstLdgrCanTests
         T.SeedWith()
         Assert.Equal("C2", Value(New OM_CSHInstLdgr_can().FnInitPage(T.Scr("N", "HM4", "C2"))(1), "//CSH_tInstLdgrHdr/CshrID"))
         Dim strRes() As String = New OM_CSHInstLdgr_can().FnInitPage(T.Scr("N", "HM6", "U1"))
-        Assert.Equal("-1|CSHOPEN|V100", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/OprID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/AcctID"))
+        Assert.Equal("-1|CSHOPEN|V100|Y", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/OprID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/AcctID") & "|" & Value(strRes(1), "//TBLCONTROL/IsDenmReq"))
     End Sub
 
     <Fact>
@@ -55,12 +55,15 @@ Public Class InstLdgrCanTests
         T.SeedWith(T.CounterOpen)
         Assert.Equal("P006,P023", MsgIds(PostPayment()(1)))
         Assert.Contains("Amount=""400""", Value(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("M", "HM5", "C2", T.Payment))(1), "//TBLCONTROL/OprtnDet_GrdXml"))
-        Assert.Equal("P001", MsgIds(New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("MC", "HM5", "C2", T.Fields(T.Payment, T.Item("CSHPAY", "S1001", "450"))), False)(1)))
+        Assert.Equal("P001", MsgIds(New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("MC", "HM5", "C2", T.Fields(T.Payment, T.TwoItems("CSHPAY", "300", "150"), T.Denom("50", "0", "9"))), False)(1)))
+        Assert.Equal("1:300.00,2:150.00|450.00", Scalar("SELECT string_agg(InsGrpSlNo || ':' || TxnAmt, ',' ORDER BY InsGrpSlNo) || '|' || (SELECT SUM(IssdAmt) FROM CSH_tDenomDetl) FROM CSH_tInstLdgr"))
         Dim strRes() As String = New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("U", "HM5", "U2", "PK=" & Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuthTxn")))
         Assert.Equal("-1|1", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/InsGrpID"))
-        strRes = New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("A", "HM5", "U2", T.Fields(T.Payment, T.Item("CSHPAY", "S1001", "450"))), False)
+        Assert.Contains("IssdAmt>450.00<", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))
+        Assert.Equal("1005", MsgIds(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("U", "HM5", "U2", "PK=99"))(1)))
+        strRes = New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("A", "HM5", "U2", T.Fields(T.Payment, T.TwoItems("CSHPAY", "300", "150"))), False)
         Assert.Equal("-1|P003,P042", strRes(0) & "|" & MsgIds(strRes(1)))
-        Assert.Equal("A|450.00", Scalar("SELECT Status || '|' || TxnAmt FROM CSH_tInstLdgr"))
+        Assert.Equal("A", Scalar("SELECT string_agg(DISTINCT Status, '') FROM CSH_tInstLdgr"))
         PostPayment()
         strRes = New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("R", "HM5", "U2", T.Fields(T.Payment, "InsGrpID=2", T.Item("CSHPAY", "S1001", "400"))), False)
         Assert.Equal("-1|P004|R", strRes(0) & "|" & MsgIds(strRes(1)) & "|" & Scalar("SELECT Status FROM CSH_tInstLdgr WHERE InsGrpID = 2"))
@@ -72,8 +75,8 @@ Public Class InstLdgrCanTests
         Assert.Equal("P005", MsgIds(New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("NF", "HM4", "C2", T.Fields(T.Receipt, T.Item("CSHRCPT", "S1001", "1500"))), False)(1)))
         Assert.Equal("P005", MsgIds(New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("GF", "HM4", "C2", T.Fields(T.Receipt, T.Item("CSHRCPT", "S1001", "1800"), "PK=1")), False)(1)))
         Assert.Contains("Amount=""1800""", Value(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("G", "HM4", "C2", "PK=1"))(1), "//TBLCONTROL/OprtnDet_GrdXml"))
-        Dim strRes() As String = New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("GC", "HM4", "C2", T.Fields(T.Receipt, T.Item("CSHRCPT", "S1001", "1800"), "PK=1")), False)
-        Assert.Equal("-1|0|1800.00", strRes(0) & "|" & Scalar("SELECT COUNT(*) FROM FRW_tDraft") & "|" & Scalar("SELECT TxnAmt FROM CSH_tInstLdgr"))
+        Dim strRes() As String = New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("GC", "HM4", "C2", T.Fields(T.Receipt, T.TwoItems("CSHRCPT", "1800", "200"), "PK=1")), False)
+        Assert.Equal("-1|0|1800.00,200.00", strRes(0) & "|" & Scalar("SELECT COUNT(*) FROM FRW_tDraft") & "|" & Scalar("SELECT string_agg(TxnAmt::text, ',' ORDER BY InsGrpSlNo) FROM CSH_tInstLdgr"))
     End Sub
 
     <Fact>

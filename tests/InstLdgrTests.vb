@@ -39,6 +39,12 @@ Public Class InstLdgrTests
         Return "BOXML=<NewDataSet>" & vbLf & vbTab & "<ITEMDET OprID=""" & strOprID & """ OprtnName=""Entry"" BrID=""B1"" PrdID=""SB01"" AcctID=""" & strAcct & """ TxnAmount=""" & strAmt & """ CyID=""INR"" InsGrpSlNo=""1"" Option=""TCSH"" TxnBranch=""B1"" CshrID="""" " & strMore & " />" & vbLf & "</NewDataSet>"
     End Function
 
+    ' Two items of the operation on S1001, numbered 1 and 2.
+    Friend Shared Function TwoItems(ByVal strOprID As String, ByVal strAmt1 As String, ByVal strAmt2 As String) As String
+        Dim strSecond As String = Item(strOprID, "S1001", strAmt2).Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""2""")
+        Return Item(strOprID, "S1001", strAmt1).Replace(vbLf & "</NewDataSet>", strSecond.Substring(strSecond.IndexOf(vbLf)))
+    End Function
+
     Friend Shared Function Denom(ByVal strDenom As String, ByVal strRecd As String, ByVal strIssd As String) As String
         Return "CSHDenmDetl_DenomXml=<NewDataSet><ITEMDET><CyID>INR</CyID><Denom>" & strDenom & "</Denom><RecdCnt>" & strRecd & "</RecdCnt><RecdAmt>" & CInt(strRecd) * CInt(strDenom) & "</RecdAmt><IssdCnt>" & strIssd & "</IssdCnt><IssdAmt>" & CInt(strIssd) * CInt(strDenom) & "</IssdAmt></ITEMDET></NewDataSet>"
     End Function
@@ -71,7 +77,7 @@ Public Class InstLdgrTests
         Assert.Equal("C2", Value(strRes(1), "//CSH_tInstLdgrHdr/CshrID"))
         Assert.Equal("HM4,HS4", Value(strRes(1), "//CSH_tInstLdgrHdr/CVType"))
         strRes = New OM_CSHInstLdgr().FnInitPage(Scr("N", "HM6", "U1"))
-        Assert.Equal("CSHOPEN|V100|", Value(strRes(1), "//CSH_tInstLdgrHdr/OprID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/AcctID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/CshrID"))
+        Assert.Equal("CSHOPEN|V100||Y", Value(strRes(1), "//CSH_tInstLdgrHdr/OprID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/AcctID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/CshrID") & "|" & Value(strRes(1), "//TBLCONTROL/IsDenmReq"))
     End Sub
 
     <Fact>
@@ -168,14 +174,15 @@ Public Class InstLdgrTests
         Dim strRes() As String = PostPayment()
         Assert.Equal("-1|P006,P023", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("U|1", Scalar("SELECT (SELECT Status FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn)"))
-        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("MC", "HM5", "C2", Fields(Payment, Item("CSHPAY", "S1001", "450"))), False)
+        ' Modified into two items: each keeps its line, and the new denominations replace the old.
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("MC", "HM5", "C2", Fields(Payment, TwoItems("CSHPAY", "300", "150"), Denom("50", "0", "9"))), False)
         Assert.Equal("-1|P001", strRes(0) & "|" & MsgIds(strRes(1)))
-        Assert.Equal("450.00|C2", Scalar("SELECT TxnAmt || '|' || LstModBy FROM CSH_tInstLdgr"))
-        Dim FnApprove = Function(strUser As String) New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", strUser, Fields(Payment, Item("CSHPAY", "S1001", "450"))), False)
+        Assert.Equal("1:300.00:C2,2:150.00:C2|450.00", Scalar("SELECT string_agg(InsGrpSlNo || ':' || TxnAmt || ':' || LstModBy, ',' ORDER BY InsGrpSlNo) || '|' || (SELECT SUM(IssdAmt) FROM CSH_tDenomDetl) FROM CSH_tInstLdgr"))
+        Dim FnApprove = Function(strUser As String) New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", strUser, Fields(Payment, TwoItems("CSHPAY", "300", "150"))), False)
         Assert.Equal("P007", MsgIds(FnApprove("C2")(1)))
         strRes = FnApprove("U2")
         Assert.Equal("-1|P003,P042", strRes(0) & "|" & MsgIds(strRes(1)))
-        Assert.Equal("A|U2|0|1", Scalar("SELECT (SELECT Status || '|' || LstApprvdBy FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn) || '|' || (SELECT COUNT(*) FROM CSH_tInstLdgr_His)"))
+        Assert.Equal("A|U2|0|2", Scalar("SELECT (SELECT string_agg(DISTINCT Status || '|' || LstApprvdBy, ',') FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn) || '|' || (SELECT COUNT(*) FROM CSH_tInstLdgr_His)"))
         Assert.Equal("P010", MsgIds(FnApprove("U2")(1)))
     End Sub
 
@@ -201,6 +208,8 @@ Public Class InstLdgrTests
         Assert.Contains("IssdAmt>400.00<", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))
         strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("U", "HM5", "U2", "PK=" & Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuthTxn")))
         Assert.Equal("-1|CSHPAY|1|S1001", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/OprID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/InsGrpID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/AcctID"))
+        Assert.Contains("IssdAmt>400.00<", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))
+        Assert.Equal("1005", MsgIds(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("U", "HM5", "U2", "PK=99"))(1)))
         Assert.Equal("V002,V002", MsgIds(FetchPayment("M", "OprID=NOPE")(1)))
         Call New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", "U2", Fields(Payment, Item("CSHPAY", "S1001", "400"))), False)
         Assert.Equal("P019", MsgIds(FetchPayment("V")(1)))
@@ -235,20 +244,24 @@ Public Class InstLdgrTests
         Assert.Equal("-1|P020,P023,P042", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("C", Scalar("SELECT Status FROM CSH_tCshDetl"))
         Assert.Equal("5000.00|0.00", Scalar("SELECT RecdAmt || '|' || IssdAmt FROM CSH_tDenomDetl WHERE DenomType = 'VLT' ORDER BY DenomDetlID DESC LIMIT 1"))
+        ' Nothing to return: no posting, and the cashier of the item's cash account (TxnACNo) is closed.
+        SeedWith(VaultOpen, CounterOpen)
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM7", "U1", Fields(Opening, "OprID=CSHCLOSE", "TotalXML=<Total><TxnAmount>0</TxnAmount></Total>", strItem.Replace("5000", "0"))), False)
+        Assert.Equal("-1|P020|C", strRes(0) & "|" & MsgIds(strRes(1)) & "|" & Scalar("SELECT Status FROM CSH_tCshDetl"))
     End Sub
 
     <Fact>
     Public Sub Drafts_SaveLoadAndPost()
         SeedWith(CounterOpen)
-        Dim strRes() As String = New OM_CSHInstLdgr().FnSetToDB(Scr("NF", "HM4", "C2", Fields(Receipt, Item("CSHRCPT", "S1001", "1500"))), False)
+        Dim strRes() As String = New OM_CSHInstLdgr().FnSetToDB(Scr("NF", "HM4", "C2", Fields(Receipt, TwoItems("CSHRCPT", "1500", "500"))), False)
         Assert.Equal("-1|P005", strRes(0) & "|" & MsgIds(strRes(1)))
         Dim strPK As String = Scalar("SELECT HDU_PK_ID FROM FRW_tDraft")
         strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("G", "HM4", "C2", "PK=" & strPK))
         Assert.Equal("-1|CSHRCPT|S1001", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/OprID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/AcctID"))
         Assert.Contains("Amount=""1500""", Value(strRes(1), "//TBLCONTROL/OprtnDet_GrdXml"))
-        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("GC", "HM4", "C2", Fields(Receipt, Item("CSHRCPT", "S1001", "1500"), "PK=" & strPK)), False)
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("GC", "HM4", "C2", Fields(Receipt, TwoItems("CSHRCPT", "1500", "500"), "PK=" & strPK)), False)
         Assert.Equal("-1|P020,P023,P042", strRes(0) & "|" & MsgIds(strRes(1)))
-        Assert.Equal("0|1", Scalar("SELECT (SELECT COUNT(*) FROM FRW_tDraft) || '|' || (SELECT COUNT(*) FROM CSH_tInstLdgr)"))
+        Assert.Equal("0|2", Scalar("SELECT (SELECT COUNT(*) FROM FRW_tDraft) || '|' || (SELECT COUNT(*) FROM CSH_tInstLdgr)"))
     End Sub
 
     <Fact>

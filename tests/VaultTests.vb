@@ -4,7 +4,7 @@ Imports WELNONO.CSH_OM
 Public Class VaultTests
     Private Const Open As String = "<CSH_tVaultDetls><BrId>B1</BrId><BusnsDt>2026-12-15</BusnsDt><Status /></CSH_tVaultDetls><TBLCONTROL><CSHDenmDetl_GetDenMode /><CSHDenmDetl_DenomXml /><CSHDenmDetl_DenomDet /></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID>{0}</HDU_PK_ID></TBLCONTROLDEF>"
     Private Const Close As String = "<CSH_tCashierDetls><BrID /><BusnsDt /><IsParent>{0}</IsParent></CSH_tCashierDetls><TBLCONTROL><IsDenmReq /><CSHDenmDetl_GetDenMode /><CSHDenmDetl_DenomXml /><CSHDenmDetl_DenomDet /></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID /></TBLCONTROLDEF>"
-    Private Const Vault As String = "INSERT INTO CSH_tDenomDetl (DenomType, RefID, BrID, BusnDt, CyID, Denom, RecdCnt, RecdAmt) VALUES ('VLT', 'V100', 'B1', '2026-12-15', 'INR', 500, 10, 5000)"
+    Private Const Vault As String = "INSERT INTO CSH_tDenomDetl (DenomType, RefID, BrID, BusnDt, CyID, Denom, RecdCnt, RecdAmt) VALUES ('VLT', 'V100', 'B1', '2026-12-15', 'INR', 500, 10, 5000), ('VLT', 'V100', 'B1', '2026-12-15', 'USD', 100, 2, 200)"
     Private Const VaultOpen As String = "INSERT INTO CSH_tVaultDetls (BrID, BusnsDt, Status, Approve) VALUES ('B1', '2026-12-15', 'O', 'Y')"
 
     Private Shared Sub SeedVault(ByVal ParamArray strMore() As String)
@@ -18,16 +18,18 @@ Public Class VaultTests
         Assert.Equal("-1", strRes(0))
         Assert.Equal("O", Value(strRes(1), "//CSH_tVaultDetls/Status"))
         Assert.Contains("5000.00", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))
-        Assert.Contains("Amount=""5000.00""", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet"))
+        Assert.Contains("CyID=""INR"" Amount=""5000.00""", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet"))
+        Assert.Contains("CyID=""USD"" Amount=""200.00""", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet"))
     End Sub
 
     <Fact>
     Public Sub Opening_SetToDB_StoresTheDayApprovedAtOnce_ThenRefusesASecondOpening()
         SeedVault()
-        Dim strRes() As String = New OM_Vaultopening().FnSetToDB(Req("E", "VOP", String.Format(Open, "")), False)
+        ' A row without branch and date opens the session's day, the one that was checked.
+        Dim strRes() As String = New OM_Vaultopening().FnSetToDB(Req("E", "VOP", String.Format(Open, "").Replace("<BrId>B1</BrId><BusnsDt>2026-12-15</BusnsDt>", "<BrId /><BusnsDt />")), False)
         Assert.Equal("-1", strRes(0))
         Assert.Equal("P020", MsgIds(strRes(1)))
-        Assert.Equal("O|Auto|Y|N", Scalar("SELECT Status || '|' || LstApprvdBy || '|' || Approve || '|' || SendToEdit FROM CSH_tVaultDetls"))
+        Assert.Equal("B1|2026-12-15|O|Auto|Y|N", Scalar("SELECT BrID || '|' || BusnsDt || '|' || Status || '|' || LstApprvdBy || '|' || Approve || '|' || SendToEdit FROM CSH_tVaultDetls"))
         Assert.Equal("1", Scalar("SELECT COUNT(*) FROM CSH_tVaultDetls_His"))
         strRes = New OM_Vaultopening().FnSetToDB(Req("E", "VOP", String.Format(Open, "")), False)
         Assert.Equal("0", strRes(0))
@@ -78,7 +80,8 @@ Public Class VaultTests
         Assert.Equal("Y", Value(strRes(1), "//TBLCONTROL/IsDenmReq"))
         Assert.Equal("B1", Value(strRes(1), "//CSH_tCashierDetls/BrID"))
         Assert.Equal("2026-12-15", Value(strRes(1), "//CSH_tCashierDetls/BusnsDt"))
-        Assert.Contains("Amount=""5000.00""", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet"))
+        Assert.Contains("CyID=""INR"" Amount=""5000.00""", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet"))
+        Assert.Contains("CyID=""USD"" Amount=""200.00""", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet"))
     End Sub
 
     <Fact>

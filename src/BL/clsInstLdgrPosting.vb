@@ -69,8 +69,9 @@ Public Class clsInstLdgrPosting
         Return objDefault
     End Function
 
-    ' Writes the lines of the entry's items; answers the first line's number, Nothing when no item has an amount.
-    Private Function FnWriteLines(ByVal strUniqueID As String, ByVal objEnt As Entry, ByVal strLdgrType As String, ByVal intSlNo As Integer) As String
+    ' Writes the lines of the entry's items, with blnReplace in place of the waiting lines of each item (InsGrpSlNo);
+    ' answers the first line's number, Nothing when no item has an amount.
+    Private Function FnWriteLines(ByVal strUniqueID As String, ByVal objEnt As Entry, ByVal strLdgrType As String, ByVal intSlNo As Integer, Optional ByVal blnReplace As Boolean = False) As String
         Dim dsItems As DataSet = objTdll.FnXMLToDS(CStr(objEnt.Ds.Tables("TBLCONTROL").Rows(0)("BOXML") & ""), "")
         If dsItems.Tables.Count = 0 Then Return Nothing
         Dim dtHeads As DataTable = objTxn.FuncExecDataSet(strUniqueID, "SELECT GLHeadName FROM SAM_tOprtnOptn WHERE OprtnID = @p0 ORDER BY MainHead DESC, SlNo, GLHeadName", objEnt.OprID).Tables(0)
@@ -82,6 +83,7 @@ Public Class clsInstLdgrPosting
         For Each drItem As DataRow In dsItems.Tables(0).Rows
             Dim hdr As DataRow = objEnt.Hdr
             Dim strGrpSlNo As String = CStr(FnItem(drItem, "InsGrpSlNo", intSlNo))
+            If blnReplace Then objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM CSH_tInstLdgr" & OprKey & " AND InsGrpSlNo::text = @p4", objEnt.OprBrID, objEnt.InsGrp, objEnt.BusnDt, objEnt.OprID, strGrpSlNo)
             Dim strAcct As Object = FnItem(drItem, "AcctID", hdr("AcctID")), strTxnAcct As Object = FnItem(drItem, "TxnACNo")
             ' Between vault and cashier the line is the cashier's cash account's, the vault its other side.
             If strLdgrType = "VAULT" Then
@@ -128,13 +130,12 @@ Public Class clsInstLdgrPosting
 
     Private Const OprKey As String = " WHERE Status = 'U' AND OprBrID = @p0 AND InsGrpID::text = @p1 AND BusnDt = CSH_fDt(@p2) AND OprID = @p3"
 
-    ''' <summary>Replaces the lines of the operation in an entry that waits for authorization (V038 when none waits).</summary>
+    ''' <summary>Replaces the lines of the items it is given (InsGrpSlNo) in an entry whose operation waits for authorization (V038 when none waits); other items stay.</summary>
     Public Function FnUpdateInstLdgrEntry(ByVal strUniqueID As String, ByVal strXML As String, ByVal strLdgrType As String, ByVal strSubType As String, ByVal AllowOverride As Boolean, ByVal intSlNo As Integer) As String()
         Dim objEnt As Entry = FnReadEntry(strXML)
         Dim dsOld As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT CrtdBy, CrtdDt FROM CSH_tInstLdgr" & OprKey & " LIMIT 1", objEnt.OprBrID, objEnt.InsGrp, objEnt.BusnDt, objEnt.OprID)
         If dsOld.Tables(0).Rows.Count = 0 Then Return FnFail("V038")
-        objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM CSH_tInstLdgr" & OprKey, objEnt.OprBrID, objEnt.InsGrp, objEnt.BusnDt, objEnt.OprID)
-        Dim strRef As String = FnWriteLines(strUniqueID, objEnt, strLdgrType, intSlNo)
+        Dim strRef As String = FnWriteLines(strUniqueID, objEnt, strLdgrType, intSlNo, True)
         If strRef Is Nothing Then Return FnFail("E001")
         objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tInstLdgr SET CrtdBy = @p4, CrtdDt = @p5, LstModBy = @p6, LstModDt = @p7" & OprKey, objEnt.OprBrID, objEnt.InsGrp, objEnt.BusnDt, objEnt.OprID, dsOld.Tables(0).Rows(0)(0), dsOld.Tables(0).Rows(0)(1), objEnt.UserID, objEnt.LogDt)
         Return FnDone(objEnt, strRef)

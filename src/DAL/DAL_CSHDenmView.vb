@@ -29,7 +29,7 @@ Namespace DAL
 
         ''' <summary>The cashier's latest instrument group of the day in the cash details, of one record type or, with "", of any.</summary>
         Public Function Fn_CSH_sSelCSHInsGrpID(ByVal strUniqueID As String, ByVal strBrID As String, ByVal strCshrID As String, ByVal strBusnDt As String, ByVal strRecType As String) As String
-            Return If(objTxn.FuncExecScalar(strUniqueID, "SELECT InsGrpID FROM CSH_tCshDetl WHERE BrID = @p0 AND CshrID = @p1 AND BusnDt = @p2 AND (@p3 = '' OR RecType = @p3) ORDER BY CshDetlID DESC LIMIT 1", strBrID, strCshrID, strBusnDt, If(strRecType, "")), "0")
+            Return If(objTxn.FuncExecScalar(strUniqueID, "SELECT InsGrpID FROM CSH_tCshDetl WHERE BrID = @p0 AND CshrID = @p1 AND BusnDt = CSH_fDt(@p2) AND (@p3 = '' OR RecType = @p3) ORDER BY CshDetlID DESC LIMIT 1", strBrID, strCshrID, strBusnDt, If(strRecType, "")), "0")
         End Function
 
         Public Function Fn_CSH_sSelCSHDenmDetls(ByVal strUniqueID As String, ByVal strType As String, ByVal strInsGrp As String, ByVal strBrID As String, ByVal strBusnDt As String) As String()

@@ -160,20 +160,21 @@ Namespace DAL
             Return FnSel(strUniqueID, "SELECT AcctID AS ""AcctID"" FROM CSH_tGenAcct WHERE AcctType = @p0", strAcctType)
         End Function
 
-        ' The cashier's latest posting of the item's operation (its cashier, or any when the item names none).
-        Private Const LastPosting As String = " OprID = @p1 AND (@p0 = '' OR CshrID = @p0)"
+        ' The item's cashier: its CshrID (@p0), else the cashier whose cash account is its TxnACNo (@p2); the cashier
+        ' of the latest posting of its operation (@p1) only when it names neither.
+        Private Const ItemCashier As String = " CshrID = COALESCE(NULLIF(@p0, ''), (SELECT CashierID FROM CSH_tCashierEntity WHERE AcctID = @p2 AND @p2 <> '' LIMIT 1), (SELECT CshrID FROM CSH_tInstLdgr WHERE OprID = @p1 AND @p2 = '' ORDER BY PK_ID DESC LIMIT 1))"
 
         ''' <summary>Opens the cashier's cash counter (TCSH) under the group the cash opening was posted in.</summary>
         Public Function Fn_CSH_sInsCshDetl(ByVal strUniqueID As String, ByVal strBsnsXML As String, ByVal strLogDt As String, ByVal strBusnDt As String) As String()
             Dim drItem As DataRow = FnFirstItem(strBsnsXML)
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType, CrtdDt) SELECT OprBrID, BusnDt, CshrID, InsGrpID::text, 'TCSH', @p3 FROM CSH_tInstLdgr WHERE" & LastPosting & " AND BusnDt = CSH_fDt(@p2) ORDER BY PK_ID DESC LIMIT 1", drItem("CshrID"), drItem("OprID"), strBusnDt, strLogDt)
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType, CrtdDt) SELECT OprBrID, BusnDt, CshrID, InsGrpID::text, 'TCSH', @p4 FROM CSH_tInstLdgr WHERE OprID = @p1 AND" & ItemCashier & " AND BusnDt = CSH_fDt(@p3) ORDER BY PK_ID DESC LIMIT 1", drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""), strBusnDt, strLogDt)
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 
         ''' <summary>Closes the cashier's open cash counter.</summary>
         Public Function Fn_CSH_sUpdCshDetlStatus(ByVal strUniqueID As String, ByVal strBsnsXML As String) As String()
             Dim drItem As DataRow = FnFirstItem(strBsnsXML)
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tCshDetl d SET Status = 'C' FROM (SELECT OprBrID, CshrID FROM CSH_tInstLdgr WHERE" & LastPosting & " ORDER BY PK_ID DESC LIMIT 1) l WHERE d.BrID = l.OprBrID AND d.CshrID = l.CshrID AND d.RecType = 'TCSH' AND d.Status = 'O'", drItem("CshrID"), drItem("OprID"))
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tCshDetl SET Status = 'C' WHERE RecType = 'TCSH' AND Status = 'O' AND" & ItemCashier, drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""))
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 #End Region
@@ -260,9 +261,12 @@ Namespace DAL
             Return If(strRes(0) = "-1", strRes, New String() {"0", "V017", ""})
         End Function
 
-        ''' <summary>The entry (InsGrpID, OprID) waiting in the authorization queue under HDU_PK_ID.</summary>
+        ''' <summary>The entry (InsGrpID, OprID) waiting in the authorization queue under HDU_PK_ID; the XML carries its schema, so none found still parses to the table.</summary>
         Public Function Fn_CSH_sCSelUNAuthorisedRec(ByVal strUniqueID As String, ByVal strPKID As String) As String()
-            Return FnSel(strUniqueID, "SELECT InsGrpID AS ""InsGrpID"", OprtnID AS ""OprID"" FROM FRW_tUnAuthTxn WHERE HDU_PK_ID::text = @p0", strPKID)
+            Dim ds As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT InsGrpID AS ""InsGrpID"", OprtnID AS ""OprID"" FROM FRW_tUnAuthTxn WHERE HDU_PK_ID::text = @p0", strPKID)
+            Dim swXml As New IO.StringWriter
+            ds.WriteXml(swXml, XmlWriteMode.WriteSchema)
+            Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), swXml.ToString(), ""}
         End Function
 
         ''' <summary>A modified entry waits again in the queue under the user who changed it.</summary>

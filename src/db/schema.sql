@@ -324,5 +324,5 @@ CREATE TABLE FRW_tUnAuthTxn (
 CREATE FUNCTION CSH_fCounterGrps(text, text, text) RETURNS SETOF text LANGUAGE sql STABLE AS $$
     SELECT $1 UNION
     SELECT l.InsGrpID::text FROM CSH_tCshDetl c JOIN CSH_tInstLdgr l ON l.CshrID = c.CshrID AND l.OprBrID = c.BrID AND l.BusnDt = c.BusnDt
-    WHERE c.InsGrpID = $1 AND c.BrID = $2 AND c.BusnDt = $3 AND c.RecType = 'TCSH' AND l.LedgerType = 'CSH' AND l.Status = 'A'
+    WHERE c.InsGrpID = $1 AND c.BrID = $2 AND c.BusnDt = CSH_fDt($3) AND c.RecType = 'TCSH' AND l.LedgerType = 'CSH' AND l.Status = 'A'
 $$;

@@ -13,6 +13,7 @@ Namespace Global.WELNONO.CSH_DAL
         Private objTxn As New DAComCon
         Private objXMLMsg As New clsXMLMessage
         Private objTDll As New StrManip
+        Private objBnkSysGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
 
         Private Const Cols As String = "BrID AS ""BrId"", BusnsDt AS ""BusnsDt"", Status AS ""Status"", CrtdBy AS ""CRTDBY"", CrtdDt AS ""CRTDDT"", LstModBy AS ""LSTMODBY"", LstModDt AS ""LSTMODDT"", LstApprvdBy AS ""LSTAPPRVDBY"", LstApprvdDt AS ""LSTAPPRVDDT"", Approve AS ""APPROVE"", Reject AS ""REJECT"", SendToEdit AS ""SENDTOEDIT"""
 
@@ -30,12 +31,18 @@ Namespace Global.WELNONO.CSH_DAL
             objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tVaultDetls_His (BrID, BusnsDt, Status, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt, Approve, Reject, SendToEdit) SELECT BrID, BusnsDt, Status, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt, Approve, Reject, SendToEdit FROM CSH_tVaultDetls WHERE BrID = @p0 AND BusnsDt = @p1", strBrID, strBusnsDt)
         End Sub
 
-        ''' <summary>Stores the day's status row of the screen XML: (0) "-1", (1) P020 when approved, P006 when it waits for authorization.</summary>
+        ''' <summary>
+        ''' Stores the day's status row of the screen XML, under the session's branch and date where
+        ''' the row leaves them blank, as FnchkStat checked: (0) "-1", (1) P020 when approved, P006
+        ''' when it waits for authorization.
+        ''' </summary>
         Public Function FNCSH_sStatus_INS(ByVal strUniqueID As String, ByVal strScrXml As String, ByVal AllowOverride As Boolean) As String()
             Dim Coln() As Collection = Nothing
             Dim ds As DataSet = Nothing
             objXMLMsg.FuncGetXMLString(strScrXml, Coln, ds, "")
             Dim drRow As DataRow = ds.Tables("CSH_tVaultDetls").Rows(0)
+            If FnCol(drRow, "BrId") & "" = "" Then drRow("BrId") = objBnkSysGen.FnRtnEntColValue(Coln, "evBrId")
+            If FnCol(drRow, "BusnsDt") & "" = "" Then drRow("BusnsDt") = objBnkSysGen.FnRtnEntColValue(Coln, "evBusnsDt")
             objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tVaultDetls (BrID, BusnsDt, Status, CrtdBy, CrtdDt, LstApprvdBy, LstApprvdDt, Approve, Reject, SendToEdit) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)",
                 FnCol(drRow, "BrId"), FnCol(drRow, "BusnsDt"), FnCol(drRow, "Status"), FnCol(drRow, "CRTDBY"), FnCol(drRow, "CRTDDT"), FnCol(drRow, "LSTAPPRVDBY"), FnCol(drRow, "LSTAPPRVDDT"), FnCol(drRow, "APPROVE"), FnCol(drRow, "REJECT"), FnCol(drRow, "SENDTOEDIT"))
             FnInsHistory(strUniqueID, FnCol(drRow, "BrId"), FnCol(drRow, "BusnsDt"))

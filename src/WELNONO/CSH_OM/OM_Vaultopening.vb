@@ -325,11 +325,13 @@ Public Class OM_Vaultopening
                         dr = ds1.Tables(0).NewRow
                         ds1.Tables(0).Rows.Add(dr)
                         For i As Integer = 0 To dsDensum.Tables(0).Rows.Count - 1
+                            If cash > 0 Then ds1.Tables(0).Rows.Add(ds1.Tables(0).NewRow)
                             With ds1.Tables(0).Rows(cash)
                                 .Item("CyID") = dsDensum.Tables(0).Rows(i)("CyID")
                                 .Item("Amount") = dsDensum.Tables(0).Rows(i)("Total")
                                 .Item("DenAmt") = dsDensum.Tables(0).Rows(i)("Total")
                             End With
+                            cash = cash + 1
                         Next
                         dsDen.Tables("TBLCONTROL").Rows(0)("CSHDenmDetl_DenomDet") = objthedll.FnXMLInAttrFrmt(ds1)
                         strres(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

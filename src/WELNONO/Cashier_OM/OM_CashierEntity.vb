@@ -636,8 +636,8 @@ Public Class OM_CashierEntity
                         dt = ds.Tables("TBLCONTROLDEF").Copy()
                         dssel.Tables.Add(dt)
 
-                        ' Only TBLCONTROLDEF is added here, so the select result must already
-                        ' contain TBLCONTROL.
+                        ' Only TBLCONTROLDEF is added here. The branch goes into the request's
+                        ' TBLCONTROL (ds), which the answer built from dssel does not carry.
                         ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, dssel, strerrmsg)
                         StrLclRet(0) = "-1"
