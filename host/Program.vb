@@ -5,17 +5,22 @@
 ''' Usage: CashierHost OMClass Function request.xml [control event | purpose] [--schema F] [--caption F] [--override]
 ''' </summary>
 Module Program
+    ' The value after an option on the line, taking both out of the list; Nothing when it is not given.
+    Private Function FnOption(ByVal lstArgs As List(Of String), ByVal strName As String) As String
+        For intAt As Integer = 0 To lstArgs.Count - 1
+            If lstArgs(intAt) = strName Then
+                Dim strVal As String = lstArgs(intAt + 1)
+                lstArgs.RemoveRange(intAt, 2)
+                Return strVal
+            End If
+        Next
+        Return Nothing
+    End Function
+
     Function Main(ByVal args As String()) As Integer
         Dim lstArgs As New List(Of String)(args)
-        Dim FnOption = Function(strName As String) As String
-                           Dim intAt As Integer = lstArgs.IndexOf(strName)
-                           If intAt < 0 Then Return Nothing
-                           Dim strVal As String = lstArgs(intAt + 1)
-                           lstArgs.RemoveRange(intAt, 2)
-                           Return strVal
-                       End Function
-        Dim strSchema As String = FnOption("--schema")
-        Dim strCaption As String = FnOption("--caption")
+        Dim strSchema As String = FnOption(lstArgs, "--schema")
+        Dim strCaption As String = FnOption(lstArgs, "--caption")
         Dim blnOverride As Boolean = lstArgs.Remove("--override")
         If lstArgs.Count < 3 Then
             Console.Error.WriteLine("usage: CashierHost OMClass Function request.xml [control event | purpose] [--schema F] [--caption F] [--override]")
@@ -23,7 +28,13 @@ Module Program
         End If
 
         Dim objAsm = GetType(WELNONO.CASHIERS.OM.OM_CSHDenmView).Assembly
-        Dim objType As Type = objAsm.GetTypes().FirstOrDefault(Function(t) t.Name = lstArgs(0) OrElse t.FullName = lstArgs(0))
+        Dim objType As Type = Nothing
+        For Each objOne As Type In objAsm.GetTypes()
+            If objOne.Name = lstArgs(0) OrElse objOne.FullName = lstArgs(0) Then
+                objType = objOne
+                Exit For
+            End If
+        Next
         If objType Is Nothing Then
             Console.Error.WriteLine("no OM class " & lstArgs(0))
             Return 2

@@ -17,25 +17,25 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Public Transaction As NpgsqlTransaction
         End Class
 
-        Private Shared ReadOnly Registry As New Dictionary(Of String, Entry)
+        Private Shared ReadOnly objRegistry As New Dictionary(Of String, Entry)
 
         ' A key never set (Nothing) is the same as "".
         Private Shared Function FnGetEntry(ByVal strKey As String) As Entry
-            SyncLock Registry
+            SyncLock objRegistry
                 Dim objEntry As Entry = Nothing
-                If Registry.TryGetValue(If(strKey, ""), objEntry) Then Return objEntry
+                If objRegistry.TryGetValue(If(strKey, ""), objEntry) Then Return objEntry
             End SyncLock
             Return Nothing
         End Function
 
         ''' <summary>Opens a connection under the key; an open key keeps its connection.</summary>
         Public Function FuncCreateConnection(ByVal strKey As String, ByVal strConn As String) As Boolean
-            SyncLock Registry
-                If Registry.ContainsKey(If(strKey, "")) Then Return True
+            SyncLock objRegistry
+                If objRegistry.ContainsKey(If(strKey, "")) Then Return True
                 ' A screen that has not read the configuration yet gets the configured database.
                 Dim objCon As New NpgsqlConnection(If(String.IsNullOrEmpty(strConn), New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr, strConn))
                 objCon.Open()
-                Registry(If(strKey, "")) = New Entry With {.Connection = objCon}
+                objRegistry(If(strKey, "")) = New Entry With {.Connection = objCon}
             End SyncLock
             Return True
         End Function
@@ -69,10 +69,10 @@ Namespace TTDataAccess.FRW.TTDataAccess
         ''' <summary>Closes the key's connection; a transaction still open is rolled back.</summary>
         Public Function FuncCloseConnection(ByVal strKey As String) As Boolean
             Dim objEntry As Entry
-            SyncLock Registry
+            SyncLock objRegistry
                 objEntry = FnGetEntry(strKey)
                 If objEntry Is Nothing Then Return False
-                Registry.Remove(If(strKey, ""))
+                objRegistry.Remove(If(strKey, ""))
             End SyncLock
             If objEntry.Transaction IsNot Nothing Then objEntry.Transaction.Rollback()
             objEntry.Connection.Close()

@@ -33,11 +33,11 @@ Namespace WELNONOFRW.FRW.TTDeveloper
             Return sbXml.ToString()
         End Function
 
-        Private Shared Texts As Dictionary(Of String, String)
+        Private Shared objTexts As Dictionary(Of String, String)
 
         ''' <summary>The text of a message id from Messages.txt (lines "ID=text"); an unknown id gives itself.</summary>
         Public Function FNReadResource(Optional ByVal strID As String = "", Optional ByVal strLang As String = "", Optional ByVal strKind As String = "MSG") As String
-            If Texts Is Nothing Then
+            If objTexts Is Nothing Then
                 Dim dicTexts As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                 Dim strFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Messages.txt")
                 If Not File.Exists(strFile) Then strFile = Path.Combine(Path.GetDirectoryName(GetType(StrManip).Assembly.Location), "Messages.txt")
@@ -45,10 +45,10 @@ Namespace WELNONOFRW.FRW.TTDeveloper
                     Dim intEq As Integer = strLine.IndexOf("="c)
                     If intEq > 0 AndAlso Not strLine.StartsWith("#") Then dicTexts(strLine.Substring(0, intEq).Trim()) = strLine.Substring(intEq + 1).Trim()
                 Next
-                Texts = dicTexts
+                objTexts = dicTexts
             End If
             Dim strText As String = Nothing
-            If strID IsNot Nothing AndAlso Texts.TryGetValue(strID, strText) Then Return strText
+            If strID IsNot Nothing AndAlso objTexts.TryGetValue(strID, strText) Then Return strText
             Return strID
         End Function
     End Class

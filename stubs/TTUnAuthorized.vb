@@ -85,7 +85,7 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
             Return New TTDeveloper.StrManip().FnXMLToDS(strApprXml, "").Tables(0).Rows(0)
         End Function
 
-        Private Const TxnKey As String = " WHERE BrID = @p0 AND InsGrpID = @p1 AND BusnDt = CSH_fDt(@p2)"
+        Private Const strTxnKey As String = " WHERE BrID = @p0 AND InsGrpID = @p1 AND BusnDt = CSH_fDt(@p2)"
 
         ''' <summary>Whether the entry needs authorization, as one of its operations ("|" between them) does: (0) "0" no, "-1" yes.</summary>
         Public Function FnChkApprvTXN(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
@@ -105,7 +105,7 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
         ''' <summary>Approval of the queued entry: (0) "1" go ahead; "4" nothing waits; "3" the approver entered it.</summary>
         Public Function FnApproveTXN(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
             Dim drTxn As DataRow = FnTxnRow(strApprXml)
-            Dim strBy As String = objTxn.FuncExecScalar(strUniqueID, "SELECT COALESCE(CrtdBy, '') FROM FRW_tUnAuthTxn" & TxnKey, drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt"))
+            Dim strBy As String = objTxn.FuncExecScalar(strUniqueID, "SELECT COALESCE(CrtdBy, '') FROM FRW_tUnAuthTxn" & strTxnKey, drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt"))
             If strBy Is Nothing Then Return New String() {"4", "", ""}
             If String.Equals(strBy, CStr(drTxn("CrtdBy")), StringComparison.OrdinalIgnoreCase) Then Return New String() {"3", "", ""}
             Return New String() {"1", "", ""}
@@ -113,7 +113,7 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
 
         Public Function FnDeleteUnAuthTXN(ByVal strUniqueID As String, ByVal strApprXml As String) As String()
             Dim drTxn As DataRow = FnTxnRow(strApprXml)
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM FRW_tUnAuthTxn" & TxnKey, drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt"))
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM FRW_tUnAuthTxn" & strTxnKey, drTxn("BrID"), drTxn("InsGrpID"), drTxn("BusnDt"))
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 

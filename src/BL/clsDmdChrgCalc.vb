@@ -11,7 +11,8 @@ Public Class clsDmdChrgCalc
         If intCalcDays > 0 Then dblChrg = Math.Round(dblAmt * (intYrs * 365 + intMnths * 30 + intDays) / intCalcDays, 2)
         Dim ds As New DataSet("NewDataSet")
         Dim dt As DataTable = ds.Tables.Add("Table")
-        dt.Columns.Add("ChrgAmt", GetType(Double)) : dt.Columns.Add("OptnTypeID")
+        dt.Columns.Add("ChrgAmt", GetType(Double))
+        dt.Columns.Add("OptnTypeID")
         dt.Rows.Add(dblChrg, objTxn.FuncExecScalar(strUniqueID, "SELECT OptnTypeID FROM SAM_tPrdChrg WHERE PrdChrgID = @p0 AND PrdID = @p1", strPrdChrgID, strPrdID))
         Return ds
     End Function

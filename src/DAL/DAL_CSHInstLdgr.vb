@@ -14,7 +14,7 @@ Namespace DAL
         Private objTxn As New DAComCon
 
         ' An entry: the instrument group of a branch and day.
-        Private Const GrpKey As String = " OprBrID = @p0 AND InsGrpID::text = @p1 AND BusnDt = CSH_fDt(@p2)"
+        Private Const strGrpKey As String = " OprBrID = @p0 AND InsGrpID::text = @p1 AND BusnDt = CSH_fDt(@p2)"
 
         Private Function FnSel(ByVal strUniqueID As String, ByVal strSql As String, ByVal ParamArray Values() As Object) As String()
             Dim ds As DataSet = objTxn.FuncExecDataSet(strUniqueID, strSql, Values)
@@ -87,7 +87,9 @@ Namespace DAL
             If strStatus = "O" Then Return New String() {"-1", "", ""}
             Dim ds As New DataSet("NewDataSet")
             Dim dt As DataTable = ds.Tables.Add("ERR")
-            dt.Columns.Add("ERRORNO") : dt.Columns.Add("CTRL") : dt.Columns.Add("VALUE")
+            dt.Columns.Add("ERRORNO")
+            dt.Columns.Add("CTRL")
+            dt.Columns.Add("VALUE")
             If strStatus Is Nothing Then dt.Rows.Add("V002", "AcctID", strAcctID) Else dt.Rows.Add("V099", "AcctID", strStatus)
             Return New String() {"0", ds.GetXml(), ""}
         End Function
@@ -162,19 +164,19 @@ Namespace DAL
 
         ' The item's cashier: its CshrID (@p0), else the cashier whose cash account is its TxnACNo (@p2); the cashier
         ' of the latest posting of its operation (@p1) only when it names neither.
-        Private Const ItemCashier As String = " CshrID = COALESCE(NULLIF(@p0, ''), (SELECT CashierID FROM CSH_tCashierEntity WHERE AcctID = @p2 AND @p2 <> '' LIMIT 1), (SELECT CshrID FROM CSH_tInstLdgr WHERE OprID = @p1 AND @p2 = '' ORDER BY PK_ID DESC LIMIT 1))"
+        Private Const strItemCashier As String = " CshrID = COALESCE(NULLIF(@p0, ''), (SELECT CashierID FROM CSH_tCashierEntity WHERE AcctID = @p2 AND @p2 <> '' LIMIT 1), (SELECT CshrID FROM CSH_tInstLdgr WHERE OprID = @p1 AND @p2 = '' ORDER BY PK_ID DESC LIMIT 1))"
 
         ''' <summary>Opens the cashier's cash counter (TCSH) under the group the cash opening was posted in.</summary>
         Public Function Fn_CSH_sInsCshDetl(ByVal strUniqueID As String, ByVal strBsnsXML As String, ByVal strLogDt As String, ByVal strBusnDt As String) As String()
             Dim drItem As DataRow = FnFirstItem(strBsnsXML)
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType, CrtdDt) SELECT OprBrID, BusnDt, CshrID, InsGrpID::text, 'TCSH', @p4 FROM CSH_tInstLdgr WHERE OprID = @p1 AND" & ItemCashier & " AND BusnDt = CSH_fDt(@p3) ORDER BY PK_ID DESC LIMIT 1", drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""), strBusnDt, strLogDt)
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType, CrtdDt) SELECT OprBrID, BusnDt, CshrID, InsGrpID::text, 'TCSH', @p4 FROM CSH_tInstLdgr WHERE OprID = @p1 AND" & strItemCashier & " AND BusnDt = CSH_fDt(@p3) ORDER BY PK_ID DESC LIMIT 1", drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""), strBusnDt, strLogDt)
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 
         ''' <summary>Closes the cashier's open cash counter.</summary>
         Public Function Fn_CSH_sUpdCshDetlStatus(ByVal strUniqueID As String, ByVal strBsnsXML As String) As String()
             Dim drItem As DataRow = FnFirstItem(strBsnsXML)
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tCshDetl SET Status = 'C' WHERE RecType = 'TCSH' AND Status = 'O' AND" & ItemCashier, drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""))
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tCshDetl SET Status = 'C' WHERE RecType = 'TCSH' AND Status = 'O' AND" & strItemCashier, drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""))
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 #End Region
@@ -187,28 +189,28 @@ Namespace DAL
         ''' <summary>The operations of an entry: for H those posted to history, otherwise those waiting for authorization; "0" when none.</summary>
         Public Function Fn_CSH_sCSelOprtnIDVInsGID(ByVal strUniqueID As String, ByVal strOprBrID As String, ByVal strInsGrp As String, ByVal strOperation As String, ByVal strIsIDH As String, ByVal strBusnDt As String) As String()
             Dim strWhere As String = If(strOperation = "H", " FROM CSH_tInstLdgr_His WHERE", " FROM CSH_tInstLdgr WHERE Status = 'U' AND")
-            Return FnSel(strUniqueID, "SELECT OprID AS ""OprID""" & strWhere & GrpKey & " GROUP BY OprID ORDER BY MIN(PK_ID)", strOprBrID, strInsGrp, strBusnDt)
+            Return FnSel(strUniqueID, "SELECT OprID AS ""OprID""" & strWhere & strGrpKey & " GROUP BY OprID ORDER BY MIN(PK_ID)", strOprBrID, strInsGrp, strBusnDt)
         End Function
 
         ''' <summary>"-1" when the entry exists: in history for "Y", else not rejected.</summary>
         Public Function Fn_CSH_sSelChkForInsGrpID(ByVal strUniqueID As String, ByVal strValIsIDH As String, ByVal strBusnDt As String, ByVal strOprBrID As String, ByVal strInsGrp As String, Optional ByVal strIsIDH As String = "") As String()
-            Dim strCnt As String = objTxn.FuncExecScalar(strUniqueID, "SELECT COUNT(*) FROM " & FnHisTable(strValIsIDH) & " WHERE Status <> 'R' AND" & GrpKey, strOprBrID, strInsGrp, strBusnDt)
+            Dim strCnt As String = objTxn.FuncExecScalar(strUniqueID, "SELECT COUNT(*) FROM " & FnHisTable(strValIsIDH) & " WHERE Status <> 'R' AND" & strGrpKey, strOprBrID, strInsGrp, strBusnDt)
             Return New String() {If(strCnt = "0", "0", "-1"), "", ""}
         End Function
 
         ''' <summary>(1) how many items (InsGrpSlNo) the entry holds.</summary>
         Public Function Fn_CSH_sSelHdrCntForInsGrpID(ByVal strUniqueID As String, ByVal strInsGrp As String, ByVal strOprBrID As String, ByVal strBusnDt As String, ByVal strIsIDH As String) As String()
-            Return New String() {"-1", objTxn.FuncExecScalar(strUniqueID, "SELECT COUNT(DISTINCT InsGrpSlNo) FROM CSH_tInstLdgr WHERE Status <> 'R' AND" & GrpKey, strOprBrID, strInsGrp, strBusnDt), ""}
+            Return New String() {"-1", objTxn.FuncExecScalar(strUniqueID, "SELECT COUNT(DISTINCT InsGrpSlNo) FROM CSH_tInstLdgr WHERE Status <> 'R' AND" & strGrpKey, strOprBrID, strInsGrp, strBusnDt), ""}
         End Function
 
         ''' <summary>The account fields of the operation's first line in the entry.</summary>
         Public Function Fn_CSH_sSelInstLdgrKeyFlds(ByVal strUniqueID As String, ByVal strOprID As String, ByVal strOprBrID As String, ByVal strInsGrp As String, ByVal strBusnDt As String) As String()
-            Return FnSel(strUniqueID, "SELECT COALESCE(BrID, '') AS ""BrId"", COALESCE(PrdID, '') AS ""PrdID"", COALESCE(AcctID, '') AS ""AcctID"", COALESCE(TxnAcctNo, '') AS ""TxnAcctID"", COALESCE(CshrID, '') AS ""CshrID"" FROM CSH_tInstLdgr WHERE" & GrpKey & " AND OprID = @p3 ORDER BY PK_ID LIMIT 1", strOprBrID, strInsGrp, strBusnDt, strOprID)
+            Return FnSel(strUniqueID, "SELECT COALESCE(BrID, '') AS ""BrId"", COALESCE(PrdID, '') AS ""PrdID"", COALESCE(AcctID, '') AS ""AcctID"", COALESCE(TxnAcctNo, '') AS ""TxnAcctID"", COALESCE(CshrID, '') AS ""CshrID"" FROM CSH_tInstLdgr WHERE" & strGrpKey & " AND OprID = @p3 ORDER BY PK_ID LIMIT 1", strOprBrID, strInsGrp, strBusnDt, strOprID)
         End Function
 
         ''' <summary>Who entered or last changed the entry, and whether it was sent back to edit.</summary>
         Public Function Fn_CSH_sFetchRecdStat(ByVal strUniqueID As String, ByVal strOprBrID As String, ByVal strInsGrp As String, ByVal strBusnDt As String, ByVal strIsIDH As String) As String()
-            Return FnSel(strUniqueID, "SELECT COALESCE(SendToEdit, 'N') AS ""SendToEdit"", COALESCE(LstModBy, CrtdBy, '') AS ""LstModBy"", COALESCE(LstModDt, CrtdDt, '') AS ""LstModDt"" FROM CSH_tInstLdgr WHERE" & GrpKey & " ORDER BY PK_ID LIMIT 1", strOprBrID, strInsGrp, strBusnDt)
+            Return FnSel(strUniqueID, "SELECT COALESCE(SendToEdit, 'N') AS ""SendToEdit"", COALESCE(LstModBy, CrtdBy, '') AS ""LstModBy"", COALESCE(LstModDt, CrtdDt, '') AS ""LstModDt"" FROM CSH_tInstLdgr WHERE" & strGrpKey & " ORDER BY PK_ID LIMIT 1", strOprBrID, strInsGrp, strBusnDt)
         End Function
 
         ''' <summary>
@@ -217,14 +219,17 @@ Namespace DAL
         ''' </summary>
         Public Function Fn_CSH_sInstLdgr_SEL(ByVal strUniqueID As String, ByVal strMnuID As String, ByVal strOprBrID As String, ByVal strOprID As String, ByVal strBusnDt As String, ByVal strIsIDH As String, ByVal strInsGrp As String, ByVal strIsHis As String, ByVal strRsv1 As String, ByVal strRsv2 As String) As String()
             Dim strFrom As String = " FROM " & FnHisTable(strIsHis) & " l LEFT JOIN SAM_tOprtn o ON o.OprtnID = l.OprID LEFT JOIN CSH_tBranch b ON b.BrID = l.BrID LEFT JOIN SAM_tAcct a ON a.BrID = l.BrID AND a.PrdID = l.PrdID AND a.AcctID = l.AcctID WHERE l.Status <> 'R' AND l.OprBrID = @p0 AND l.InsGrpID::text = @p1 AND l.BusnDt = CSH_fDt(@p2) AND l.OprID = @p3"
-            Dim strCols As String = ""
-            For Each strCol As String In ("HeadName:SetlmntName OprID AcctID AcctName:a.AcctName TxnAcctNo AOprtnID TxnBrID TxnPrdID TxnJVNo InstrNo InstrDt DrawnBnk DrawnBr GLHeadIdCD GLHead ValueDt AvailDt Narration SetGLHeadID PK_ID IDHID AutoCr Purpose GLHeadGrp VchType TxnID TmpVch InsGrpSlNo IsIDH TokenNo CyID BrID PrdID OprtnName:o.OprtnName CshrID InsGrpID GLHeadName TxnAmt").Split(" "c)
-                Dim strPart() As String = strCol.Split(":"c)
-                Dim strExpr As String = If(strPart.Length = 1 OrElse Not strPart(1).Contains("."), "l." & strPart(0), strPart(1))
-                Dim strAlias As String = If(strPart.Length = 1 OrElse strPart(1).Contains("."), strPart(0), strPart(1))
-                strCols &= "COALESCE(" & strExpr & "::text, '') AS """ & strAlias & """, "
-            Next
-            strCols &= "'' AS ""GrdRecStatus"", CASE WHEN l.Status = 'U' THEN 'Y' ELSE 'N' END AS ""Approve"", CASE WHEN l.Status = 'U' THEN 'Y' ELSE 'N' END AS ""Reject"""
+            Dim strCols As String = "COALESCE(l.HeadName::text, '') AS ""SetlmntName"", COALESCE(l.OprID::text, '') AS ""OprID"", COALESCE(l.AcctID::text, '') AS ""AcctID"", COALESCE(a.AcctName::text, '') AS ""AcctName"", " &
+                "COALESCE(l.TxnAcctNo::text, '') AS ""TxnAcctNo"", COALESCE(l.AOprtnID::text, '') AS ""AOprtnID"", COALESCE(l.TxnBrID::text, '') AS ""TxnBrID"", COALESCE(l.TxnPrdID::text, '') AS ""TxnPrdID"", " &
+                "COALESCE(l.TxnJVNo::text, '') AS ""TxnJVNo"", COALESCE(l.InstrNo::text, '') AS ""InstrNo"", COALESCE(l.InstrDt::text, '') AS ""InstrDt"", COALESCE(l.DrawnBnk::text, '') AS ""DrawnBnk"", " &
+                "COALESCE(l.DrawnBr::text, '') AS ""DrawnBr"", COALESCE(l.GLHeadIdCD::text, '') AS ""GLHeadIdCD"", COALESCE(l.GLHead::text, '') AS ""GLHead"", COALESCE(l.ValueDt::text, '') AS ""ValueDt"", " &
+                "COALESCE(l.AvailDt::text, '') AS ""AvailDt"", COALESCE(l.Narration::text, '') AS ""Narration"", COALESCE(l.SetGLHeadID::text, '') AS ""SetGLHeadID"", COALESCE(l.PK_ID::text, '') AS ""PK_ID"", " &
+                "COALESCE(l.IDHID::text, '') AS ""IDHID"", COALESCE(l.AutoCr::text, '') AS ""AutoCr"", COALESCE(l.Purpose::text, '') AS ""Purpose"", COALESCE(l.GLHeadGrp::text, '') AS ""GLHeadGrp"", " &
+                "COALESCE(l.VchType::text, '') AS ""VchType"", COALESCE(l.TxnID::text, '') AS ""TxnID"", COALESCE(l.TmpVch::text, '') AS ""TmpVch"", COALESCE(l.InsGrpSlNo::text, '') AS ""InsGrpSlNo"", " &
+                "COALESCE(l.IsIDH::text, '') AS ""IsIDH"", COALESCE(l.TokenNo::text, '') AS ""TokenNo"", COALESCE(l.CyID::text, '') AS ""CyID"", COALESCE(l.BrID::text, '') AS ""BrID"", " &
+                "COALESCE(l.PrdID::text, '') AS ""PrdID"", COALESCE(o.OprtnName::text, '') AS ""OprtnName"", COALESCE(l.CshrID::text, '') AS ""CshrID"", COALESCE(l.InsGrpID::text, '') AS ""InsGrpID"", " &
+                "COALESCE(l.GLHeadName::text, '') AS ""GLHeadName"", COALESCE(l.TxnAmt::text, '') AS ""TxnAmt"", " &
+                "'' AS ""GrdRecStatus"", CASE WHEN l.Status = 'U' THEN 'Y' ELSE 'N' END AS ""Approve"", CASE WHEN l.Status = 'U' THEN 'Y' ELSE 'N' END AS ""Reject"""
             Dim ds As DataSet = objTxn.FuncExecDataSet(strUniqueID, "SELECT " & strCols & strFrom & " ORDER BY l.InsGrpSlNo, l.PK_ID; SELECT DISTINCT l.InsGrpSlNo AS ""InsGrpSlNo""" & strFrom & " ORDER BY 1", strOprBrID, strInsGrp, strBusnDt, strOprID)
             If ds.Tables(0).Rows.Count = 0 Then Return New String() {"0", "<NewDataSet><Table><Msg>V017</Msg></Table></NewDataSet>", ""}
             ds.DataSetName = "NewDataSet"
@@ -233,14 +238,14 @@ Namespace DAL
 
         ''' <summary>Posts the entry: its lines become authorized and are copied to the history.</summary>
         Public Function Fn_CSH_sInstLdgr_His(ByVal strUniqueID As String, ByVal strOprBrID As String, ByVal strInsGrp As String, ByVal strBusnDt As String) As String()
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tInstLdgr SET Status = 'A' WHERE Status = 'U' AND" & GrpKey, strOprBrID, strInsGrp, strBusnDt)
-            objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM CSH_tInstLdgr_His WHERE" & GrpKey & "; INSERT INTO CSH_tInstLdgr_His SELECT nextval(pg_get_serial_sequence('csh_tinstldgr_his', 'hisid')), l.* FROM CSH_tInstLdgr l WHERE Status = 'A' AND" & GrpKey, strOprBrID, strInsGrp, strBusnDt)
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tInstLdgr SET Status = 'A' WHERE Status = 'U' AND" & strGrpKey, strOprBrID, strInsGrp, strBusnDt)
+            objTxn.FuncExecNonQuery(strUniqueID, "DELETE FROM CSH_tInstLdgr_His WHERE" & strGrpKey & "; INSERT INTO CSH_tInstLdgr_His SELECT nextval(pg_get_serial_sequence('csh_tinstldgr_his', 'hisid')), l.* FROM CSH_tInstLdgr l WHERE Status = 'A' AND" & strGrpKey, strOprBrID, strInsGrp, strBusnDt)
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 
         ''' <summary>Rejects the entry's lines still waiting for authorization.</summary>
         Public Function Fn_CSH_sInstLdgr_RJT(ByVal strUniqueID As String, ByVal strOprBrID As String, ByVal strInsGrp As String, ByVal strBusnDt As String, ByVal AllowOverride As Boolean) As String()
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tInstLdgr SET Status = 'R' WHERE Status = 'U' AND" & GrpKey, strOprBrID, strInsGrp, strBusnDt)
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tInstLdgr SET Status = 'R' WHERE Status = 'U' AND" & strGrpKey, strOprBrID, strInsGrp, strBusnDt)
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 
@@ -252,7 +257,7 @@ Namespace DAL
 
         ''' <summary>(1) the cashier of an entry's operation.</summary>
         Public Function Fn_CSH_sCSelCSHRID(ByVal strUniqueID As String, ByVal strBusnDt As String, ByVal strInsGrpID As String, ByVal strBrID As String, ByVal strOprID As String) As String()
-            Return FnScalar(strUniqueID, "SELECT CshrID FROM CSH_tInstLdgr WHERE" & GrpKey & " AND OprID = @p3 ORDER BY PK_ID LIMIT 1", strBrID, strInsGrpID, strBusnDt, strOprID)
+            Return FnScalar(strUniqueID, "SELECT CshrID FROM CSH_tInstLdgr WHERE" & strGrpKey & " AND OprID = @p3 ORDER BY PK_ID LIMIT 1", strBrID, strInsGrpID, strBusnDt, strOprID)
         End Function
 
         ''' <summary>"-1" when the entry exists, else "0" with V017.</summary>

@@ -13,6 +13,7 @@ Namespace DAL
         Private objXMLMsg As New clsXMLMessage
         Private objTDll As New StrManip
         Private objBnkSysGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
+        Private objVaultOpening As New WELNONO.CSH_DAL.DAL_VaultOpening
 
         Public Property ScrXmlSchema As String
 
@@ -34,7 +35,7 @@ Namespace DAL
             Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tVaultDetls SET Status = 'C', LstModBy = @p2, LstModDt = @p3 WHERE BrID = @p0 AND BusnsDt = @p1 AND Status = 'O'",
                 strBrID, strBusnsDt, objBnkSysGen.FnRtnEntColValue(Coln, "evUsrId"), objBnkSysGen.FnRtnEntColValue(Coln, "evLogDt"))
             If intRows = 0 Then Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V017", "VALIDATION", objTDll.FNReadResource("V017", strLang, "MSG"), ""), ""}
-            Call New WELNONO.CSH_DAL.DAL_VaultOpening().FnInsHistory(strUniqueID, strBrID, strBusnsDt)
+            objVaultOpening.FnInsHistory(strUniqueID, strBrID, strBusnsDt)
             Return New String() {"-1", "", ""}
         End Function
     End Class

@@ -15,7 +15,7 @@ Namespace Global.WELNONO.CSH_DAL
         Private objTDll As New StrManip
         Private objBnkSysGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
 
-        Private Const Cols As String = "BrID AS ""BrId"", BusnsDt AS ""BusnsDt"", Status AS ""Status"", CrtdBy AS ""CRTDBY"", CrtdDt AS ""CRTDDT"", LstModBy AS ""LSTMODBY"", LstModDt AS ""LSTMODDT"", LstApprvdBy AS ""LSTAPPRVDBY"", LstApprvdDt AS ""LSTAPPRVDDT"", Approve AS ""APPROVE"", Reject AS ""REJECT"", SendToEdit AS ""SENDTOEDIT"""
+        Private Const strCols As String = "BrID AS ""BrId"", BusnsDt AS ""BusnsDt"", Status AS ""Status"", CrtdBy AS ""CRTDBY"", CrtdDt AS ""CRTDDT"", LstModBy AS ""LSTMODBY"", LstModDt AS ""LSTMODDT"", LstApprvdBy AS ""LSTAPPRVDBY"", LstApprvdDt AS ""LSTAPPRVDDT"", Approve AS ""APPROVE"", Reject AS ""REJECT"", SendToEdit AS ""SENDTOEDIT"""
 
         Private Function FnCol(ByVal drRow As DataRow, ByVal strCol As String) As Object
             If Not drRow.Table.Columns.Contains(strCol) OrElse IsDBNull(drRow(strCol)) Then Return Nothing
@@ -68,13 +68,13 @@ Namespace Global.WELNONO.CSH_DAL
 
         ''' <summary>The day's status row: (0) "1" with its XML, "-1" when none is stored.</summary>
         Public Function FnCsh_sSelStatView(ByVal strUniqueID As String, ByVal strBrID As String, ByVal strBusnsDt As String) As String()
-            Return FnSelect(strUniqueID, "SELECT " & Cols & " FROM CSH_tVaultDetls WHERE BrID = @p0 AND BusnsDt = @p1", strBrID, strBusnsDt)
+            Return FnSelect(strUniqueID, "SELECT " & strCols & " FROM CSH_tVaultDetls WHERE BrID = @p0 AND BusnsDt = @p1", strBrID, strBusnsDt)
         End Function
 
         ''' <summary>A history row by HDU_PK_ID: (0) "1" with its XML, "-1" when there is none.</summary>
         Public Function FnCsh_sSelStatHis(ByVal strUniqueID As String, ByVal strPKID As String) As String()
             If Not IsNumeric(strPKID) Then Return New String() {"-1", "", ""}
-            Return FnSelect(strUniqueID, "SELECT " & Cols & " FROM CSH_tVaultDetls_His WHERE HDU_PK_ID = CAST(@p0 AS integer)", strPKID)
+            Return FnSelect(strUniqueID, "SELECT " & strCols & " FROM CSH_tVaultDetls_His WHERE HDU_PK_ID = CAST(@p0 AS integer)", strPKID)
         End Function
     End Class
 End Namespace
