@@ -48,6 +48,8 @@ Public Class InstLdgrCanTests
         Assert.Equal("0|P019", strRes(0) & "|" & MsgIds(strRes(1)))
         strRes = New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("H", "HM4", "C2", T.Receipt))
         Assert.Contains("TxnAmount=""1500""", Value(strRes(1), "//TBLCONTROL/BOXML"))
+        strRes = New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("H", "HM4", "C2", T.Fields(T.Receipt, "InsGrpID=99")))
+        Assert.Equal("0|V002,1005", strRes(0) & "|" & MsgIds(strRes(1)))
     End Sub
 
     <Fact>

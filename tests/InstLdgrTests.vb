@@ -206,6 +206,7 @@ Public Class InstLdgrTests
         Assert.Equal("-1|U|1", strRes(0) & "|" & Value(strRes(1), "//SESSION/EVRECSTATUS") & "|" & Value(strRes(1), "//TBLCONTROL/OprtnDet_GridRecCnt"))
         Assert.Contains("Amount=""400""", Value(strRes(1), "//TBLCONTROL/OprtnDet_GrdXml"))
         Assert.Contains("IssdAmt>400.00<", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))
+        Assert.Equal("V002,1005", MsgIds(FetchPayment("H")(1)))
         strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("U", "HM5", "U2", "PK=" & Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuthTxn")))
         Assert.Equal("-1|CSHPAY|1|S1001", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/OprID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/InsGrpID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/AcctID"))
         Assert.Contains("IssdAmt>400.00<", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))

@@ -186,10 +186,12 @@ Namespace DAL
             Return If(strIsHis = "Y", "CSH_tInstLdgr_His", "CSH_tInstLdgr")
         End Function
 
-        ''' <summary>The operations of an entry: for H those posted to history, otherwise those waiting for authorization; "0" when none.</summary>
+        ''' <summary>The operations of an entry: for H those posted to history, otherwise those waiting for authorization; "0" and a MSG table when none.</summary>
         Public Function Fn_CSH_sCSelOprtnIDVInsGID(ByVal strUniqueID As String, ByVal strOprBrID As String, ByVal strInsGrp As String, ByVal strOperation As String, ByVal strIsIDH As String, ByVal strBusnDt As String) As String()
             Dim strWhere As String = If(strOperation = "H", " FROM CSH_tInstLdgr_His WHERE", " FROM CSH_tInstLdgr WHERE Status = 'U' AND")
-            Return FnSel(strUniqueID, "SELECT OprID AS ""OprID""" & strWhere & strGrpKey & " GROUP BY OprID ORDER BY MIN(PK_ID)", strOprBrID, strInsGrp, strBusnDt)
+            Dim strRes() As String = FnSel(strUniqueID, "SELECT OprID AS ""OprID""" & strWhere & strGrpKey & " GROUP BY OprID ORDER BY MIN(PK_ID)", strOprBrID, strInsGrp, strBusnDt)
+            If strRes(0) = "0" Then strRes(1) = "<NewDataSet><Table><MSG>V002</MSG></Table></NewDataSet>"
+            Return strRes
         End Function
 
         ''' <summary>"-1" when the entry exists: in history for "Y", else not rejected.</summary>
