@@ -245,10 +245,11 @@ Public Class InstLdgrTests
         Assert.Equal("-1|P020,P023,P042", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("C", Scalar("SELECT Status FROM CSH_tCshDetl"))
         Assert.Equal("5000.00|0.00", Scalar("SELECT RecdAmt || '|' || IssdAmt FROM CSH_tDenomDetl WHERE DenomType = 'VLT' ORDER BY DenomDetlID DESC LIMIT 1"))
-        ' Nothing to return: no posting, and the cashier of the item's cash account (TxnACNo) is closed.
-        SeedWith(VaultOpen, CounterOpen)
+        ' Nothing to return: no posting, and the cashier of the item's cash account (TxnACNo) is closed in the
+        ' item's branch; the same cashier id's counter in another branch stays open.
+        SeedWith(VaultOpen, CounterOpen, CounterOpen.Replace("'B1'", "'B2'"))
         strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM7", "U1", Fields(Opening, "OprID=CSHCLOSE", "TotalXML=<Total><TxnAmount>0</TxnAmount></Total>", strItem.Replace("5000", "0"))), False)
-        Assert.Equal("-1|P020|C", strRes(0) & "|" & MsgIds(strRes(1)) & "|" & Scalar("SELECT Status FROM CSH_tCshDetl"))
+        Assert.Equal("-1|P020|B1C,B2O", strRes(0) & "|" & MsgIds(strRes(1)) & "|" & Scalar("SELECT string_agg(BrID || Status, ',' ORDER BY BrID) FROM CSH_tCshDetl"))
     End Sub
 
     <Fact>

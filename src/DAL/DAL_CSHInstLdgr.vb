@@ -162,21 +162,21 @@ Namespace DAL
             Return FnSel(strUniqueID, "SELECT AcctID AS ""AcctID"" FROM CSH_tGenAcct WHERE AcctType = @p0", strAcctType)
         End Function
 
-        ' The item's cashier: its CshrID (@p0), else the cashier whose cash account is its TxnACNo (@p2); the cashier
-        ' of the latest posting of its operation (@p1) only when it names neither.
-        Private Const strItemCashier As String = " CshrID = COALESCE(NULLIF(@p0, ''), (SELECT CashierID FROM CSH_tCashierEntity WHERE AcctID = @p2 AND @p2 <> '' LIMIT 1), (SELECT CshrID FROM CSH_tInstLdgr WHERE OprID = @p1 AND @p2 = '' ORDER BY PK_ID DESC LIMIT 1))"
+        ' The item's cashier: its CshrID (@p0), else the cashier of its branch (@p3) whose cash account is its TxnACNo (@p2);
+        ' the cashier of the latest posting of its operation (@p1) only when it names neither.
+        Private Const strItemCashier As String = " CshrID = COALESCE(NULLIF(@p0, ''), (SELECT CashierID FROM CSH_tCashierEntity WHERE AcctID = @p2 AND @p2 <> '' AND BrID = @p3 LIMIT 1), (SELECT CshrID FROM CSH_tInstLdgr WHERE OprID = @p1 AND @p2 = '' ORDER BY PK_ID DESC LIMIT 1))"
 
         ''' <summary>Opens the cashier's cash counter (TCSH) under the group the cash opening was posted in.</summary>
         Public Function Fn_CSH_sInsCshDetl(ByVal strUniqueID As String, ByVal strBsnsXML As String, ByVal strLogDt As String, ByVal strBusnDt As String) As String()
             Dim drItem As DataRow = FnFirstItem(strBsnsXML)
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType, CrtdDt) SELECT OprBrID, BusnDt, CshrID, InsGrpID::text, 'TCSH', @p4 FROM CSH_tInstLdgr WHERE OprID = @p1 AND" & strItemCashier & " AND BusnDt = CSH_fDt(@p3) ORDER BY PK_ID DESC LIMIT 1", drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""), strBusnDt, strLogDt)
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "INSERT INTO CSH_tCshDetl (BrID, BusnDt, CshrID, InsGrpID, RecType, CrtdDt) SELECT OprBrID, BusnDt, CshrID, InsGrpID::text, 'TCSH', @p5 FROM CSH_tInstLdgr WHERE OprID = @p1 AND" & strItemCashier & " AND BusnDt = CSH_fDt(@p4) ORDER BY PK_ID DESC LIMIT 1", drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""), drItem("BrID"), strBusnDt, strLogDt)
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 
-        ''' <summary>Closes the cashier's open cash counter.</summary>
+        ''' <summary>Closes the cashier's open cash counter in the item's branch.</summary>
         Public Function Fn_CSH_sUpdCshDetlStatus(ByVal strUniqueID As String, ByVal strBsnsXML As String) As String()
             Dim drItem As DataRow = FnFirstItem(strBsnsXML)
-            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tCshDetl SET Status = 'C' WHERE RecType = 'TCSH' AND Status = 'O' AND" & strItemCashier, drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""))
+            Dim intRows As Integer = objTxn.FuncExecNonQuery(strUniqueID, "UPDATE CSH_tCshDetl SET Status = 'C' WHERE RecType = 'TCSH' AND Status = 'O' AND BrID = @p3 AND" & strItemCashier, drItem("CshrID"), drItem("OprID"), If(drItem.Table.Columns.Contains("TxnACNo"), drItem("TxnACNo") & "", ""), drItem("BrID"))
             Return New String() {If(intRows = 0, "0", "-1"), "", ""}
         End Function
 #End Region
