@@ -138,11 +138,11 @@ Public Class OM_CSHDenmView
 
                 Case "N"
                     objBnkSysGen.FnChngEntColValues(ColnEntVar, "EVRECSTATUS", "")
-                    strRtnVal(0) = "-1"
                     strRtnVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCsh, strErrMsg)
                 Case "V", "U", "M", "H", "G"
 
             End Select
+            strRtnVal(0) = "-1"
 
             strRtnVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCsh, strErrMsg)
 

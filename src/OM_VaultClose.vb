@@ -275,7 +275,7 @@ Public Class OM_VaultClose
             strCrtdBy = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId")
             strCrtdDt = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evLogDt")
             strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
-            strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
+            strBusnsDt = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
             strDateTime = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evDateTime")
 
             struniqueid = strCrtdBy & strScreen & strDateTime
@@ -365,7 +365,7 @@ Public Class OM_VaultClose
         Dim strvalue As String()
         Dim strInsGrpID As String
         Dim strDenmDetl As String
-        Dim strGenVaultAc As String
+        Dim strGenVaultAc As String = "0"
 
         Try
             ReDim strvalue(2)
@@ -374,7 +374,7 @@ Public Class OM_VaultClose
             objtxn.FuncCreateConnection(struniqueid, strconn)
 
 
-            strvalue(0) = objDAL.Fn_CSH_sSelVaultInsGrpID(struniqueid, stroprBrID, "000", strBusnsDt)
+            strInsGrpID = objDAL.Fn_CSH_sSelVaultInsGrpID(struniqueid, stroprBrID, "000", strBusnsDt)
 
             strvalue(0) = objDAL.Fn_CSH_sSelGenVaultAC(struniqueid, "VLT")
             If strvalue(0) <> "0" Then
@@ -382,8 +382,8 @@ Public Class OM_VaultClose
             End If
 
 
-            If strvalue(0) <> "0" Then
-                strInsGrpID = strvalue(0) & "," & strGenVaultAc
+            If strInsGrpID <> "0" Then
+                strInsGrpID = strInsGrpID & "," & strGenVaultAc
             Else
                 strInsGrpID = strGenVaultAc
             End If
@@ -472,8 +472,8 @@ Public Class OM_VaultClose
 #Region "A-2. XMLSchema Property"
 
     ''' <summary>
-    ''' Sets XMLSchema, read by FnAsgnXMLToStrVar and by the parse in FnSetToDB; _ScrXmlSchema is a
-    ''' separate field this property does not change.
+    ''' Sets XMLSchema, read by FnAsgnXMLToStrVar and by the parse in FnSetToDB, and _ScrXmlSchema,
+    ''' which the DAL and the other parses read.
     ''' </summary>
     Public Property ScrXmlSchema() As String
         Get
@@ -481,6 +481,7 @@ Public Class OM_VaultClose
         End Get
         Set(ByVal Value As String)
             XMLSchema = Value
+            _ScrXmlSchema = Value
         End Set
     End Property
 #End Region

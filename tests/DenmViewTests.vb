@@ -71,5 +71,7 @@ Public Class DenmViewTests
         Assert.Equal("-1", strRes(0))
         Assert.Equal("", Value(strRes(1), "/SCREEN/SESSION/EVRECSTATUS"))
         Assert.Equal("C1", Value(strRes(1), "//CSH_tCashierEntity/CashierID"))
+        strRes = New OM_CSHDenmView().FnFetchFrmDB(Req("V", "CDV", String.Format(Ctl, "", "C1")), False)
+        Assert.Equal("-1", strRes(0))
     End Sub
 End Class

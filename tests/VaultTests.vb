@@ -47,7 +47,9 @@ Public Class VaultTests
     <Fact>
     Public Sub Opening_SetToDB_WithOverride_UpdatesTheStoredDay()
         SeedVault(VaultOpen)
-        Dim strRes() As String = New OM_Vaultopening().FnSetToDB(Req("E", "VOP", String.Format(Open, "")), True)
+        ' A remark the user typed stays text.
+        Dim strScreen As String = String.Format(Open, "").Replace("<Status />", "<Status /><Remarks>2 notes &lt; 100</Remarks>")
+        Dim strRes() As String = New OM_Vaultopening().FnSetToDB(Req("E", "VOP", strScreen), True)
         Assert.Equal("-1", strRes(0))
         Assert.Equal("P001", MsgIds(strRes(1)))
         Assert.Equal("U1", Scalar("SELECT LstModBy FROM CSH_tVaultDetls"))
@@ -70,6 +72,11 @@ Public Class VaultTests
         Assert.Equal("U1", Value(strRes(1), "//CSH_tVaultDetls/CRTDBY"))
         strRes = New OM_Vaultopening().FnFetchFrmDB(Req("H", "VOP", String.Format(Open, "99")))
         Assert.Equal("V017", MsgIds(strRes(1)))
+        ' The screen's branch B2 is open, the session's branch B1 has no status row of the day.
+        Seed("INSERT INTO CSH_tVaultDetls (BrID, BusnsDt, Status, Approve) VALUES ('B2', '2026-12-15', 'O', 'Y')")
+        strRes = New OM_Vaultopening().FnFetchFrmDB(Req("V", "VOP", String.Format(Open, "").Replace("B1", "B2")))
+        Assert.Equal("-1", strRes(0))
+        Assert.ThrowsAny(Of Exception)(Function() New OM_Vaultopening().FnFetchFrmDB(Req("V", "VOP", "<CSH_tVaultDetls><BrId>B1</BrId></CSH_tVaultDetls>")))
     End Sub
 
     <Fact>

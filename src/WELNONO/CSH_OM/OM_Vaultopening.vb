@@ -172,9 +172,11 @@ Public Class OM_Vaultopening
                         Return StrLclRet
                     End If
                     StrRet = objdal.FnCsh_sSelStatView(strunqid, strbrid, strbusndt)
-                    dsout = objthedll.FnXMLToDS(StrRet(1), "")
-                    If dsout.Tables(0).Rows(0)("Status") = "O" Then
-                        dsobj.Tables("CSH_tVaultDetls").Rows(0)("Status") = "Open"
+                    If StrRet(0) = "1" Then
+                        dsout = objthedll.FnXMLToDS(StrRet(1), "")
+                        If dsout.Tables(0).Rows(0)("Status") = "O" Then
+                            dsobj.Tables("CSH_tVaultDetls").Rows(0)("Status") = "Open"
+                        End If
                     End If
                     dsobj.Tables("TBLCONTROL").Rows(0)("CSHDenmDetl_GetDenMode") = "V"
                     FnGetDenomDet(dsobj)
@@ -185,6 +187,7 @@ Public Class OM_Vaultopening
 
             End Select
         Catch ex As Exception
+            Throw
         Finally
             objDATxn.FuncCloseConnection(strunqid)
         End Try
@@ -246,10 +249,6 @@ Public Class OM_Vaultopening
                             FnAssignToDS(dsobj, "LSTMODBY", strUsrID)
                             FnAssignToDS(dsobj, "LSTMODDT", strCrtdDt)
                             strDBXMl = objthedll.FnDSToXML(dsobj)
-                            strDBXMl = strDBXMl.Replace("&lt;", "<")
-                            strDBXMl = strDBXMl.Replace("&gt;", ">")
-                            strDBXMl = strDBXMl.Replace("&amp;gt;", ">")
-                            strDBXMl = strDBXMl.Replace("&amp;lt;", "<")
                             StrLclRet = objdal.Fn_CSH_tVaultDetls_UPD(strunqid, strMnuID, strDBXMl, AllowOverride)
                             StrErrMsg = StrLclRet(1)
                         Else
@@ -287,7 +286,7 @@ Public Class OM_Vaultopening
     End Function
     Private Function FnGetDenomDet(ByVal dsDen As DataSet) As String
         Try
-            Dim strcashrid, strcash As String
+            Dim strcash As String, strcashrid As String = "0"
             Dim strres(2) As String
             Dim coll As DataColumnCollection
             Dim dr As DataRow
