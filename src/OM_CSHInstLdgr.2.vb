@@ -132,10 +132,10 @@ Partial Public Class OM_CSHInstLdgr
                             dvRow = Nothing
                         ElseIf IntOcc <> 0 And dv.Table.DefaultView(IntCnt).Item("OptnTypeID") <> 1 And dv.Table.DefaultView(IntCnt).Item("OverDueAmt") < 0 Then
                             With DsXsInt.Tables(0).Rows(DsXsInt.Tables(0).Rows.Count - 1)
-                                ' The rounded overdue is added as it stands and written to this
-                                ' row's own GL head column on the open voucher row.
-                                .Item("TxnAmount") = .Item("TxnAmount") + Math.Round(CDbl(dv.Table.DefaultView(IntCnt).Item("OverDueAmt")), 2)
-                                .Item(DsApp.Tables("ApprRec").Rows(i).Item("GLHeadName")) = Math.Round(CDbl(dv.Table.DefaultView(IntCnt).Item("OverDueAmt")), 2)
+                                ' The rounded overdue is sign-flipped and added to the open voucher
+                                ' row's total and to this row's own GL head column.
+                                .Item("TxnAmount") = .Item("TxnAmount") - Math.Round(CDbl(dv.Table.DefaultView(IntCnt).Item("OverDueAmt")), 2)
+                                .Item(DsApp.Tables("ApprRec").Rows(i).Item("GLHeadName")) = .Item(DsApp.Tables("ApprRec").Rows(i).Item("GLHeadName")) - Math.Round(CDbl(dv.Table.DefaultView(IntCnt).Item("OverDueAmt")), 2)
                             End With
                         End If
                     End If
@@ -148,8 +148,7 @@ Partial Public Class OM_CSHInstLdgr
         End Try
     End Function
     ''' <summary>
-    ''' No Return is set, so callers always get Nothing. Any failure is swallowed, and ActualApp
-    ''' keeps its last written value.
+    ''' No Return is set, so callers always get Nothing. A failure is thrown to the caller.
     ''' </summary>
     Private Function Fn_SAM_sFrameChrgs(ByVal StrUnqID As String, ByVal dsCsh As DataSet, ByVal Setlmnt As String) As String
         Dim dsOut, dsCshNew As DataSet
@@ -176,7 +175,7 @@ Partial Public Class OM_CSHInstLdgr
                 End If
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String) As DataSet
@@ -214,7 +213,7 @@ Partial Public Class OM_CSHInstLdgr
             Next
             Return dsAppr
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
     Private Function Fn_SAM_sFrameChrgs_Fetch(ByVal StrUnqID As String, ByVal Dview As DataView, ByRef DsAppr As DataSet) As String
@@ -239,7 +238,7 @@ Partial Public Class OM_CSHInstLdgr
                 End If
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
     Private Function FnAppendAdjChrgs_Fetch(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef DsAppr As DataSet) As DataSet
@@ -253,7 +252,6 @@ Partial Public Class OM_CSHInstLdgr
             dsBuildAppr = New DataSet
             dsChrgNew = ObjChrgCal.FnChrgRoutine(StrUnqID, StrPrdID, DsChrg.Tables(0).Rows(intChrg).Item("PrdChrgID"), DsChrg.Tables(0).Rows(intChrg).Item("Amt"), DsChrg.Tables(0).Rows(intChrg).Item("Yrs"), DsChrg.Tables(0).Rows(intChrg).Item("Mnths"), DsChrg.Tables(0).Rows(intChrg).Item("Days"), DsChrg.Tables(0).Rows(intChrg).Item("CalcDays"))
             dsBuildAppr = DsAppr
-            dsBuildAppr = objTdll.FnXMLToDS(strApr, "")
             For cntInsAppr As Integer = 0 To dsBuildAppr.Tables(0).Rows.Count - 1
                 DvChrg = New DataView(dsBuildAppr.Tables(0))
                 StrFilter = "AcctID='" & dsBuildAppr.Tables(0).Rows(cntInsAppr).Item("AcctID") & "' and BrID='" & dsBuildAppr.Tables(0).Rows(cntInsAppr).Item("BrID") & "' And PrdID='" & dsBuildAppr.Tables(0).Rows(cntInsAppr).Item("PrdID") & "' AND OverDueAmt='" & CDbl(dsChrgNew.Tables(0).Rows(0).Item("ChrgAmt")) & "' AND OptnTypeID='" & dsChrgNew.Tables(0).Rows(0).Item("OptnTypeID") & "'"
@@ -270,7 +268,7 @@ Partial Public Class OM_CSHInstLdgr
             Next
             Return dsBuildAppr
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 

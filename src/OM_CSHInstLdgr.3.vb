@@ -61,6 +61,7 @@ Namespace OM
                         End With
                         dsApproval = New DataSet
                         dsApproval = objTdll.FnXMLToDS(strStat(1), "")
+                        strStat(0) = "0"
                         With dsApproval
                             If Not (.Tables(0).Rows.Count = 0) Then
                                 strOprBrID = Me.strOprBrID
@@ -253,9 +254,9 @@ Namespace OM
 
                         dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("OprID") = Me.stroprID
                         dsCsh.Tables("TBLCONTROL").Rows(0).Item("HdrCnt") = lnCashHdrRowCnt1
-                        ' HM4, HM5 and HM4_ABB receive grid XML, except under H, which always
-                        ' receives BOXML.
-                        If (strMnuId = "HM4" Or strMnuId = "HM5" Or strMnuId = "HM4_ABB") And Not strOperation = "H" Then
+                        ' HM4, HM5 and their ABB forms receive grid XML, except under H, which
+                        ' always receives BOXML.
+                        If (strMnuId = "HM4" Or strMnuId = "HM5" Or strMnuId = "HM4_ABB" Or strMnuId = "HM5_ABB") And Not strOperation = "H" Then
                             dsCsh.Tables("TBLCONTROL").Rows(0).Item("OprtnDet_GrdXml") = FnGetXMLForGrd(strTxnArray)
 
                         Else
@@ -309,7 +310,8 @@ FnEnd:
             Try
 
                 dsTmp = New DataSet
-                blnStatus = True
+                blnStatus = False
+                Dim dsCash As New DataSet
 
                 dsGrid = New DataSet
                 dsGrid.Tables.Add("Table")  ' Adding a new table
@@ -338,6 +340,7 @@ FnEnd:
 
 
                         dsDenomDet = objTdll.FnXMLToDS(strXML(intk), "")
+                        dsCash.Merge(dsDenomDet)
                         ' The running total covers every non-empty entry. For example, entries
                         ' with 2 and 3 rows give OprtnDet_GridRecCnt = 5.
                         intCnt = dsDenomDet.Tables(0).Rows.Count + intCnt
@@ -416,17 +419,17 @@ FnEnd:
                         ' The total restarts for each grid row before the matching cash lines are
                         ' summed.
                         dblTxnAmount = 0
-                        For intCntr = 0 To dsDenomDet.Tables(0).Rows.Count - 1
-                            ' Only TCSH or BCSH lines that match the grid row on currency, amount,
-                            ' account and InsGrpSlNo add to that row's cash total.
-                            If dsDenomDet.Tables(0).Rows(intCntr).Item("CyID") = dsGrid.Tables(0).Rows(inti).Item("Cy") _
-                             And dsDenomDet.Tables(0).Rows(intCntr).Item("TxnAmount") = dsGrid.Tables(0).Rows(inti).Item("Amount") _
-                             And dsDenomDet.Tables(0).Rows(intCntr).Item("AcctID") = dsGrid.Tables(0).Rows(inti).Item("AcctID") _
-                             And (dsDenomDet.Tables(0).Rows(intCntr).Item("Option") = "TCSH" _
-                             Or dsDenomDet.Tables(0).Rows(intCntr).Item("Option") = "BCSH") And dsDenomDet.Tables(0).Rows(intCntr).Item("InsGrpSlNo") = dsGrid.Tables(0).Rows(inti).Item("InsGrpSlNo") Then
+                        For intCntr = 0 To dsCash.Tables(0).Rows.Count - 1
+                            ' Only TCSH or BCSH lines of any entry that match the grid row on
+                            ' currency, amount, account and InsGrpSlNo add to that row's cash total.
+                            If dsCash.Tables(0).Rows(intCntr).Item("CyID") = dsGrid.Tables(0).Rows(inti).Item("Cy") _
+                             And dsCash.Tables(0).Rows(intCntr).Item("TxnAmount") = dsGrid.Tables(0).Rows(inti).Item("Amount") _
+                             And dsCash.Tables(0).Rows(intCntr).Item("AcctID") = dsGrid.Tables(0).Rows(inti).Item("AcctID") _
+                             And (dsCash.Tables(0).Rows(intCntr).Item("Option") = "TCSH" _
+                             Or dsCash.Tables(0).Rows(intCntr).Item("Option") = "BCSH") And dsCash.Tables(0).Rows(intCntr).Item("InsGrpSlNo") = dsGrid.Tables(0).Rows(inti).Item("InsGrpSlNo") Then
 
-                                dblTxnAmount = dblTxnAmount + dsDenomDet.Tables(0).Rows(intCntr).Item("TxnAmount")
-                                strTxnType = dsDenomDet.Tables(0).Rows(intCntr).Item("Option")
+                                dblTxnAmount = dblTxnAmount + dsCash.Tables(0).Rows(intCntr).Item("TxnAmount")
+                                strTxnType = dsCash.Tables(0).Rows(intCntr).Item("Option")
                                 strCyID = dsGrid.Tables(0).Rows(inti).Item("Cy")
                                 blnStatus = True
                             End If
@@ -476,7 +479,7 @@ FnEnd:
                                                 .Item("DenAmt") += dblTxnAmount
                                             End If
                                         End With
-                                    Else
+                                    ElseIf strDenDetDs.Tables(0).Select("CyID = '" & strCyID & "'").Length = 0 Then
                                         Dim DRow As DataRow
                                         DRow = strDenDetDs.Tables(0).NewRow
                                         strDenDetDs.Tables(0).Rows.Add(DRow)

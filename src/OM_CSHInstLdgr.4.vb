@@ -27,6 +27,7 @@ Namespace OM
                 dcColn = dsXml.Tables(0).Columns
                 dsXml.Tables(0).TableName = "ITEMDET"
                 ctr = 0
+                blnStatus = False
 
                 dsXml.DataSetName = "DenomDet"
 
@@ -60,8 +61,8 @@ Namespace OM
                             Else
                                 dblTxnAmount = CDbl((dsDenomGen.Tables(0).Rows(inti).Item("TxnAmount")))
                             End If
-                            ' blnStatus, dblTxnAmount, inti and intj are class fields, so they
-                            ' keep their values from earlier calls and loops.
+                            ' blnStatus, dblTxnAmount, inti and intj are class fields; blnStatus
+                            ' starts False on each call.
                             If blnStatus = False Then
                                 dtNewRow = dsXml.Tables(0).NewRow
                                 dsXml.Tables(0).Rows.Add(dtNewRow)
@@ -89,10 +90,10 @@ Namespace OM
                             Else
                                 For intj = 0 To dsXml.Tables(0).Rows.Count - 1
                                     If dsDenomGen.Tables(0).Rows(inti).Item("CyID") = dsXml.Tables(0).Rows(intj).Item("CyID") Then
-                                        ' Merging adds the source row's Amount column, while a new
-                                        ' row takes TxnAmount. For example, USD 100 and then USD
-                                        ' 30 give one USD row, with 30 added from Amount.
-                                        dsXml.Tables(0).Rows(intj).Item("Amount") = CDbl((dsXml.Tables(0).Rows(intj).Item("Amount"))) + CDbl(dsDenomGen.Tables(0).Rows(inti).Item("Amount"))
+                                        ' Merging adds the source row's TxnAmount, as a new row
+                                        ' takes it. For example, USD 100 and then USD 30 give one
+                                        ' USD row of 130.
+                                        dsXml.Tables(0).Rows(intj).Item("Amount") = CDbl((dsXml.Tables(0).Rows(intj).Item("Amount"))) + CDbl(dsDenomGen.Tables(0).Rows(inti).Item("TxnAmount"))
                                     End If
                                 Next
                             End If

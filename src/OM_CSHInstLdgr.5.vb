@@ -44,9 +44,9 @@ Namespace OM
                 dsResult = New DataSet
                 dsHdrUnqDet = New DataSet
 
-                ' Only M, U and V refresh the operation and group from the header row. Other
+                ' Only M, U, V and H refresh the operation and group from the header row. Other
                 ' operations use the values already in the fields.
-                If strOperation = "M" Or strOperation = "U" Or strOperation = "V" Then
+                If strOperation = "M" Or strOperation = "U" Or strOperation = "V" Or strOperation = "H" Then
                     With dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0)
                         stroprID = .Item("OprID")
                         strInsGrp = .Item("InsGrpID")
@@ -72,16 +72,14 @@ Namespace OM
                         ' operation fields are blanked.
                         If strResult(0) = "-1" Then
                             dsDum = objTdll.FnXMLToDS(strResult(1), "")
-                            If Not dsDum.Tables.Count = 0 Then
-                                If Not dsDum.Tables(0).Rows.Count = 0 Then
-                                    dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("PrdID") = dsDum.Tables(0).Rows(0).Item("PrdID")
-                                    dsCsh.Tables("TBLCONTROL").Rows(0).Item("OprtnName") = dsDum.Tables(0).Rows(0).Item("OprtnName")
-                                    If strMnuId = "HM4" Or strMnuId = "HM5" Or _
-                                        strMnuId = "HM4_ABB" Or strMnuId = "HM5_ABB" Then
-                                        dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("DOprID") = dsDum.Tables(0).Rows(0).Item("OprtnName")
-                                    End If
-                                    dsCsh.Tables("TBLCONTROL").Rows(0).Item("AppropReq") = dsDum.Tables(0).Rows(0).Item("ShowApprop")
+                            If Not dsDum.Tables.Count = 0 AndAlso Not dsDum.Tables(0).Rows.Count = 0 Then
+                                dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("PrdID") = dsDum.Tables(0).Rows(0).Item("PrdID")
+                                dsCsh.Tables("TBLCONTROL").Rows(0).Item("OprtnName") = dsDum.Tables(0).Rows(0).Item("OprtnName")
+                                If strMnuId = "HM4" Or strMnuId = "HM5" Or _
+                                    strMnuId = "HM4_ABB" Or strMnuId = "HM5_ABB" Then
+                                    dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("DOprID") = dsDum.Tables(0).Rows(0).Item("OprtnName")
                                 End If
+                                dsCsh.Tables("TBLCONTROL").Rows(0).Item("AppropReq") = dsDum.Tables(0).Rows(0).Item("ShowApprop")
                             Else
                                 dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("PrdID") = ""
                                 dsCsh.Tables("TBLCONTROL").Rows(0).Item("OprtnName") = ""
@@ -250,9 +248,11 @@ Namespace OM
                                         ' Rows are grouped by HdrUnqID. Consecutive rows with the
                                         ' same TxnID share a number, and a new TxnID takes the
                                         ' next one. For example, TxnIDs A, A, B give 1, 1, 2. k is
-                                        ' not reset between operations, so the numbering keeps
-                                        ' going across the whole group.
+                                        ' not reset between operations, and each operation's first
+                                        ' row takes the next number, so it keeps going across the
+                                        ' whole group.
                                         If ii = 0 Then
+                                            If intl > 0 Then k = k + 1
                                             .Item("HdrUnqID") = k
                                         Else
                                             If vdvRecRow.Table.DefaultView(0).Item("TxnID") = dsResult.Tables(0).Rows(ii - 1).Item("TxnID") Then
@@ -264,7 +264,7 @@ Namespace OM
                                             ' A temporary voucher that follows an "Auto" purpose
                                             ' row joins the group of that previous row, whatever
                                             ' its TxnID is.
-                                            If dsResult.Tables(0).Rows(ii - 1).Item("Purpose") = "Auto" And vdvRecRow.Table.DefaultView(0).Item("TmpVch") = "Y" Then
+                                            If dsResult.Tables(0).Rows(ii - 1).Item("Purpose").ToString() = "Auto" And vdvRecRow.Table.DefaultView(0).Item("TmpVch").ToString() = "Y" Then
                                                 .Item("HdrUnqID") = dsResult.Tables(0).Rows(ii - 1).Item("HdrUnqID")
                                             End If
                                         End If
@@ -335,6 +335,7 @@ Namespace OM
                     dsCsh.Tables("TBLCONTROL").Rows(0).Item("BOXML") = strBsnsXML
                     Return vStrArray
                 End If
+                Return strXMLArr
             Catch
                 Throw
             Finally

@@ -91,9 +91,8 @@ Partial Public Class OM_CSHInstLdgr
                 strBsnsXML = Replace(strBsnsXML, "/>" & Chr(9) & "<ITEMDET", "/></NewDataSet>|<NewDataSet>" & Chr(9) & "<ITEMDET")
                 strOprtnXML = strBsnsXML.Split("|"c)
 
-                ' Each pass overwrites BoValdnRet, strAppTag and strOprID, so the steps after the
-                ' loop act on the last item's result. An earlier failed item does not stop later
-                ' ones.
+                ' Each pass overwrites BoValdnRet, strAppTag and strOprID. A failed item ends the
+                ' loop, so the steps after it see that failure.
                 For inti = 0 To strOprtnXML.Length - 1
                     dsHdrDet = New DataSet
                     dsDtlXML = New DataSet()
@@ -230,6 +229,7 @@ Partial Public Class OM_CSHInstLdgr
                         BoValdnRet(1) = StrErrMsg
                         strChkResultDiff = "Y"
                     End If
+                    If BoValdnRet(0) <> "-1" Then Exit For
                 Next
                 ' This overrides the failure left by the skipped HM7 insert. The entry then gets
                 ' the status update and is committed with only a status message.
@@ -415,12 +415,13 @@ Partial Public Class OM_CSHInstLdgr
                                                                       AllowOverride, strOprtnXML.Length + inti)
                         End If
 
-                        ' This is always true inside this branch, so FnUpdateUnauthTxn always runs
-                        ' and its result, not UpdRet(0), decides the commit below. The read of
-                        ' dsDtlXML needs at least one row.
-                        If DAXMLRet(0) <> "0" Then
+                        ' The queue entry is updated only when the ledger update succeeded;
+                        ' otherwise the item fails. The read of dsDtlXML needs at least one row.
+                        If UpdRet(0) = "-1" Then
                             ' Call the Dal to Update Record in Update Table
                             DAXMLRet = objDalTxn.FnUpdateUnauthTxn(strUniqueID, FnRtnXMLForApprvl(dsDtlXML.Tables(0).Rows(0).Item("OprID")))
+                        Else
+                            DAXMLRet(0) = "0"
                         End If
                     Else
                         dsPrdDtl = objTdll.FnXMLToDS(DAXMLRet(1), "")
@@ -432,10 +433,12 @@ Partial Public Class OM_CSHInstLdgr
                         DAXMLRet(0) = "0"
                         DAXMLRet(1) = StrErrMsg
                     End If
+                    If DAXMLRet(0) <> "-1" Then Exit For
                 Next
-                ' UpdRet and DAXMLRet come from the last item. On success UpdRet(4), when set,
-                ' replaces the messages and UpdRet(1) is the group id. On failure UpdRet(1) is
-                ' taken as message text.
+                ' UpdRet and DAXMLRet come from the last item run; a failed item ends the loop. On
+                ' success UpdRet(4), when set, replaces the messages and UpdRet(1) is the group id.
+                ' A failed update's UpdRet(1) is taken as message text; a failed validation keeps
+                ' its messages.
                 If DAXMLRet(0) = "-1" Then
                     If UpdRet(4) <> Nothing Then
                         StrErrMsg = UpdRet(4)
@@ -443,7 +446,7 @@ Partial Public Class OM_CSHInstLdgr
                     strInsGrp = UpdRet(1)
                 Else
                     DAXMLRet(0) = "0"
-                    StrErrMsg = UpdRet(1)
+                    If UpdRet(0) <> "-1" And UpdRet(1) <> "" Then StrErrMsg = UpdRet(1)
                 End If
                 'Inserting vault or cash counter denomination
                 If DAXMLRet(0) = "-1" Then

@@ -65,7 +65,7 @@ Partial Public Class OM_CSHInstLdgr
                                 dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0)("OprID") = dsSingTxn.Tables(0).Rows(0)("OprID")
                                 ' strOprID now follows the loop and ends as the last operation's
                                 ' ID, not the pipe-joined list from FnReturnOprID. The
-                                ' unauthorised-entry delete after the loop receives this value.
+                                ' unauthorised-entry delete after the loop takes the whole list.
                                 strOprID = dsSingTxn.Tables(0).Rows(0)("OprID")
                             End If
                         End If
@@ -85,12 +85,13 @@ Partial Public Class OM_CSHInstLdgr
                             dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0)("InsGrpID") = strTxnAuthArr(1)
 
                             strXML = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCsh, StrErrMsg)
-                            ' StrArrAprove(0) is overwritten on every pass, so the steps after the
-                            ' loop act on the outcome of the last operation only.
+                            ' A failed operation ends the loop, so the steps after it see that
+                            ' failure.
                             StrArrAprove(0) = "-1"
                         Else
                             StrArrAprove(0) = "0"
                             StrErrMsg = strTxnAuthArr(1)
+                            Exit For
                         End If
 
                     Next
@@ -116,7 +117,7 @@ Partial Public Class OM_CSHInstLdgr
                     If StrArrAprove(0) = "-1" Then
                         strInsGrp = strTxnAuthArr(1)
                         strAuthArr = objDalTxn.Fn_CSH_sInstLdgr_His(strUniqueID, strOprBrID, strInsGrp, strBusnDt)
-                        If strAuthArr(0) = "-1" Then strAuthArr = objApprval.FnDeleteUnAuthTXN(strUniqueID, FnRtnXMLForApprvl(strOprID))
+                        If strAuthArr(0) = "-1" Then strAuthArr = objApprval.FnDeleteUnAuthTXN(strUniqueID, FnRtnXMLForApprvl(FnReturnOprID()))
                     End If
 
                     If strAuthArr(0) <> "0" And StrArrAprove(0) = "-1" Then
@@ -241,7 +242,7 @@ Partial Public Class OM_CSHInstLdgr
             If strPendingApp = "" Then
                 ' A blank PendingApp gets a single ApprRec with empty amounts, so the control row
                 ' always holds an Apprptn document.
-                strPendingApp = "<Apprptn><ApprRec GLHeadName="" OverDueAmt="" PendAmt="" /></Apprptn>"
+                strPendingApp = "<Apprptn><ApprRec GLHeadName="""" OverDueAmt="""" PendAmt="""" /></Apprptn>"
             End If
 
             If strActualApp <> "" Then
@@ -313,6 +314,7 @@ Partial Public Class OM_CSHInstLdgr
                                     dsAppDetl.Tables("ApprRec").Rows(i).Item("PrevPendingAmt") = Math.Round(CDbl(dsAppDetl.Tables("ApprRec").Rows(i).Item("PrevPendingAmt")), 2) - dErr
                                     dErr = 0
                                 Else
+                                    dErr = dErr - Math.Round(CDbl(dsAppDetl.Tables("ApprRec").Rows(i).Item("PrevPendingAmt")), 2)
                                     dsAppDetl.Tables("ApprRec").Rows(i).Item("PrevPendingAmt") = 0
                                 End If
                                 If dErr <= dsAppDetl.Tables("ApprRec").Rows(i).Item("CurrPendingAmt") Then
@@ -395,6 +397,7 @@ Partial Public Class OM_CSHInstLdgr
                                 dsAppDetl.Tables("ApprRec").Rows(i).Item("PrevPendingAmt") = Math.Round(CDbl(dsAppDetl.Tables("ApprRec").Rows(i).Item("PrevPendingAmt")), 2) - dErr
                                 dErr = 0
                             Else
+                                dErr = dErr - Math.Round(CDbl(dsAppDetl.Tables("ApprRec").Rows(i).Item("PrevPendingAmt")), 2)
                                 dsAppDetl.Tables("ApprRec").Rows(i).Item("PrevPendingAmt") = 0
                             End If
                             If dErr <= dsAppDetl.Tables("ApprRec").Rows(i).Item("CurrPendingAmt") Then

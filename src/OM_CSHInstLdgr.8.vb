@@ -201,9 +201,9 @@ Namespace OM
                         End If
                     End If
 
-                    ' This runs on every modify. When strIsIDH is "N" the approval check above has
-                    ' already run, so its message can be appended a second time.
-                    If strOperation = "M" Then
+                    ' This runs on a modify whose IDH flag is not "N"; with "N" the approval check
+                    ' above has already run.
+                    If strOperation = "M" And strIsIDH <> "N" Then
                         StrRetVal(0) = FnFetchAppropDet()
                         If StrRetVal(0) <> "-1" Then
                             Call FnTaskGroup(dsCsh, "TXTAcctID", Nothing, Nothing, Nothing, Nothing, "Y"c, "TXTAcctID", False)

@@ -67,8 +67,8 @@ Partial Public Class OM_CSHInstLdgr
             End If
 
             ' A result of -1 means the checks passed. Any other code lets the flow go on only when
-            ' AllowOverride is set, whichever exception type was recorded.
-            If strValdnRtn(0) = "-1" Or (strValdnRtn(0) <> "-1" And AllowOverride = True) Then
+            ' AllowOverride is set and the failure was recorded as BRExceptions.
+            If strValdnRtn(0) = "-1" Or (strValdnRtn(0) <> "-1" And AllowOverride = True And strBRExcepType = "BRExceptions") Then
                 strTemp = objDalTxn.Fn_CSH_sSelCshAcctID(strUniqueID, strOprBrID, dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CshrID"), strMnuId, dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("OprID"), dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CyID"), strBusnDt)
                 If strTemp(0) = "-1" Then
                     dsDum = New DataSet
@@ -241,8 +241,11 @@ Partial Public Class OM_CSHInstLdgr
                         If strMnuId = "HM4" Or strMnuId = "HM5" Or strMnuId = "HM4_ABB" Then 'Check on Cash Receipt, Cash Payment
                             dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CshrID") = strUserID
                             objTxn.FuncCreateConnection(strUniqueID, strConn)
-                            strTemp(0) = FnOnCashBusnActNew()
-                            objTxn.FuncCloseConnection(strUniqueID)
+                            Try
+                                strTemp(0) = FnOnCashBusnActNew()
+                            Finally
+                                objTxn.FuncCloseConnection(strUniqueID)
+                            End Try
                             objBnkSysGen.FnChngEntColValues(ColnEntVar, "evTaskName", "HideKeyFlds")
                         End If
                         If strMnuId = "HM6" Or strMnuId = "HM7" Then 'Check on Cash Opening, Cash CLosure
@@ -251,9 +254,9 @@ Partial Public Class OM_CSHInstLdgr
                             FnTaskGroup(dsCsh, "LCHKChkForQUALAZA", "n", "n", "n", "y", "n", , True)
                             strTemp(0) = FnOnCshOpngNew(AllowOverride)
                             If strMnuId = "HM6" Then
-                                FnTaskGroup(dsCsh, "TTBCSHOpening_TXTTxnAmount", , , , , , "TTBCSHOpening_TXTTxnAmount")
+                                FnTaskGroup(dsCsh, "TTBCSHOpening_TXTTxnAmount", , , , , , "TTBCSHOpening_TXTTxnAmount", True)
                             ElseIf strMnuId = "HM7" Then
-                                FnTaskGroup(dsCsh, "TTBCSHClosure_TXTTxnAmount", , , , , , "TTBCSHClosure_TXTTxnAmount")
+                                FnTaskGroup(dsCsh, "TTBCSHClosure_TXTTxnAmount", , , , , , "TTBCSHClosure_TXTTxnAmount", True)
                             End If
                         End If
                         objBnkSysGen.FnChngEntColValues(ColnEntVar, "EVRECSTATUS", "")

@@ -120,7 +120,7 @@ Namespace OM
                 ' An empty PendingApp is replaced with one ApprRec whose attributes are all empty,
                 ' so later code always receives a parseable Apprptn document.
                 If (strPendingApp = "") Then
-                    strPendingApp = "<Apprptn><ApprRec OptnType="" OverDueAmt="" PendAmt="" OSAmt="" /></Apprptn>"
+                    strPendingApp = "<Apprptn><ApprRec OptnType="""" OverDueAmt="""" PendAmt="""" OSAmt="""" /></Apprptn>"
                 End If
                 If (strActualApp <> "") Then
                     dsApprD = objTdll.FnXMLToDS(strActualApp, "")
@@ -174,13 +174,13 @@ Namespace OM
                                 End If
                             ElseIf UCase(strOprtnType) = "RECEIPTS" Then
                                 ' A penalty is applied only when the operation passes the RD check
-                                ' and the penalty lookup returns "-1". After that, ActualApp is
-                                ' rebuilt from dsx.
+                                ' and the penalty lookup returns "-1". After that, this account's
+                                ' records in ActualApp are replaced from dsx.
                                 If objDalTxn.Fn_DEP_sChkRDOprtn(strUniqueID, stroprID) = "Y" Then
                                     strPenAmt = objDalTxn.FnDEP_sGetPenalAmt(strUniqueID, strBrID, strPrdID, strAcctID, strBusnDt)
                                     If strPenAmt(0) = "-1" Then
                                         Call Fn_DEP_sCalcPenalty(strUniqueID, dsCsh, strPenAmt(1), dsx)
-                                        strActualApp = objTdll.FnDSToXML(dsx)
+                                        strActualApp = strActualApp.Replace(strx, objTdll.FnXMLInAttrFrmt(dsx).Replace("<Apprptn>", ""))
                                     End If
                                 End If
                                 dsCsh.Tables("TBLCONTROL").Rows(0).Item("PendingApp") = strPendingApp

@@ -99,11 +99,15 @@ Public Class InstLdgrTests
         Assert.Equal("V093", OpeningMsg("Login=C2"))
         Assert.Equal("V096", OpeningMsg("Login=C2;wrong"))
         Assert.Equal("P018", OpeningMsg())
+        ' An override passes a business exception, never a closed vault.
+        Assert.Equal("P018", MsgIds(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("N", "HM6", "U1", Opening), True)(1)))
         SeedWith(VaultOpen)
         Assert.Equal("V097", OpeningMsg("CshrID=C3"))
         Dim strRes() As String = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("N", "HM6", "U1", Opening))
         Assert.Equal("-1", strRes(0))
         Assert.Equal("A200|CSH01|-1", Value(strRes(1), "//TBLCONTROL/CshrID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/PrdID") & "|" & Value(strRes(1), "//SESSION/evOMSplValue"))
+        ' The hidden row of the QUALAZA check stays beside the focus on the amount.
+        Assert.Equal("LCHKChkForQUALAZA,TTBCSHOpening_TXTTxnAmount", String.Join(",", Doc(strRes(1)).SelectNodes("//TBLOMTASK/CTLID").Cast(Of XmlNode)().Select(Function(n) n.InnerText).Where(Function(s) s <> "")))
         SeedWith(VaultOpen, CounterOpen)
         Assert.Equal("V039", OpeningMsg())
     End Sub
@@ -138,14 +142,33 @@ Public Class InstLdgrTests
         SeedWith("INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, SetlmntID) VALUES ('LNPAY', 'Loan payment', 'HM5', 'LN01', 'PAYMENTS', 'SET1'), ('LNCLOSE', 'Loan closure', 'HM5', 'LN01', 'CLOSURE', '')",
                  "INSERT INTO SAM_tOprtnOptn VALUES ('LNPAY', 'Principal', 'Y', 1), ('LNCLOSE', 'Principal', 'Y', 1)",
                  "INSERT INTO SAM_tAcct VALUES ('B1', 'LN01', 'L1', 'Meena', 'CUS09', 'O', '2025-06-15'), ('B1', 'LN01', 'L2', 'Gopal', 'CUS10', 'O', '2025-06-15')",
-                 "INSERT INTO SAM_tAcctDues VALUES ('B1', 'LN01', 'L1', '8', 'Principal', 'Y', 100, 100, 50, 50), ('B1', 'LN01', 'L2', '2', 'Principal', 'Y', -30, 0, 0, 0)",
+                 "INSERT INTO SAM_tAcctDues VALUES ('B1', 'LN01', 'L1', '8', 'Principal', 'Y', 100, 100, 50, 50), ('B1', 'LN01', 'L2', '2', 'Principal', 'Y', -30, 0, 0, 0), ('B1', 'LN01', 'L2', '3', 'Principal', 'N', -20, 0, 0, 0)",
+                 CounterOpen, "INSERT INTO FRW_tTxnApprv VALUES ('LNPAY', 'Y')",
                  "INSERT INTO SAM_tPrdChrg VALUES ('CH1', 'LN01', 'SET1', '8', 10, 365)",
                  "INSERT INTO SAM_tXsIntRev VALUES ('LNCLOSE', '2', 'LN01', 'XSREV', 'SB01', 'S1001', 'SET9', 'Excess interest', 'INT', 'JV', 'GL', 'GL500', 'N', '')")
         Dim strRes() As String = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM5", "C2", "OprID=LNPAY", "PrdID=LN01", "AcctID=L1"), "TXTAcctID", "TextChanged")
         Assert.Equal("164.93", Doc(Value(strRes(1), "//TBLCONTROL/ActualApp")).SelectSingleNode("//ApprRec/@OverDueAmt").Value)
         strRes = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM5", "C2", "OprID=LNCLOSE", "PrdID=LN01", "AcctID=L2").Replace("</DATA>", "<LON_tInstLdgrHdr><CyID>INR</CyID></LON_tInstLdgrHdr></DATA>"), "TXTAcctID", "TextChanged")
         Dim objItem As XmlNode = Doc(Value(strRes(1), "//TBLCONTROL/BOXML")).SelectSingleNode("//ITEMDET")
-        Assert.Equal("30|XSREV|S1001|Excess interest", String.Join("|", {"TxnAmount", "AOprtnID", "TxnACNo", "HeadName"}.Select(Function(a) objItem.Attributes(a).Value)))
+        Assert.Equal("50|XSREV|S1001|Excess interest", String.Join("|", {"TxnAmount", "AOprtnID", "TxnACNo", "HeadName"}.Select(Function(a) objItem.Attributes(a).Value)))
+        ' A waiting loan payment shows its dues with the charges when viewed.
+        Dim strLoan() As String = {"OprID=LNPAY", "PrdID=LN01", "AcctID=L1", "CshrID=C2"}
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM5", "C2", Fields(strLoan, Item("LNPAY", "L1", "100").Replace("SB01", "LN01").Replace("TCSH", "SET1"), Denom("100", "0", "1"))), False)
+        Assert.Equal("-1|P006,P023", strRes(0) & "|" & MsgIds(strRes(1)))
+        strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM5", "C2", Fields(strLoan, "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S9"" /></Apprptn>")))
+        Assert.Equal("164.93", Doc(Value(strRes(1), "//TBLCONTROL/ActualApp")).SelectSingleNode("//ApprRec[@AcctID='L1']/@OverDueAmt").Value)
+    End Sub
+
+    <Fact>
+    Public Sub UIEvent_Account_RecurringDepositPenaltyKeepsTheOtherAccountsDues()
+        SeedWith("INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, IsRD) VALUES ('RDRCPT', 'RD receipt', 'HM4', 'RD01', 'RECEIPTS', 'Y')",
+                 "INSERT INTO SAM_tOprtnOptn VALUES ('RDRCPT', 'Principal', 'Y', 1)",
+                 "INSERT INTO SAM_tAcct VALUES ('B1', 'RD01', 'R1', 'Lata', 'CUS11', 'O', '2025-01-15')",
+                 "INSERT INTO SAM_tAcctDues VALUES ('B1', 'RD01', 'R1', '1', 'Principal', 'Y', 100, 100, 0, 0)",
+                 "INSERT INTO DEP_tPenalAmt (BrID, PrdID, AcctID, OptnTypeID, OverDueAmt, PendAmt) VALUES ('B1', 'RD01', 'R1', '1', 5, 5)")
+        Dim strHeld As String = "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S1001"" OptnTypeID=""1"" GLHeadName=""Principal"" OverDueAmt=""7"" PendAmt=""7"" /></Apprptn>"
+        Dim strRes() As String = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM4", "C2", "OprID=RDRCPT", "PrdID=RD01", "AcctID=R1", "CshrID=C2", strHeld), "TXTAcctID", "TextChanged")
+        Assert.Equal("S1001,R1", String.Join(",", Doc(Value(strRes(1), "//TBLCONTROL/ActualApp")).SelectNodes("//ApprRec/@AcctID").Cast(Of XmlNode)().Select(Function(n) n.Value)))
     End Sub
 
     <Fact>
@@ -166,6 +189,11 @@ Public Class InstLdgrTests
         Dim strRes() As String = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM4", "C2", Fields(Receipt, Item("CSHRCPT", "S1003", "0"), Denom("500", "3", "0"))), False)
         Assert.Equal("0|V002,V099", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("0|0", Scalar("SELECT (SELECT COUNT(*) FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM CSH_tDenomDetl)"))
+        ' A valid second item does not carry the entry past the first one's failure.
+        Dim strSecond As String = Item("CSHRCPT", "S1001", "1500").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""2""")
+        Dim strTwo As String = Item("CSHRCPT", "S1003", "0").Replace(vbLf & "</NewDataSet>", strSecond.Substring(strSecond.IndexOf(vbLf)))
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM4", "C2", Fields(Receipt, strTwo, Denom("500", "3", "0"))), False)
+        Assert.Equal("0|0", strRes(0) & "|" & Scalar("SELECT COUNT(*) FROM CSH_tInstLdgr"))
     End Sub
 
     <Fact>
@@ -178,8 +206,16 @@ Public Class InstLdgrTests
         strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("MC", "HM5", "C2", Fields(Payment, TwoItems("CSHPAY", "300", "150"), Denom("50", "0", "9"))), False)
         Assert.Equal("-1|P001", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("1:300.00:C2,2:150.00:C2|450.00", Scalar("SELECT string_agg(InsGrpSlNo || ':' || TxnAmt || ':' || LstModBy, ',' ORDER BY InsGrpSlNo) || '|' || (SELECT SUM(IssdAmt) FROM CSH_tDenomDetl) FROM CSH_tInstLdgr"))
+        ' A modify that fails validation tells why.
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("MC", "HM5", "C2", Fields(Payment, Item("CSHPAY", "S1001", "0"))), False)
+        Assert.Equal("0|V002", strRes(0) & "|" & MsgIds(strRes(1)))
         Dim FnApprove = Function(strUser As String) New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", strUser, Fields(Payment, TwoItems("CSHPAY", "300", "150"))), False)
         Assert.Equal("P007", MsgIds(FnApprove("C2")(1)))
+        ' An approval whose first operation has nothing waiting approves nothing.
+        Dim strMixed As String = TwoItems("CSHPAY", "300", "150")
+        strMixed = strMixed.Substring(0, strMixed.IndexOf("CSHPAY")) & "CSHRCPT" & strMixed.Substring(strMixed.IndexOf("CSHPAY") + 6)
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", "U2", Fields(Payment, strMixed)), False)
+        Assert.Equal("0|U|1", strRes(0) & "|" & Scalar("SELECT (SELECT string_agg(DISTINCT Status, ',') FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn)"))
         strRes = FnApprove("U2")
         Assert.Equal("-1|P003,P042", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("A|U2|0|2", Scalar("SELECT (SELECT string_agg(DISTINCT Status || '|' || LstApprvdBy, ',') FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn) || '|' || (SELECT COUNT(*) FROM CSH_tInstLdgr_His)"))
@@ -200,12 +236,17 @@ Public Class InstLdgrTests
 
     <Fact>
     Public Sub FetchVMHU_LoadAnEntry_OrTellWhyNot()
-        SeedWith(CounterOpen)
+        SeedWith(CounterOpen, "INSERT INTO SAM_tAcctDues VALUES ('B1', 'SB01', 'S1001', '1', 'Principal', 'Y', 100, 100, 500, 500)")
         PostPayment()
         Dim strRes() As String = FetchPayment("V")
         Assert.Equal("-1|U|1", strRes(0) & "|" & Value(strRes(1), "//SESSION/EVRECSTATUS") & "|" & Value(strRes(1), "//TBLCONTROL/OprtnDet_GridRecCnt"))
         Assert.Contains("Amount=""400""", Value(strRes(1), "//TBLCONTROL/OprtnDet_GrdXml"))
         Assert.Contains("IssdAmt>400.00<", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))
+        ' The 400 clears the earlier 100 pending, then 300 of the current 500, with or without other dues held.
+        Dim FnPending = Function(strXml As String) String.Join("|", {"PrevPendingAmt", "CurrPendingAmt", "PendAmt"}.Select(Function(a) Doc(Value(strXml, "//TBLCONTROL/ActualApp")).SelectSingleNode("//ApprRec[@AcctID='S1001']/@" & a).Value))
+        Assert.Equal("0|200|200", FnPending(strRes(1)))
+        Assert.Equal("0|200|200", FnPending(FetchPayment("V", "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S9"" /></Apprptn>")(1)))
+        Assert.Contains("Amount=""400""", Value(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM5_ABB", "C2", Payment))(1), "//TBLCONTROL/OprtnDet_GrdXml"))
         Assert.Equal("V002,1005", MsgIds(FetchPayment("H")(1)))
         strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("U", "HM5", "U2", "PK=" & Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuthTxn")))
         Assert.Equal("-1|CSHPAY|1|S1001", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/OprID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/InsGrpID") & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/AcctID"))
@@ -250,6 +291,15 @@ Public Class InstLdgrTests
         SeedWith(VaultOpen, CounterOpen, CounterOpen.Replace("'B1'", "'B2'"))
         strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM7", "U1", Fields(Opening, "OprID=CSHCLOSE", "TotalXML=<Total><TxnAmount>0</TxnAmount></Total>", strItem.Replace("5000", "0"))), False)
         Assert.Equal("-1|P020|B1C,B2O", strRes(0) & "|" & MsgIds(strRes(1)) & "|" & Scalar("SELECT string_agg(BrID || Status, ',' ORDER BY BrID) FROM CSH_tCshDetl"))
+        ' A waiting cash opening of two items in one currency shows one total.
+        SeedWith(VaultOpen, "INSERT INTO FRW_tTxnApprv VALUES ('CSHOPEN', 'Y')")
+        strItem = Item("CSHOPEN", "V100", "3000", "TxnACNo=""A200""").Replace("SB01", "CSH01")
+        Dim strSecond As String = Item("CSHOPEN", "V100", "2000", "TxnACNo=""A200""").Replace("SB01", "CSH01").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""2""")
+        strItem = strItem.Replace(vbLf & "</NewDataSet>", strSecond.Substring(strSecond.IndexOf(vbLf)))
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM6", "U1", Fields(Opening, strItem, Denom("500", "10", "0"))), False)
+        Assert.Equal("-1|P006,P023", strRes(0) & "|" & MsgIds(strRes(1)))
+        strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM6", "U1", Opening))
+        Assert.Equal("INR 5000", String.Join(",", Doc(Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet")).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value)))
     End Sub
 
     <Fact>
@@ -264,6 +314,11 @@ Public Class InstLdgrTests
         strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("GC", "HM4", "C2", Fields(Receipt, TwoItems("CSHRCPT", "1500", "500"), "PK=" & strPK)), False)
         Assert.Equal("-1|P020,P023,P042", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("0|2", Scalar("SELECT (SELECT COUNT(*) FROM FRW_tDraft) || '|' || (SELECT COUNT(*) FROM CSH_tInstLdgr)"))
+        ' A draft of entries joined by "|", the last one empty: the cash of every entry counts, one row a currency.
+        Dim FnEntry = Function(strAmt As String, strCy As String, strSlNo As String) Item("CSHRCPT", "S1001", strAmt).Substring(6).Replace("CyID=""INR""", "CyID=""" & strCy & """").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""" & strSlNo & """")
+        Call New OM_CSHInstLdgr().FnSetToDB(Scr("NF", "HM4", "C2", Fields(Receipt, "BOXML=" & FnEntry("1500", "INR", "1") & "|" & FnEntry("100", "USD", "2") & "|" & FnEntry("500", "INR", "3") & "|")), False)
+        strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("G", "HM4", "C2", "PK=" & Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")))
+        Assert.Equal("INR 2000,USD 100", String.Join(",", Doc(Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet")).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value)))
     End Sub
 
     <Fact>
