@@ -260,7 +260,7 @@ Namespace OM
                             dsCsh.Tables("TBLCONTROL").Rows(0).Item("OprtnDet_GrdXml") = FnGetXMLForGrd(strTxnArray)
 
                         Else
-                            strBOXml = Me.FnGetTxnDetForEdit()(0)
+                            strBOXml = strTxnArray(0)
                             dsCsh.Tables("TBLCONTROL").Rows(0).Item("BOXML") = strBOXml
                         End If
                         ' HM6 and HM7 always take the BOXML branch above, so strBOXml is set here.

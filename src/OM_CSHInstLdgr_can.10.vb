@@ -138,13 +138,16 @@ Namespace OM
 
                     dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CshrID") = strUserID
 
-                    StrLclErrXml(0) = CStr(FnOnCashBusnActNew())
-                    objBnkSysGen.FnChngEntColValues(ColnEntVar, "evTaskName", "HideKeyFlds")
+                    Try
+                        StrLclErrXml(0) = CStr(FnOnCashBusnActNew())
+                        objBnkSysGen.FnChngEntColValues(ColnEntVar, "evTaskName", "HideKeyFlds")
 
-                    If StrLclErrXml(0) = "-1" Then
-                        StrLclErrXml = objDalTxn.Fn_CSH_svaldnInsGrpID(strUniqueID, strOprBrID, strBusnDt, CInt(dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("InsGrpID")))
-                    End If
-                    objTxn.FuncCloseConnection(strUniqueID)
+                        If StrLclErrXml(0) = "-1" Then
+                            StrLclErrXml = objDalTxn.Fn_CSH_svaldnInsGrpID(strUniqueID, strOprBrID, strBusnDt, CInt(dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("InsGrpID")))
+                        End If
+                    Finally
+                        objTxn.FuncCloseConnection(strUniqueID)
+                    End Try
                 Else
                     ' Without the IDH pre-step the result counts as success, so the operation
                     ' switch below always runs.
@@ -173,9 +176,9 @@ Namespace OM
                     End Select
                 Else
                     StrLclErrXml(0) = "0"
-                    ' StrLclErrXml(1) must still be the message ID here; it is replaced with the
-                    ' screen XML further down.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrLclErrXml(1), "Validation", objTdll.FNReadResource(StrLclErrXml(1), strLang, "MSG"), "")
+                    ' StrLclErrXml(1) is the message ID of a failed group check; it is replaced with
+                    ' the screen XML further down. A failed business action added its own message.
+                    If StrLclErrXml(1) <> "" Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrLclErrXml(1), "Validation", objTdll.FNReadResource(StrLclErrXml(1), strLang, "MSG"), "")
 
                 End If
                 If strIsIDH = "Y" Then

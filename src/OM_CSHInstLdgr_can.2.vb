@@ -117,12 +117,11 @@ Partial Public Class OM_CSHInstLdgr_can
                             temp = haveEmptyOptn <> 0 And dview.Table.DefaultView(i)("OptnTypeID") <> 1 And dview.Table.DefaultView(i)("OverDueAmt") < 0
                             If temp = True Then
                                 With DsXsInt.Tables(0).Rows(DsXsInt.Tables(0).Rows.Count - 1)
-                                    ' The overdue amount is added still negative, so it reduces
-                                    ' the running total. For example, 125.46 followed by -20.00
-                                    ' gives 105.46. The row's own GL head column keeps the signed
-                                    ' value.
-                                    .Item("TxnAmount") += Math.Round(CDbl(dview.Table.DefaultView(i)("OverDueAmt")), 2)
-                                    .Item(DsApp.Tables("ApprRec").Rows(j)("GLHeadName")) = Math.Round(CDbl(dview.Table.DefaultView(i)("OverDueAmt")), 2)
+                                    ' The overdue amount is sign-flipped and added to the running
+                                    ' total and to the row's own GL head column. For example,
+                                    ' 125.46 followed by -20.00 gives 145.46.
+                                    .Item("TxnAmount") -= Math.Round(CDbl(dview.Table.DefaultView(i)("OverDueAmt")), 2)
+                                    .Item(DsApp.Tables("ApprRec").Rows(j)("GLHeadName")) = .Item(DsApp.Tables("ApprRec").Rows(j)("GLHeadName")) - Math.Round(CDbl(dview.Table.DefaultView(i)("OverDueAmt")), 2)
                                 End With
                             End If
                         End If
@@ -160,6 +159,7 @@ Partial Public Class OM_CSHInstLdgr_can
                 End If
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -204,6 +204,7 @@ Partial Public Class OM_CSHInstLdgr_can
 
             FnAppendAdjChrgs = DsApp
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -232,6 +233,7 @@ Partial Public Class OM_CSHInstLdgr_can
             End If
 
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -245,7 +247,6 @@ Partial Public Class OM_CSHInstLdgr_can
 
             dsTemp1 = ObjChrgCal.FnChrgRoutine(StrUnqID, StrPrdID, DsChrg.Tables(0).Rows(intChrg)("PrdChrgID"), DsChrg.Tables(0).Rows(intChrg)("Amt"), DsChrg.Tables(0).Rows(intChrg)("Yrs"), DsChrg.Tables(0).Rows(intChrg)("Mnths"), DsChrg.Tables(0).Rows(intChrg)("Days"), DsChrg.Tables(0).Rows(intChrg)("CalcDays"))
             dsTempApp = DsAppr
-            dsTempApp = objTdll.FnXMLToDS(StrAppTempFetch, "")
             For rowInd = 0 To dsTempApp.Tables(0).Rows.Count - 1
                 dview = New DataView(dsTempApp.Tables(0))
                 Filterstr = "AcctID='" & dsTempApp.Tables(0).Rows(rowInd)("AcctID") & "' and BrID='" & dsTempApp.Tables(0).Rows(rowInd)("BrID") & "' And PrdID='" & dsTempApp.Tables(0).Rows(rowInd)("PrdID") & "' AND OverDueAmt='" & CDbl(dsTemp1.Tables(0).Rows(0)("ChrgAmt")) & "' AND OptnTypeID='" & dsTemp1.Tables(0).Rows(0)("OptnTypeID") & "'"
@@ -262,6 +263,7 @@ Partial Public Class OM_CSHInstLdgr_can
             Next rowInd
             FnAppendAdjChrgs_Fetch = dsTempApp
         Catch ex As Exception
+            Throw
         End Try
 
 

@@ -225,12 +225,12 @@ Partial Public Class OM_CSHInstLdgr_can
                         End If
                         dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0)("OprID") = stroprID
                         dsCsh.Tables("TBLCONTROL").Rows(0)("HdrCnt") = CshGrdRecCnt
-                        ' Unlike the U path, HM5_ABB is not in this list, and H always stores
-                        ' BOXML instead of the grid.
-                        If (strMnuId = "HM4" Or strMnuId = "HM5" Or strMnuId = "HM4_ABB") And strOperation <> "H" Then
+                        ' As on the U path, HM4, HM5 and their ABB forms get the grid; H always
+                        ' stores BOXML instead.
+                        If (strMnuId = "HM4" Or strMnuId = "HM5" Or strMnuId = "HM4_ABB" Or strMnuId = "HM5_ABB") And strOperation <> "H" Then
                             dsCsh.Tables("TBLCONTROL").Rows(0)("OprtnDet_GrdXml") = FnGetXMLForGrd(strTxnGrd)
                         Else
-                            strBOXml = FnGetTxnDetForEdit()(0)
+                            strBOXml = strTxnGrd(0)
                             dsCsh.Tables("TBLCONTROL").Rows(0)("BOXML") = strBOXml
                         End If
 
@@ -267,7 +267,8 @@ AllMsgExit:
             Dim ds As DataSet
             Dim inth, intRecCnt As Integer
             Dim int, intl, intRow As Integer
-            blnStatus = True
+            blnStatus = False
+            Dim dsCash As New DataSet
 
             Dim dsRes As New DataSet
             Dim dcCol As DataColumnCollection
@@ -293,6 +294,7 @@ AllMsgExit:
                 If (strXML(intk) <> "") Then
 
                     ds = objTdll.FnXMLToDS(strXML(intk), "")
+                    dsCash.Merge(ds)
                     ' Total over all entries, written to OprtnDet_GridRecCnt below.
                     intRecCnt = intRecCnt + ds.Tables(0).Rows.Count
                     For inti = 0 To ds.Tables(0).Rows.Count - 1
@@ -359,20 +361,19 @@ AllMsgExit:
 
                 For inti = 0 To dsRes.Tables(0).Rows.Count - 1
                     dblTxnAmount = 0
-                    ' ds is whatever the first loop left, that is the rows parsed from the last
-                    ' strXML entry, so only those rows are matched against the grid.
-                    For intRow = 0 To ds.Tables(0).Rows.Count - 1
+                    ' dsCash holds the rows of every strXML entry, all matched against the grid.
+                    For intRow = 0 To dsCash.Tables(0).Rows.Count - 1
                         ' A grid row counts as cash only if a TCSH or BCSH row matches its
                         ' currency, amount, account and serial number. Every matching row adds its
                         ' TxnAmount.
-                        If ds.Tables(0).Rows(intRow)("CyID") = dsRes.Tables(0).Rows(inti)("Cy") And _
-                        ds.Tables(0).Rows(intRow)("TxnAmount") = dsRes.Tables(0).Rows(inti)("Amount") And _
-                        ds.Tables(0).Rows(intRow)("AcctID") = dsRes.Tables(0).Rows(inti)("AcctID") And _
-                        (ds.Tables(0).Rows(intRow)("Option") = "TCSH" Or ds.Tables(0).Rows(intRow)("Option") = "BCSH") And _
-                        ds.Tables(0).Rows(intRow)("InsGrpSlNo") = _
+                        If dsCash.Tables(0).Rows(intRow)("CyID") = dsRes.Tables(0).Rows(inti)("Cy") And _
+                        dsCash.Tables(0).Rows(intRow)("TxnAmount") = dsRes.Tables(0).Rows(inti)("Amount") And _
+                        dsCash.Tables(0).Rows(intRow)("AcctID") = dsRes.Tables(0).Rows(inti)("AcctID") And _
+                        (dsCash.Tables(0).Rows(intRow)("Option") = "TCSH" Or dsCash.Tables(0).Rows(intRow)("Option") = "BCSH") And _
+                        dsCash.Tables(0).Rows(intRow)("InsGrpSlNo") = _
                         dsRes.Tables(0).Rows(inti)("InsGrpSlNo") Then
-                            dblTxnAmount = dblTxnAmount + ds.Tables(0).Rows(intRow)("TxnAmount")
-                            strStr = ds.Tables(0).Rows(intRow)("Option")
+                            dblTxnAmount = dblTxnAmount + dsCash.Tables(0).Rows(intRow)("TxnAmount")
+                            strStr = dsCash.Tables(0).Rows(intRow)("Option")
                             strCyID = dsRes.Tables(0).Rows(inti)("Cy")
                             blnStatus = True
 

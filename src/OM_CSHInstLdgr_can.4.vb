@@ -17,7 +17,7 @@ Partial Public Class OM_CSHInstLdgr_can
             CshDenomDet.Tables(0).TableName = "ITEMDET"
             Dim j As Integer = 0
             CshDenomDet.DataSetName = "DenomDet"
-            ' The first table of the input must have CyID, TxnAmount, Amount and Option columns.
+            ' The first table of the input must have CyID, TxnAmount and Option columns.
             dsTemp = objTdll.FnXMLToDS(strxml, "")
             With CSHdentity
                 .Add("CyID", Type.GetType("System.String"))
@@ -35,6 +35,7 @@ Partial Public Class OM_CSHInstLdgr_can
                 Exit Function
             End If
 
+            blnStatus = False
             For inti = 0 To dsTemp.Tables(0).Rows.Count - 1
                 If CshDenomDet.Tables(0).Rows.Count > 0 Then
                     blnStatus = False
@@ -70,13 +71,13 @@ Partial Public Class OM_CSHInstLdgr_can
 
                     j = j + 1
                 Else
-                    ' A repeated currency adds its Amount column to the existing row's Amount.
+                    ' A repeated currency adds its TxnAmount to the existing row's Amount.
                     ' DenAmt and TxnType keep the first row's values. For input USD 100, USD 50
-                    ' and EUR 20, with TxnAmount equal to Amount, the result is USD Amount 150 and
-                    ' EUR Amount 20, while USD DenAmt stays 100 (0 when strIsIDH is "Y").
+                    ' and EUR 20 the result is USD Amount 150 and EUR Amount 20, while USD DenAmt
+                    ' stays 100 (0 when strIsIDH is "Y").
                     For intj = 0 To CshDenomDet.Tables(0).Rows.Count - 1
                         If dsTemp.Tables(0).Rows(inti).Item("CyID") = CshDenomDet.Tables(0).Rows(intj).Item("CyID") Then
-                            CshDenomDet.Tables(0).Rows(intj).Item("Amount") = CDbl(CshDenomDet.Tables(0).Rows(intj).Item("Amount")) + CDbl(dsTemp.Tables(0).Rows(inti).Item("Amount"))
+                            CshDenomDet.Tables(0).Rows(intj).Item("Amount") = CDbl(CshDenomDet.Tables(0).Rows(intj).Item("Amount")) + CDbl(dsTemp.Tables(0).Rows(inti).Item("TxnAmount"))
                         End If
 
                     Next

@@ -26,7 +26,7 @@ Partial Public Class OM_CSHInstLdgr_can
             Dim i, j, strInsGrpSlNo As Integer
             Dim dvByDetID As DataView
             Dim DR, HdrUnqDr As DataRow
-            If strOperation = "M" Or strOperation = "U" Or strOperation = "V" Then
+            If strOperation = "M" Or strOperation = "U" Or strOperation = "V" Or strOperation = "H" Then
                 HdrUnqDr = dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0)
                 stroprID = HdrUnqDr.Item("OprID")
                 strInsGrp = HdrUnqDr.Item("InsGrpID")

@@ -111,7 +111,10 @@ Partial Public Class OM_CSHInstLdgr_can
                         End If
                     End If 'If strArrVal(0) = "-1"
                 End If 'If dsCsh.Tables("TBLCONTROL").Rows(0).Item("CSHDenmDetl_DenomXml") <> ""
-
+                ' Nothing was posted: the transaction is rolled back and the caller told so.
+                objTxn.FuncRollbackTransaction(strUniqueID)
+                strArrVal(0) = "0"
+                strArrVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCsh, objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "Process", objTdll.FNReadResource("E001", strLang, "MSG"), ""))
             End If
             '****************************
             If Not strBsnsXML = "" Then
@@ -282,7 +285,7 @@ Partial Public Class OM_CSHInstLdgr_can
                             strArrVal(1) = StrErrMsg
                             strValid = "Y"
                         End If 'If strArrVal(0) = "-1"
-
+                        If strArrVal(0) <> "-1" Then Exit For
                     Next
                     'added for VcHr
                     If strCntlTmeOutTag = "Y" And strMnuId = "HM7" Then strArrVal(0) = "-1" : strAppTag = "Y"

@@ -81,12 +81,13 @@ Namespace OM
                             Else
                                 strDALOut = InstLdgr.FnUpdateInstLdgrEntry(strUniqueID, strXML, "CSH", "CSH", AllowOverride, (tmpStrArr.Length) + (intk))
                             End If
-                            If strResult(0) <> "0" Then
+                            If strDALOut(0) = "-1" Then
                                 ' Registers the posted item, keyed by its OprID, through
                                 ' FnUpdateUnauthTxn, using the same XML that approve and reject
-                                ' later build with FnRtnXMLForApprvl.
+                                ' later build with FnRtnXMLForApprvl. A failed posting fails the item.
                                 strResult = objDalTxn.FnUpdateUnauthTxn(strUniqueID, FnRtnXMLForApprvl(CStr(dsTmp.Tables(0).Rows(0).Item("OprID"))))
-
+                            Else
+                                strResult(0) = "0"
                             End If
                         Else
                             dsTmp = objTdll.FnXMLToDS(strResult(1), "")
@@ -98,12 +99,13 @@ Namespace OM
                             strResult(0) = "0"
                             strResult(1) = StrErrMsg
                         End If
-
+                        If strResult(0) <> "-1" Then Exit For
                     Next
 
-                    ' strResult holds the outcome of the last item processed. On success
-                    ' strDALOut(1) carries the instrument group ID; on failure it carries the
-                    ' error text.
+                    ' strResult holds the outcome of the last item processed; a failed item ends
+                    ' the loop. On success strDALOut(1) carries the instrument group ID; a failed
+                    ' posting's strDALOut(1) carries the error text, a failed validation keeps its
+                    ' messages.
                     If strResult(0) = "-1" Then
 
                         ' A non-empty strDALOut(4) replaces any message gathered so far.
@@ -113,7 +115,7 @@ Namespace OM
                         strInsGrp = strDALOut(1)
                     Else
                         strResult(0) = "0"
-                        StrErrMsg = strDALOut(1)
+                        If strDALOut(0) <> "-1" And strDALOut(1) <> "" Then StrErrMsg = strDALOut(1)
                     End If
 
                     If strResult(0) = "-1" Then
@@ -235,6 +237,7 @@ Namespace OM
                             Else
                                 strResult(0) = "0"
                                 StrErrMsg = strDALOut(1)
+                                Exit For
                             End If
                         Next
 
@@ -262,7 +265,7 @@ Namespace OM
                             ' deleted only if that copy succeeded.
                             strApprvl = objDalTxn.Fn_CSH_sInstLdgr_His(strUniqueID, strOprBrID, strInsGrp, strBusnDt)
                             If strApprvl(0) = "-1" Then
-                                strApprvl = objApprval.FnDeleteUnAuthTXN(strUniqueID, FnRtnXMLForApprvl(strOprID))
+                                strApprvl = objApprval.FnDeleteUnAuthTXN(strUniqueID, FnRtnXMLForApprvl(FnReturnOprID()))
                             End If
                         End If
 

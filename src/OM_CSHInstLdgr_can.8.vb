@@ -33,7 +33,7 @@ Namespace OM
                 strActualApp = dsCsh.Tables("TBLCONTROL").Rows(0).Item("ActualApp")
                 If strPendingApp = "" Then
 
-                    strPendingApp = "<Apprptn><ApprRec GLHeadName="" OverDueAmt="" PendAmt="" /></Apprptn>"
+                    strPendingApp = "<Apprptn><ApprRec GLHeadName="""" OverDueAmt="""" PendAmt="""" /></Apprptn>"
 
 
                 End If
@@ -106,6 +106,7 @@ Namespace OM
                                         dsODAmt.Tables("ApprRec").Rows(i).Item("PrevPendingAmt") = Math.Round(CType(dsODAmt.Tables("ApprRec").Rows(i).Item("PrevPendingAmt"), Double), 2) - dblRemAmt
                                         dblRemAmt = 0.0
                                     Else
+                                        dblRemAmt = dblRemAmt - Math.Round(CType(dsODAmt.Tables("ApprRec").Rows(i).Item("PrevPendingAmt"), Double), 2)
                                         dsODAmt.Tables("ApprRec").Rows(i).Item("PrevPendingAmt") = 0
                                     End If
 
@@ -178,6 +179,7 @@ Namespace OM
                                     dsODAmt.Tables("ApprRec").Rows(i).Item("PrevPendingAmt") = Math.Round(CType(dsODAmt.Tables("ApprRec").Rows(i).Item("PrevPendingAmt"), Double), 2) - dblRemAmt
                                     dblRemAmt = 0.0
                                 Else
+                                    dblRemAmt = dblRemAmt - Math.Round(CType(dsODAmt.Tables("ApprRec").Rows(i).Item("PrevPendingAmt"), Double), 2)
                                     dsODAmt.Tables("ApprRec").Rows(i).Item("PrevPendingAmt") = 0
                                 End If
 

@@ -144,10 +144,10 @@ Partial Public Class OM_CSHInstLdgr_can
                     End If
                 End If
 
-                ' In modify mode this runs even when the status check above was skipped (strIsIDH
-                ' = "Y"), so the appropriation fetch and the amount field setup still happen. With
-                ' strIsIDH = "N" they run a second time.
-                If strOperation = "M" Then
+                ' In modify mode this runs when the status check above was skipped (strIsIDH =
+                ' "Y"), so the appropriation fetch and the amount field setup still happen. With
+                ' strIsIDH = "N" the check above has done them.
+                If strOperation = "M" And strIsIDH <> "N" Then
                     StrRetval(0) = FnFetchAppropDet()
                     If (StrRetval(0) <> "-1") Then
                         FnTaskGroup(dsCsh, "TXTAcctID", Nothing, Nothing, Nothing, Nothing, "Y", "TXTAcctID", False)
@@ -170,9 +170,9 @@ Partial Public Class OM_CSHInstLdgr_can
 
             ElseIf CtlID = "CBOCyID" And dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CyID") <> "" Then
                 ' Only HM6 and HM7 re-run the opening and closing checks on a currency change, and
-                ' they do so without override.
+                ' they do so without override; their result is the answer's status.
                 If strMnuId = "HM6" Or strMnuId = "HM7" Then
-                    FnOnCshOpngNew(False)
+                    StrRetval(0) = FnOnCshOpngNew(False)
                 End If
             ElseIf CtlID = "CBOCVType" Then
                 If (strMnuId = "HM4" Or strMnuId = "HM5" Or strMnuId = "HM4_ABB") And dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CVType") <> "" Then

@@ -115,7 +115,7 @@ Partial Public Class OM_CSHInstLdgr_can
             ' An empty pending value is swapped for a fixed Apprptn placeholder, so the string
             ' written back to TBLCONTROL is never empty.
             If strPendingApp = "" Then
-                strPendingApp = "<Apprptn><ApprRec OptnType="" OverDueAmt="" PendAmt="" OSAmt="" /></Apprptn>"
+                strPendingApp = "<Apprptn><ApprRec OptnType="""" OverDueAmt="""" PendAmt="""" OSAmt="""" /></Apprptn>"
             End If
             ' ActualApp may already hold amounts for earlier accounts. The service is queried only
             ' when this account, product and branch have no row in it. Otherwise "-1" is returned
@@ -185,8 +185,8 @@ Partial Public Class OM_CSHInstLdgr_can
                                 If strPenAmt(0) = "-1" Then
                                     Fn_DEP_sCalcPenalty(strUniqueID, dsCsh, strPenAmt(1), dsAppropriation)
                                     ' The overwritten amounts exist only in dsAppropriation, so
-                                    ' ActualApp is rebuilt from it before being stored.
-                                    strActualApp = objTdll.FnDSToXML(dsAppropriation)
+                                    ' this account's records in ActualApp are replaced from it.
+                                    strActualApp = strActualApp.Replace(ReplaceXML, objTdll.FnXMLInAttrFrmt(dsAppropriation).Replace("<Apprptn>", ""))
                                 End If
                             End If
                             ' Stored again because the penal step may have replaced strActualApp

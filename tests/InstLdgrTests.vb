@@ -137,38 +137,71 @@ Public Class InstLdgrTests
         Assert.Equal("0|V002", strRes(0) & "|" & MsgIds(strRes(1)))
     End Sub
 
+    ' Loans: L1 owes 150 and a yearly charge of 10; L2 was overpaid on two options, 30 and 20.
+    Friend Shared ReadOnly Loans() As String = {
+        "INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, SetlmntID) VALUES ('LNPAY', 'Loan payment', 'HM5', 'LN01', 'PAYMENTS', 'SET1'), ('LNCLOSE', 'Loan closure', 'HM5', 'LN01', 'CLOSURE', '')",
+        "INSERT INTO SAM_tOprtnOptn VALUES ('LNPAY', 'Principal', 'Y', 1), ('LNCLOSE', 'Principal', 'Y', 1)",
+        "INSERT INTO SAM_tAcct VALUES ('B1', 'LN01', 'L1', 'Meena', 'CUS09', 'O', '2025-06-15'), ('B1', 'LN01', 'L2', 'Gopal', 'CUS10', 'O', '2025-06-15')",
+        "INSERT INTO SAM_tAcctDues VALUES ('B1', 'LN01', 'L1', '8', 'Principal', 'Y', 100, 100, 50, 50), ('B1', 'LN01', 'L2', '2', 'Principal', 'Y', -30, 0, 0, 0), ('B1', 'LN01', 'L2', '3', 'Principal', 'N', -20, 0, 0, 0)",
+        CounterOpen, "INSERT INTO FRW_tTxnApprv VALUES ('LNPAY', 'Y')",
+        "INSERT INTO SAM_tPrdChrg VALUES ('CH1', 'LN01', 'SET1', '8', 10, 365)",
+        "INSERT INTO SAM_tXsIntRev VALUES ('LNCLOSE', '2', 'LN01', 'XSREV', 'SB01', 'S1001', 'SET9', 'Excess interest', 'INT', 'JV', 'GL', 'GL500', 'N', '')"}
+    Friend Shared ReadOnly Loan() As String = {"OprID=LNPAY", "PrdID=LN01", "AcctID=L1", "CshrID=C2"}
+    ' S1001 owes 100 pending from before and 500 of this period.
+    Friend Const Pending As String = "INSERT INTO SAM_tAcctDues VALUES ('B1', 'SB01', 'S1001', '1', 'Principal', 'Y', 100, 100, 500, 500)"
+    Friend Shared ReadOnly PendingCols() As String = {"PrevPendingAmt", "CurrPendingAmt", "PendAmt"}
+    Friend Const Waiting As String = "SELECT (SELECT string_agg(DISTINCT Status, ',') FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn)"
+    Friend Const OtherDues As String = "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S9"" /></Apprptn>"
+
+    ' The closure's reversal item, of the screen's answer to L2's account.
+    Friend Shared Function Reversal(ByVal strXml As String) As String
+        Dim objItem As XmlNode = Doc(Value(strXml, "//TBLCONTROL/BOXML")).SelectSingleNode("//ITEMDET")
+        Return String.Join("|", {"TxnAmount", "AOprtnID", "TxnACNo", "HeadName"}.Select(Function(a) objItem.Attributes(a).Value))
+    End Function
+
+    Friend Shared Function LoanClosure() As String
+        Return Scr("N", "HM5", "C2", "OprID=LNCLOSE", "PrdID=LN01", "AcctID=L2").Replace("</DATA>", "<LON_tInstLdgrHdr><CyID>INR</CyID></LON_tInstLdgrHdr></DATA>")
+    End Function
+
+    Friend Shared Function LoanPayment() As String
+        Return Scr("NC", "HM5", "C2", Fields(Loan, Item("LNPAY", "L1", "100").Replace("SB01", "LN01").Replace("TCSH", "SET1"), Denom("100", "0", "1")))
+    End Function
+
+    Friend Shared Function Dues(ByVal strXml As String, ByVal strAcct As String, ByVal ParamArray strAttr() As String) As String
+        Return String.Join("|", strAttr.Select(Function(a) Doc(Value(strXml, "//TBLCONTROL/ActualApp")).SelectSingleNode("//ApprRec[@AcctID='" & strAcct & "']/@" & a).Value))
+    End Function
+
     <Fact>
     Public Sub UIEvent_Account_AddsTheProductsChargesToDues_AndAClosureReversesAnOverpaidOption()
-        SeedWith("INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, SetlmntID) VALUES ('LNPAY', 'Loan payment', 'HM5', 'LN01', 'PAYMENTS', 'SET1'), ('LNCLOSE', 'Loan closure', 'HM5', 'LN01', 'CLOSURE', '')",
-                 "INSERT INTO SAM_tOprtnOptn VALUES ('LNPAY', 'Principal', 'Y', 1), ('LNCLOSE', 'Principal', 'Y', 1)",
-                 "INSERT INTO SAM_tAcct VALUES ('B1', 'LN01', 'L1', 'Meena', 'CUS09', 'O', '2025-06-15'), ('B1', 'LN01', 'L2', 'Gopal', 'CUS10', 'O', '2025-06-15')",
-                 "INSERT INTO SAM_tAcctDues VALUES ('B1', 'LN01', 'L1', '8', 'Principal', 'Y', 100, 100, 50, 50), ('B1', 'LN01', 'L2', '2', 'Principal', 'Y', -30, 0, 0, 0), ('B1', 'LN01', 'L2', '3', 'Principal', 'N', -20, 0, 0, 0)",
-                 CounterOpen, "INSERT INTO FRW_tTxnApprv VALUES ('LNPAY', 'Y')",
-                 "INSERT INTO SAM_tPrdChrg VALUES ('CH1', 'LN01', 'SET1', '8', 10, 365)",
-                 "INSERT INTO SAM_tXsIntRev VALUES ('LNCLOSE', '2', 'LN01', 'XSREV', 'SB01', 'S1001', 'SET9', 'Excess interest', 'INT', 'JV', 'GL', 'GL500', 'N', '')")
+        SeedWith(Loans)
         Dim strRes() As String = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM5", "C2", "OprID=LNPAY", "PrdID=LN01", "AcctID=L1"), "TXTAcctID", "TextChanged")
         Assert.Equal("164.93", Doc(Value(strRes(1), "//TBLCONTROL/ActualApp")).SelectSingleNode("//ApprRec/@OverDueAmt").Value)
-        strRes = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM5", "C2", "OprID=LNCLOSE", "PrdID=LN01", "AcctID=L2").Replace("</DATA>", "<LON_tInstLdgrHdr><CyID>INR</CyID></LON_tInstLdgrHdr></DATA>"), "TXTAcctID", "TextChanged")
-        Dim objItem As XmlNode = Doc(Value(strRes(1), "//TBLCONTROL/BOXML")).SelectSingleNode("//ITEMDET")
-        Assert.Equal("50|XSREV|S1001|Excess interest", String.Join("|", {"TxnAmount", "AOprtnID", "TxnACNo", "HeadName"}.Select(Function(a) objItem.Attributes(a).Value)))
+        strRes = New OM_CSHInstLdgr().FnCallFrmUIEvent(LoanClosure(), "TXTAcctID", "TextChanged")
+        Assert.Equal("50|XSREV|S1001|Excess interest", Reversal(strRes(1)))
         ' A waiting loan payment shows its dues with the charges when viewed.
-        Dim strLoan() As String = {"OprID=LNPAY", "PrdID=LN01", "AcctID=L1", "CshrID=C2"}
-        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM5", "C2", Fields(strLoan, Item("LNPAY", "L1", "100").Replace("SB01", "LN01").Replace("TCSH", "SET1"), Denom("100", "0", "1"))), False)
+        strRes = New OM_CSHInstLdgr().FnSetToDB(LoanPayment(), False)
         Assert.Equal("-1|P006,P023", strRes(0) & "|" & MsgIds(strRes(1)))
-        strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM5", "C2", Fields(strLoan, "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S9"" /></Apprptn>")))
-        Assert.Equal("164.93", Doc(Value(strRes(1), "//TBLCONTROL/ActualApp")).SelectSingleNode("//ApprRec[@AcctID='L1']/@OverDueAmt").Value)
+        Assert.Equal("164.93", Dues(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM5", "C2", Fields(Loan, OtherDues)))(1), "L1", "OverDueAmt"))
     End Sub
+
+    ' A recurring deposit with a penalty, and another account's dues the screen holds already.
+    Friend Shared ReadOnly Deposit() As String = {
+        "INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, IsRD) VALUES ('RDRCPT', 'RD receipt', 'HM4', 'RD01', 'RECEIPTS', 'Y')",
+        "INSERT INTO SAM_tOprtnOptn VALUES ('RDRCPT', 'Principal', 'Y', 1)",
+        "INSERT INTO SAM_tAcct VALUES ('B1', 'RD01', 'R1', 'Lata', 'CUS11', 'O', '2025-01-15')",
+        "INSERT INTO SAM_tAcctDues VALUES ('B1', 'RD01', 'R1', '1', 'Principal', 'Y', 100, 100, 0, 0)",
+        "INSERT INTO DEP_tPenalAmt (BrID, PrdID, AcctID, OptnTypeID, OverDueAmt, PendAmt) VALUES ('B1', 'RD01', 'R1', '1', 5, 5)"}
+    Friend Shared ReadOnly DepositHeld() As String = {"OprID=RDRCPT", "PrdID=RD01", "AcctID=R1", "CshrID=C2", "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S1001"" OptnTypeID=""1"" GLHeadName=""Principal"" OverDueAmt=""7"" PendAmt=""7"" /></Apprptn>"}
+
+    Friend Shared Function DueAccounts(ByVal strXml As String) As String
+        Return String.Join(",", Doc(Value(strXml, "//TBLCONTROL/ActualApp")).SelectNodes("//ApprRec/@AcctID").Cast(Of XmlNode)().Select(Function(n) n.Value))
+    End Function
 
     <Fact>
     Public Sub UIEvent_Account_RecurringDepositPenaltyKeepsTheOtherAccountsDues()
-        SeedWith("INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, IsRD) VALUES ('RDRCPT', 'RD receipt', 'HM4', 'RD01', 'RECEIPTS', 'Y')",
-                 "INSERT INTO SAM_tOprtnOptn VALUES ('RDRCPT', 'Principal', 'Y', 1)",
-                 "INSERT INTO SAM_tAcct VALUES ('B1', 'RD01', 'R1', 'Lata', 'CUS11', 'O', '2025-01-15')",
-                 "INSERT INTO SAM_tAcctDues VALUES ('B1', 'RD01', 'R1', '1', 'Principal', 'Y', 100, 100, 0, 0)",
-                 "INSERT INTO DEP_tPenalAmt (BrID, PrdID, AcctID, OptnTypeID, OverDueAmt, PendAmt) VALUES ('B1', 'RD01', 'R1', '1', 5, 5)")
-        Dim strHeld As String = "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S1001"" OptnTypeID=""1"" GLHeadName=""Principal"" OverDueAmt=""7"" PendAmt=""7"" /></Apprptn>"
-        Dim strRes() As String = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM4", "C2", "OprID=RDRCPT", "PrdID=RD01", "AcctID=R1", "CshrID=C2", strHeld), "TXTAcctID", "TextChanged")
-        Assert.Equal("S1001,R1", String.Join(",", Doc(Value(strRes(1), "//TBLCONTROL/ActualApp")).SelectNodes("//ApprRec/@AcctID").Cast(Of XmlNode)().Select(Function(n) n.Value)))
+        SeedWith(Deposit)
+        Dim strRes() As String = New OM_CSHInstLdgr().FnCallFrmUIEvent(Scr("N", "HM4", "C2", DepositHeld), "TXTAcctID", "TextChanged")
+        Assert.Equal("S1001,R1", DueAccounts(strRes(1)))
     End Sub
 
     <Fact>
@@ -190,11 +223,21 @@ Public Class InstLdgrTests
         Assert.Equal("0|V002,V099", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("0|0", Scalar("SELECT (SELECT COUNT(*) FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM CSH_tDenomDetl)"))
         ' A valid second item does not carry the entry past the first one's failure.
-        Dim strSecond As String = Item("CSHRCPT", "S1001", "1500").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""2""")
-        Dim strTwo As String = Item("CSHRCPT", "S1003", "0").Replace(vbLf & "</NewDataSet>", strSecond.Substring(strSecond.IndexOf(vbLf)))
-        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM4", "C2", Fields(Receipt, strTwo, Denom("500", "3", "0"))), False)
+        strRes = New OM_CSHInstLdgr().FnSetToDB(FailedThenValid(), False)
         Assert.Equal("0|0", strRes(0) & "|" & Scalar("SELECT COUNT(*) FROM CSH_tInstLdgr"))
     End Sub
+
+    ' A receipt whose first item, on the closed S1003, fails and whose second is valid.
+    Friend Shared Function FailedThenValid() As String
+        Dim strSecond As String = Item("CSHRCPT", "S1001", "1500").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""2""")
+        Return Scr("NC", "HM4", "C2", Fields(Receipt, Item("CSHRCPT", "S1003", "0").Replace(vbLf & "</NewDataSet>", strSecond.Substring(strSecond.IndexOf(vbLf))), Denom("500", "3", "0")))
+    End Function
+
+    ' The payment's two items approved, the first under an operation that has nothing waiting.
+    Friend Shared Function MixedApproval() As String
+        Dim strMixed As String = TwoItems("CSHPAY", "300", "150")
+        Return Scr("A", "HM5", "U2", Fields(Payment, strMixed.Substring(0, strMixed.IndexOf("CSHPAY")) & "CSHRCPT" & strMixed.Substring(strMixed.IndexOf("CSHPAY") + 6)))
+    End Function
 
     <Fact>
     Public Sub Payment_IsQueued_ModifiedAndApprovedByAnotherUser()
@@ -212,10 +255,8 @@ Public Class InstLdgrTests
         Dim FnApprove = Function(strUser As String) New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", strUser, Fields(Payment, TwoItems("CSHPAY", "300", "150"))), False)
         Assert.Equal("P007", MsgIds(FnApprove("C2")(1)))
         ' An approval whose first operation has nothing waiting approves nothing.
-        Dim strMixed As String = TwoItems("CSHPAY", "300", "150")
-        strMixed = strMixed.Substring(0, strMixed.IndexOf("CSHPAY")) & "CSHRCPT" & strMixed.Substring(strMixed.IndexOf("CSHPAY") + 6)
-        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", "U2", Fields(Payment, strMixed)), False)
-        Assert.Equal("0|U|1", strRes(0) & "|" & Scalar("SELECT (SELECT string_agg(DISTINCT Status, ',') FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn)"))
+        strRes = New OM_CSHInstLdgr().FnSetToDB(MixedApproval(), False)
+        Assert.Equal("0|U|1", strRes(0) & "|" & Scalar(Waiting))
         strRes = FnApprove("U2")
         Assert.Equal("-1|P003,P042", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("A|U2|0|2", Scalar("SELECT (SELECT string_agg(DISTINCT Status || '|' || LstApprvdBy, ',') FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn) || '|' || (SELECT COUNT(*) FROM CSH_tInstLdgr_His)"))
@@ -236,16 +277,15 @@ Public Class InstLdgrTests
 
     <Fact>
     Public Sub FetchVMHU_LoadAnEntry_OrTellWhyNot()
-        SeedWith(CounterOpen, "INSERT INTO SAM_tAcctDues VALUES ('B1', 'SB01', 'S1001', '1', 'Principal', 'Y', 100, 100, 500, 500)")
+        SeedWith(CounterOpen, Pending)
         PostPayment()
         Dim strRes() As String = FetchPayment("V")
         Assert.Equal("-1|U|1", strRes(0) & "|" & Value(strRes(1), "//SESSION/EVRECSTATUS") & "|" & Value(strRes(1), "//TBLCONTROL/OprtnDet_GridRecCnt"))
         Assert.Contains("Amount=""400""", Value(strRes(1), "//TBLCONTROL/OprtnDet_GrdXml"))
         Assert.Contains("IssdAmt>400.00<", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))
         ' The 400 clears the earlier 100 pending, then 300 of the current 500, with or without other dues held.
-        Dim FnPending = Function(strXml As String) String.Join("|", {"PrevPendingAmt", "CurrPendingAmt", "PendAmt"}.Select(Function(a) Doc(Value(strXml, "//TBLCONTROL/ActualApp")).SelectSingleNode("//ApprRec[@AcctID='S1001']/@" & a).Value))
-        Assert.Equal("0|200|200", FnPending(strRes(1)))
-        Assert.Equal("0|200|200", FnPending(FetchPayment("V", "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S9"" /></Apprptn>")(1)))
+        Assert.Equal("0|200|200", Dues(strRes(1), "S1001", PendingCols))
+        Assert.Equal("0|200|200", Dues(FetchPayment("V", OtherDues)(1), "S1001", PendingCols))
         Assert.Contains("Amount=""400""", Value(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM5_ABB", "C2", Payment))(1), "//TBLCONTROL/OprtnDet_GrdXml"))
         Assert.Equal("V002,1005", MsgIds(FetchPayment("H")(1)))
         strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("U", "HM5", "U2", "PK=" & Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuthTxn")))
@@ -293,14 +333,17 @@ Public Class InstLdgrTests
         Assert.Equal("-1|P020|B1C,B2O", strRes(0) & "|" & MsgIds(strRes(1)) & "|" & Scalar("SELECT string_agg(BrID || Status, ',' ORDER BY BrID) FROM CSH_tCshDetl"))
         ' A waiting cash opening of two items in one currency shows one total.
         SeedWith(VaultOpen, "INSERT INTO FRW_tTxnApprv VALUES ('CSHOPEN', 'Y')")
-        strItem = Item("CSHOPEN", "V100", "3000", "TxnACNo=""A200""").Replace("SB01", "CSH01")
-        Dim strSecond As String = Item("CSHOPEN", "V100", "2000", "TxnACNo=""A200""").Replace("SB01", "CSH01").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""2""")
-        strItem = strItem.Replace(vbLf & "</NewDataSet>", strSecond.Substring(strSecond.IndexOf(vbLf)))
-        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM6", "U1", Fields(Opening, strItem, Denom("500", "10", "0"))), False)
+        strRes = New OM_CSHInstLdgr().FnSetToDB(TwoOpenings(), False)
         Assert.Equal("-1|P006,P023", strRes(0) & "|" & MsgIds(strRes(1)))
-        strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM6", "U1", Opening))
-        Assert.Equal("INR 5000", String.Join(",", Doc(Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet")).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value)))
+        Assert.Equal("INR 5000", DenomTotals(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM6", "U1", Opening))(1)))
     End Sub
+
+    ' A cash opening of 3000 and 2000 for C2.
+    Friend Shared Function TwoOpenings() As String
+        Dim strItem As String = Item("CSHOPEN", "V100", "3000", "TxnACNo=""A200""").Replace("SB01", "CSH01")
+        Dim strSecond As String = Item("CSHOPEN", "V100", "2000", "TxnACNo=""A200""").Replace("SB01", "CSH01").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""2""")
+        Return Scr("NC", "HM6", "U1", Fields(Opening, strItem.Replace(vbLf & "</NewDataSet>", strSecond.Substring(strSecond.IndexOf(vbLf))), Denom("500", "10", "0")))
+    End Function
 
     <Fact>
     Public Sub Drafts_SaveLoadAndPost()
@@ -315,11 +358,22 @@ Public Class InstLdgrTests
         Assert.Equal("-1|P020,P023,P042", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("0|2", Scalar("SELECT (SELECT COUNT(*) FROM FRW_tDraft) || '|' || (SELECT COUNT(*) FROM CSH_tInstLdgr)"))
         ' A draft of entries joined by "|", the last one empty: the cash of every entry counts, one row a currency.
-        Dim FnEntry = Function(strAmt As String, strCy As String, strSlNo As String) Item("CSHRCPT", "S1001", strAmt).Substring(6).Replace("CyID=""INR""", "CyID=""" & strCy & """").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""" & strSlNo & """")
-        Call New OM_CSHInstLdgr().FnSetToDB(Scr("NF", "HM4", "C2", Fields(Receipt, "BOXML=" & FnEntry("1500", "INR", "1") & "|" & FnEntry("100", "USD", "2") & "|" & FnEntry("500", "INR", "3") & "|")), False)
+        Call New OM_CSHInstLdgr().FnSetToDB(Scr("NF", "HM4", "C2", Fields(Receipt, JoinedEntries)), False)
         strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("G", "HM4", "C2", "PK=" & Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")))
-        Assert.Equal("INR 2000,USD 100", String.Join(",", Doc(Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomDet")).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value)))
+        Assert.Equal("INR 2000,USD 100", DenomTotals(strRes(1)))
     End Sub
+
+    Friend Shared ReadOnly Property JoinedEntries As String
+        Get
+            Dim FnEntry = Function(strAmt As String, strCy As String, strSlNo As String) Item("CSHRCPT", "S1001", strAmt).Substring(6).Replace("CyID=""INR""", "CyID=""" & strCy & """").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""" & strSlNo & """")
+            Return "BOXML=" & FnEntry("1500", "INR", "1") & "|" & FnEntry("100", "USD", "2") & "|" & FnEntry("500", "INR", "3") & "|"
+        End Get
+    End Property
+
+    ' The denominations' totals, "CyID Amount" a currency.
+    Friend Shared Function DenomTotals(ByVal strXml As String) As String
+        Return String.Join(",", Doc(Value(strXml, "//TBLCONTROL/CSHDenmDetl_DenomDet")).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value))
+    End Function
 
     <Fact>
     Public Sub Lists_OperationsOfTheMenu_CashiersOfTheBranch_AndTheCashierOfAnEntry()
