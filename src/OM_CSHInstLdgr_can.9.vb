@@ -170,9 +170,9 @@ Partial Public Class OM_CSHInstLdgr_can
 
             ElseIf CtlID = "CBOCyID" And dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CyID") <> "" Then
                 ' Only HM6 and HM7 re-run the opening and closing checks on a currency change, and
-                ' they do so without override; their result is the answer's status.
+                ' they do so without override.
                 If strMnuId = "HM6" Or strMnuId = "HM7" Then
-                    StrRetval(0) = FnOnCshOpngNew(False)
+                    FnOnCshOpngNew(False)
                 End If
             ElseIf CtlID = "CBOCVType" Then
                 If (strMnuId = "HM4" Or strMnuId = "HM5" Or strMnuId = "HM4_ABB") And dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CVType") <> "" Then

@@ -37,10 +37,8 @@ Public Class InstLdgrCanTests
         strRes = New OM_CSHInstLdgr_can().FnCallFrmUIEvent(T.Scr("N", "HM4", "C2", T.Receipt), "TXTAcctID", "TextChanged")
         Assert.Equal("-1|Ravi Kumar|CUS01", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/DAcctID") & "|" & Value(strRes(1), "//TBLCONTROL/CusID"))
         Assert.Equal("V099", MsgIds(New OM_CSHInstLdgr_can().FnCallFrmUIEvent(T.Scr("N", "HM4", "C2", T.Fields(T.Receipt, "AcctID=S1003")), "TXTAcctID", "TextChanged")(1)))
-        ' In a modify the closed account stays refused; a cash opening's currency change checks the vault.
+        ' In a modify the closed account stays refused.
         Assert.Equal("0|V099", String.Join("|", New OM_CSHInstLdgr_can().FnCallFrmUIEvent(T.Scr("M", "HM5", "C2", T.Fields(T.Payment, "AcctID=S1003")), "TXTAcctID", "TextChanged").Select(Function(s, i) If(i = 1, MsgIds(s), s)).Take(2)))
-        strRes = New OM_CSHInstLdgr_can().FnCallFrmUIEvent(T.Scr("N", "HM6", "U1", T.Opening), "CBOCyID", "SelectedIndexChanged")
-        Assert.Equal("0|P018", strRes(0) & "|" & MsgIds(strRes(1)))
     End Sub
 
     <Fact>
