@@ -219,7 +219,7 @@ Public Class OM_CashierEntity
                     ' FnFetchFrmUnAuth returns something other than "0", only this screen's entry
                     ' is queued.
                     If _ParentMnuId <> "" And StrLclRet(0) = "-1" Then
-                        StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrChangXML, strBrID)
+                        StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, strBrID)
                         If StrLclRet(0) = "0" Then
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, _ParentXML)
                             If StrLclRet(0) = "-1" Then
@@ -269,24 +269,18 @@ Public Class OM_CashierEntity
                 ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                 StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
 
-                ' Slot 0 is set to "-1" after commit or rollback has already happened. The caller
-                ' sees "-1" on both outcomes, and the result is carried only by the messages in
-                ' slot 1.
-                StrLclRet(0) = "-1"
-
+                ' Slot 0 keeps the outcome: "-1" committed, "0" rolled back.
                 Return StrLclRet
             ElseIf strmode = "MC" Then
 
                 'MC Modify check
                 objbl.ScrXmlSchema = _ScrXmlSchema
-                ' A key-validation failure in this branch returns "-1" in slot 0, not "0". The
-                ' message in slot 1 is the only sign of it.
+                ' A key-validation failure in this branch returns "0" in slot 0 with its message.
                 StrLclRet = objbl.FnKeyvaldtn(struniqueid, objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg))
                 If StrLclRet(0) = "0" Then
                     strerrmsg = StrLclRet(1)
                     ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                    StrLclRet(0) = "-1"
                     Return StrLclRet
                 End If
 
@@ -337,7 +331,7 @@ Public Class OM_CashierEntity
                             If _ParentMnuId <> "" Then
                                 StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, strBrID)
                                 If StrLclRet(0) = "0" Then
-                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strBrID, "", strScrMnVal, strCrtdBy, strCrtdDt, _ParentXML)
+                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, _ParentXML)
                                     If StrLclRet(0) = "-1" Then
                                         StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strscreenxml)
                                         If StrLclRet(0) <> "-1" Then StrLclRet(0) = "0"
@@ -505,10 +499,10 @@ Public Class OM_CashierEntity
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strtxnflag = "Y"
 
-                ' The next line overwrites the result of FnReject, so only the master update
-                ' decides commit or rollback.
+                ' The master is marked rejected only when the queue reject succeeded; both decide
+                ' commit or rollback.
                 StrLclRet = objuna.FnReject(struniqueid, strscreen, strScrMnVal, strBrID)
-                StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objtheysdll.FnDSToXML(ds), AllowOverride, strAprvdYN, strRecordModStatus)
+                If StrLclRet(0) = "-1" Then StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objtheysdll.FnDSToXML(ds), AllowOverride, strAprvdYN, strRecordModStatus)
 
                 ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                 If StrLclRet(0) = "-1" Then
