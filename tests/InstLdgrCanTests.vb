@@ -70,7 +70,7 @@ Public Class InstLdgrCanTests
 
     <Fact>
     Public Sub Payment_QueuedModifiedApproved_OrRejected()
-        T.SeedWith(T.CounterOpen, T.Pending)
+        T.SeedWith(T.CounterOpen, T.Pending, T.SecondPayment)
         Assert.Equal("P006,P023", MsgIds(PostPayment()(1)))
         Assert.Equal("0|200|200", T.Dues(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("V", "HM5", "C2", T.Payment))(1), "S1001", T.PendingCols))
         Assert.Equal("0|200|200", T.Dues(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("V", "HM5", "C2", T.Fields(T.Payment, T.OtherDues)))(1), "S1001", T.PendingCols))
@@ -78,6 +78,7 @@ Public Class InstLdgrCanTests
         Assert.Contains("Amount=""400""", Value(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("M", "HM5_ABB", "C2", T.Payment))(1), "//TBLCONTROL/OprtnDet_GrdXml"))
         Assert.Equal("P001", MsgIds(New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("MC", "HM5", "C2", T.Fields(T.Payment, T.TwoItems("CSHPAY", "300", "150"), T.Denom("50", "0", "9"))), False)(1)))
         Assert.Equal("V002", MsgIds(New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("MC", "HM5", "C2", T.Fields(T.Payment, T.Item("CSHPAY", "S1001", "0"))), False)(1)))
+        Assert.Equal("0|CSHPAY", New OM_CSHInstLdgr_can().FnSetToDB(T.OtherOperation(), False)(0) & "|" & Scalar("SELECT OprtnID FROM FRW_tUnAuthTxn"))
         Assert.Equal("1:300.00,2:150.00|450.00", Scalar("SELECT string_agg(InsGrpSlNo || ':' || TxnAmt, ',' ORDER BY InsGrpSlNo) || '|' || (SELECT SUM(IssdAmt) FROM CSH_tDenomDetl) FROM CSH_tInstLdgr"))
         Dim strRes() As String = New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("U", "HM5", "U2", "PK=" & Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuthTxn")))
         Assert.Equal("-1|1", strRes(0) & "|" & Value(strRes(1), "//CSH_tInstLdgrHdr/InsGrpID"))

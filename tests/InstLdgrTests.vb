@@ -214,6 +214,13 @@ Public Class InstLdgrTests
         Assert.Equal("1", Scalar("SELECT COUNT(*) FROM CSH_tInstLdgr_His"))
         Dim strView() As String = New OM_CSHDenmView().FnSetToDB(Req("E", "DENM", "<TBLCONTROL><IsDenmReq /><BusnDt /><CSHDenmDetl_GetDenMode /><AcctID /><CSHDenmDetl_DenomXml /><CSHDenmDetl_DenomDet /></TBLCONTROL><CSH_tCashierEntity><CashierID>C2</CashierID><BrID /></CSH_tCashierEntity>"), False)
         Assert.Contains("Amount=""6500.00""", Value(strView(1), "//TBLCONTROL/CSHDenmDetl_DenomDet"))
+        ' A waiting entry of two operations numbers its items on from one operation to the next.
+        SeedWith(CounterOpen, "INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType) VALUES ('CSHDEP', 'Cash deposit', 'HM4', 'SB01', 'RECEIPTS')", "INSERT INTO SAM_tOprtnOptn VALUES ('CSHDEP', 'Principal', 'Y', 1)", "INSERT INTO FRW_tTxnApprv VALUES ('CSHDEP', 'Y')")
+        Dim strSecond As String = Item("CSHDEP", "S1001", "500").Replace("InsGrpSlNo=""1""", "InsGrpSlNo=""2""")
+        strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("NC", "HM4", "C2", Fields(Receipt, Item("CSHRCPT", "S1001", "1500").Replace(vbLf & "</NewDataSet>", strSecond.Substring(strSecond.IndexOf(vbLf))))), False)
+        Assert.Equal("-1", strRes(0))
+        Dim strBO As String = Value(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM4", "C2", Receipt))(1), "//TBLCONTROL/BOXML")
+        Assert.Equal("1,2", String.Join(",", strBO.Split("|"c).Select(Function(s) Doc(s).SelectSingleNode("//ITEMDET/@HdrUnqID").Value)))
     End Sub
 
     <Fact>
@@ -226,6 +233,12 @@ Public Class InstLdgrTests
         strRes = New OM_CSHInstLdgr().FnSetToDB(FailedThenValid(), False)
         Assert.Equal("0|0", strRes(0) & "|" & Scalar("SELECT COUNT(*) FROM CSH_tInstLdgr"))
     End Sub
+
+    ' A second payment operation of the menu, and a modify of the payment into it.
+    Friend Const SecondPayment As String = "INSERT INTO SAM_tOprtn (OprtnID, OprtnName, MnuID, PrdID, OprtnType, ShowApprop) VALUES ('CSHPAY2', 'Cash payment 2', 'HM5', 'SB01', 'PAYMENTS', 'Y')"
+    Friend Shared Function OtherOperation() As String
+        Return Scr("MC", "HM5", "C2", Fields(Payment, Item("CSHPAY2", "S1001", "400")))
+    End Function
 
     ' A receipt whose first item, on the closed S1003, fails and whose second is valid.
     Friend Shared Function FailedThenValid() As String
@@ -241,7 +254,7 @@ Public Class InstLdgrTests
 
     <Fact>
     Public Sub Payment_IsQueued_ModifiedAndApprovedByAnotherUser()
-        SeedWith(CounterOpen)
+        SeedWith(CounterOpen, SecondPayment)
         Dim strRes() As String = PostPayment()
         Assert.Equal("-1|P006,P023", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("U|1", Scalar("SELECT (SELECT Status FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn)"))
@@ -249,9 +262,11 @@ Public Class InstLdgrTests
         strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("MC", "HM5", "C2", Fields(Payment, TwoItems("CSHPAY", "300", "150"), Denom("50", "0", "9"))), False)
         Assert.Equal("-1|P001", strRes(0) & "|" & MsgIds(strRes(1)))
         Assert.Equal("1:300.00:C2,2:150.00:C2|450.00", Scalar("SELECT string_agg(InsGrpSlNo || ':' || TxnAmt || ':' || LstModBy, ',' ORDER BY InsGrpSlNo) || '|' || (SELECT SUM(IssdAmt) FROM CSH_tDenomDetl) FROM CSH_tInstLdgr"))
-        ' A modify that fails validation tells why.
+        ' A modify that fails validation tells why; one whose operation has no waiting line changes nothing.
         strRes = New OM_CSHInstLdgr().FnSetToDB(Scr("MC", "HM5", "C2", Fields(Payment, Item("CSHPAY", "S1001", "0"))), False)
         Assert.Equal("0|V002", strRes(0) & "|" & MsgIds(strRes(1)))
+        strRes = New OM_CSHInstLdgr().FnSetToDB(OtherOperation(), False)
+        Assert.Equal("0|V038|CSHPAY", strRes(0) & "|" & MsgIds(strRes(1)) & "|" & Scalar("SELECT OprtnID FROM FRW_tUnAuthTxn"))
         Dim FnApprove = Function(strUser As String) New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", strUser, Fields(Payment, TwoItems("CSHPAY", "300", "150"))), False)
         Assert.Equal("P007", MsgIds(FnApprove("C2")(1)))
         ' An approval whose first operation has nothing waiting approves nothing.
