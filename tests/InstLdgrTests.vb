@@ -150,6 +150,7 @@ Public Class InstLdgrTests
     ' S1001 owes 100 pending from before and 500 of this period.
     Friend Const Pending As String = "INSERT INTO SAM_tAcctDues VALUES ('B1', 'SB01', 'S1001', '1', 'Principal', 'Y', 100, 100, 500, 500)"
     Friend Shared ReadOnly PendingCols() As String = {"PrevPendingAmt", "CurrPendingAmt", "PendAmt"}
+    Friend Const Amounts As String = "SELECT string_agg(TxnAmt::text, ',' ORDER BY InsGrpSlNo) FROM CSH_tInstLdgr"
     Friend Const Waiting As String = "SELECT (SELECT string_agg(DISTINCT Status, ',') FROM CSH_tInstLdgr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuthTxn)"
     Friend Const OtherDues As String = "ActualApp=<Apprptn><ApprRec BrID=""B1"" PrdID=""SB01"" AcctID=""S9"" /></Apprptn>"
 
@@ -267,6 +268,7 @@ Public Class InstLdgrTests
         Assert.Equal("0|V002", strRes(0) & "|" & MsgIds(strRes(1)))
         strRes = New OM_CSHInstLdgr().FnSetToDB(OtherOperation(), False)
         Assert.Equal("0|V038|CSHPAY", strRes(0) & "|" & MsgIds(strRes(1)) & "|" & Scalar("SELECT OprtnID FROM FRW_tUnAuthTxn"))
+        Assert.Equal("0|300.00,150.00", New OM_CSHInstLdgr().FnSetToDB(Scr("MC", "HM5", "C2", Fields(Payment, TwoItems("CSHPAY", "0", "160"))), False)(0) & "|" & Scalar(Amounts))
         Dim FnApprove = Function(strUser As String) New OM_CSHInstLdgr().FnSetToDB(Scr("A", "HM5", strUser, Fields(Payment, TwoItems("CSHPAY", "300", "150"))), False)
         Assert.Equal("P007", MsgIds(FnApprove("C2")(1)))
         ' An approval whose first operation has nothing waiting approves nothing.
@@ -298,6 +300,7 @@ Public Class InstLdgrTests
         Assert.Equal("-1|U|1", strRes(0) & "|" & Value(strRes(1), "//SESSION/EVRECSTATUS") & "|" & Value(strRes(1), "//TBLCONTROL/OprtnDet_GridRecCnt"))
         Assert.Contains("Amount=""400""", Value(strRes(1), "//TBLCONTROL/OprtnDet_GrdXml"))
         Assert.Contains("IssdAmt>400.00<", Value(strRes(1), "//TBLCONTROL/CSHDenmDetl_DenomXml"))
+        Assert.Equal("Apprptn", Doc(Value(strRes(1), "//TBLCONTROL/PendingApp")).DocumentElement.Name)
         ' The 400 clears the earlier 100 pending, then 300 of the current 500, with or without other dues held.
         Assert.Equal("0|200|200", Dues(strRes(1), "S1001", PendingCols))
         Assert.Equal("0|200|200", Dues(FetchPayment("V", OtherDues)(1), "S1001", PendingCols))
