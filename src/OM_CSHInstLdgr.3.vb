@@ -398,6 +398,8 @@ FnEnd:
 
                 Next
                 dsCsh.Tables("TBLCONTROL").Rows(0).Item("OprtnDet_GridRecCnt") = intCnt
+                ' The cash lines of every entry are matched below, not only the last entry's.
+                dsDenomDet = dsCash
 
                 strDenDetDs = New DataSet
                 strDenDetDs.Tables.Add("Table")
@@ -419,17 +421,17 @@ FnEnd:
                         ' The total restarts for each grid row before the matching cash lines are
                         ' summed.
                         dblTxnAmount = 0
-                        For intCntr = 0 To dsCash.Tables(0).Rows.Count - 1
-                            ' Only TCSH or BCSH lines of any entry that match the grid row on
-                            ' currency, amount, account and InsGrpSlNo add to that row's cash total.
-                            If dsCash.Tables(0).Rows(intCntr).Item("CyID") = dsGrid.Tables(0).Rows(inti).Item("Cy") _
-                             And dsCash.Tables(0).Rows(intCntr).Item("TxnAmount") = dsGrid.Tables(0).Rows(inti).Item("Amount") _
-                             And dsCash.Tables(0).Rows(intCntr).Item("AcctID") = dsGrid.Tables(0).Rows(inti).Item("AcctID") _
-                             And (dsCash.Tables(0).Rows(intCntr).Item("Option") = "TCSH" _
-                             Or dsCash.Tables(0).Rows(intCntr).Item("Option") = "BCSH") And dsCash.Tables(0).Rows(intCntr).Item("InsGrpSlNo") = dsGrid.Tables(0).Rows(inti).Item("InsGrpSlNo") Then
+                        For intCntr = 0 To dsDenomDet.Tables(0).Rows.Count - 1
+                            ' Only TCSH or BCSH lines that match the grid row on currency, amount,
+                            ' account and InsGrpSlNo add to that row's cash total.
+                            If dsDenomDet.Tables(0).Rows(intCntr).Item("CyID") = dsGrid.Tables(0).Rows(inti).Item("Cy") _
+                             And dsDenomDet.Tables(0).Rows(intCntr).Item("TxnAmount") = dsGrid.Tables(0).Rows(inti).Item("Amount") _
+                             And dsDenomDet.Tables(0).Rows(intCntr).Item("AcctID") = dsGrid.Tables(0).Rows(inti).Item("AcctID") _
+                             And (dsDenomDet.Tables(0).Rows(intCntr).Item("Option") = "TCSH" _
+                             Or dsDenomDet.Tables(0).Rows(intCntr).Item("Option") = "BCSH") And dsDenomDet.Tables(0).Rows(intCntr).Item("InsGrpSlNo") = dsGrid.Tables(0).Rows(inti).Item("InsGrpSlNo") Then
 
-                                dblTxnAmount = dblTxnAmount + dsCash.Tables(0).Rows(intCntr).Item("TxnAmount")
-                                strTxnType = dsCash.Tables(0).Rows(intCntr).Item("Option")
+                                dblTxnAmount = dblTxnAmount + dsDenomDet.Tables(0).Rows(intCntr).Item("TxnAmount")
+                                strTxnType = dsDenomDet.Tables(0).Rows(intCntr).Item("Option")
                                 strCyID = dsGrid.Tables(0).Rows(inti).Item("Cy")
                                 blnStatus = True
                             End If

@@ -341,6 +341,7 @@ AllMsgExit:
                 End If
             Next intk
             dsCsh.Tables("TBLCONTROL").Rows(0)("OprtnDet_GridRecCnt") = intRecCnt
+            ds = dsCash
 
             Dim dsdenomdet As New DataSet
             Dim dcCol1 As DataColumnCollection
@@ -361,19 +362,19 @@ AllMsgExit:
 
                 For inti = 0 To dsRes.Tables(0).Rows.Count - 1
                     dblTxnAmount = 0
-                    ' dsCash holds the rows of every strXML entry, all matched against the grid.
-                    For intRow = 0 To dsCash.Tables(0).Rows.Count - 1
+                    ' ds holds the rows of every strXML entry, all matched against the grid.
+                    For intRow = 0 To ds.Tables(0).Rows.Count - 1
                         ' A grid row counts as cash only if a TCSH or BCSH row matches its
                         ' currency, amount, account and serial number. Every matching row adds its
                         ' TxnAmount.
-                        If dsCash.Tables(0).Rows(intRow)("CyID") = dsRes.Tables(0).Rows(inti)("Cy") And _
-                        dsCash.Tables(0).Rows(intRow)("TxnAmount") = dsRes.Tables(0).Rows(inti)("Amount") And _
-                        dsCash.Tables(0).Rows(intRow)("AcctID") = dsRes.Tables(0).Rows(inti)("AcctID") And _
-                        (dsCash.Tables(0).Rows(intRow)("Option") = "TCSH" Or dsCash.Tables(0).Rows(intRow)("Option") = "BCSH") And _
-                        dsCash.Tables(0).Rows(intRow)("InsGrpSlNo") = _
+                        If ds.Tables(0).Rows(intRow)("CyID") = dsRes.Tables(0).Rows(inti)("Cy") And _
+                        ds.Tables(0).Rows(intRow)("TxnAmount") = dsRes.Tables(0).Rows(inti)("Amount") And _
+                        ds.Tables(0).Rows(intRow)("AcctID") = dsRes.Tables(0).Rows(inti)("AcctID") And _
+                        (ds.Tables(0).Rows(intRow)("Option") = "TCSH" Or ds.Tables(0).Rows(intRow)("Option") = "BCSH") And _
+                        ds.Tables(0).Rows(intRow)("InsGrpSlNo") = _
                         dsRes.Tables(0).Rows(inti)("InsGrpSlNo") Then
-                            dblTxnAmount = dblTxnAmount + dsCash.Tables(0).Rows(intRow)("TxnAmount")
-                            strStr = dsCash.Tables(0).Rows(intRow)("Option")
+                            dblTxnAmount = dblTxnAmount + ds.Tables(0).Rows(intRow)("TxnAmount")
+                            strStr = ds.Tables(0).Rows(intRow)("Option")
                             strCyID = dsRes.Tables(0).Rows(inti)("Cy")
                             blnStatus = True
 
