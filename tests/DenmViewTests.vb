@@ -16,12 +16,6 @@ Public Class DenmViewTests
              "('CSH', 'G7', 'B1', '2026-12-14', 'INR', 500, 9, 4500, 0, 0), ('VLT', 'V100', 'B1', '2026-12-15', 'INR', 2000, 10, 20000, 0, 0), ('CSH', 'G7', 'B1', '2026-12-15', 'USD', 50, 2, 100, 0, 0)")
     End Sub
 
-    ' The totals of the denominations, "CyID Amount" a currency.
-    Private Shared Function DenomTotal(ByVal strXml As String) As String
-        Dim strDet As String = Value(strXml, "//TBLCONTROL/CSHDenmDetl_DenomDet")
-        Return String.Join(",", Doc(strDet).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value))
-    End Function
-
     <Fact>
     Public Sub InitPage_FillsDenmReqDateBranchAndClearsStatus()
         SeedCash()

@@ -104,14 +104,14 @@ Public Class InstLdgrCanTests
         Dim strRes() As String = New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("GC", "HM4", "C2", T.Fields(T.Receipt, T.TwoItems("CSHRCPT", "1800", "200"), "PK=1")), False)
         Assert.Equal("-1|0|1800.00,200.00", strRes(0) & "|" & Scalar("SELECT COUNT(*) FROM FRW_tDraft") & "|" & Scalar("SELECT string_agg(TxnAmt::text, ',' ORDER BY InsGrpSlNo) FROM CSH_tInstLdgr"))
         Call New OM_CSHInstLdgr_can().FnSetToDB(T.Scr("NF", "HM4", "C2", T.Fields(T.Receipt, T.JoinedEntries)), False)
-        Assert.Equal("INR 2000,USD 100", T.DenomTotals(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("G", "HM4", "C2", "PK=" & Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")))(1)))
+        Assert.Equal("INR 2000,USD 100", DenomTotal(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("G", "HM4", "C2", "PK=" & Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")))(1)))
     End Sub
 
     <Fact>
     Public Sub CashOpening_Waiting_ShowsOneTotalACurrency()
         T.SeedWith(T.VaultOpen, "INSERT INTO FRW_tTxnApprv VALUES ('CSHOPEN', 'Y')")
         Assert.Equal("P006,P023", MsgIds(New OM_CSHInstLdgr_can().FnSetToDB(T.TwoOpenings(), False)(1)))
-        Assert.Equal("INR 5000", T.DenomTotals(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("V", "HM6", "U1", T.Opening))(1)))
+        Assert.Equal("INR 5000", DenomTotal(New OM_CSHInstLdgr_can().FnFetchFrmDB(T.Scr("V", "HM6", "U1", T.Opening))(1)))
     End Sub
 
     <Fact>

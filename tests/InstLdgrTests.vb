@@ -353,7 +353,7 @@ Public Class InstLdgrTests
         SeedWith(VaultOpen, "INSERT INTO FRW_tTxnApprv VALUES ('CSHOPEN', 'Y')")
         strRes = New OM_CSHInstLdgr().FnSetToDB(TwoOpenings(), False)
         Assert.Equal("-1|P006,P023", strRes(0) & "|" & MsgIds(strRes(1)))
-        Assert.Equal("INR 5000", DenomTotals(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM6", "U1", Opening))(1)))
+        Assert.Equal("INR 5000", DenomTotal(New OM_CSHInstLdgr().FnFetchFrmDB(Scr("V", "HM6", "U1", Opening))(1)))
     End Sub
 
     ' A cash opening of 3000 and 2000 for C2.
@@ -378,7 +378,7 @@ Public Class InstLdgrTests
         ' A draft of entries joined by "|", the last one empty: the cash of every entry counts, one row a currency.
         Call New OM_CSHInstLdgr().FnSetToDB(Scr("NF", "HM4", "C2", Fields(Receipt, JoinedEntries)), False)
         strRes = New OM_CSHInstLdgr().FnFetchFrmDB(Scr("G", "HM4", "C2", "PK=" & Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")))
-        Assert.Equal("INR 2000,USD 100", DenomTotals(strRes(1)))
+        Assert.Equal("INR 2000,USD 100", DenomTotal(strRes(1)))
     End Sub
 
     Friend Shared ReadOnly Property JoinedEntries As String
@@ -387,11 +387,6 @@ Public Class InstLdgrTests
             Return "BOXML=" & FnEntry("1500", "INR", "1") & "|" & FnEntry("100", "USD", "2") & "|" & FnEntry("500", "INR", "3") & "|"
         End Get
     End Property
-
-    ' The denominations' totals, "CyID Amount" a currency.
-    Friend Shared Function DenomTotals(ByVal strXml As String) As String
-        Return String.Join(",", Doc(Value(strXml, "//TBLCONTROL/CSHDenmDetl_DenomDet")).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value))
-    End Function
 
     <Fact>
     Public Sub Lists_OperationsOfTheMenu_CashiersOfTheBranch_AndTheCashierOfAnEntry()

@@ -47,4 +47,10 @@ Public Module Screen
     Public Function MsgIds(ByVal strXml As String) As String
         Return String.Join(",", Doc(strXml).SelectNodes("/SCREEN/ERRMSG/MSG/MSGID").Cast(Of XmlNode)().Select(Function(n) n.InnerText))
     End Function
+
+    ''' <summary>The totals of the answer's denominations, "CyID Amount" a currency.</summary>
+    Public Function DenomTotal(ByVal strXml As String) As String
+        Dim strDet As String = Value(strXml, "//TBLCONTROL/CSHDenmDetl_DenomDet")
+        Return String.Join(",", Doc(strDet).SelectNodes("//ITEMDET").Cast(Of XmlNode)().Select(Function(n) n.Attributes("CyID").Value & " " & n.Attributes("Amount").Value))
+    End Function
 End Module
