@@ -352,14 +352,13 @@ Public Class OM_CSHDenmView
                 ' When the sum call does not return "-1", its own result array is returned
                 ' unchanged and the XML built from the detail step is dropped.
                 If strRtnVal(0) = "-1" Then
-                    Dim dsTemp As New DataSet
+                    Dim dsTemp As DataSet
                     Dim dsTable As New DataSet
                     Dim dcTablCols As DataColumnCollection
                     Dim drTableTemp As DataRow
                     Dim intI As Integer
                     Dim intTempI As Integer
 
-                    dsTable = New DataSet()
                     dsTable.Tables.Add("Table")
                     dcTablCols = dsTable.Tables(0).Columns
                     dsTable.Tables(0).TableName = "ITEMDET"

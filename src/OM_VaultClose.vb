@@ -19,7 +19,7 @@ Public Class OM_VaultClose
 
 
 
-#Region "A-1. Variable Declaration"
+#Region "Variable Declaration"
     Dim objDenom As New TL.FRW.TTDenomination.clsDenomination
     Dim objBbkConfig As New TL.FRW.CBS_Config.CBS_Config
     Dim objBConfg As New TL.FRW.CBS_Config.CBS_Config
@@ -192,7 +192,6 @@ Public Class OM_VaultClose
 
                     If StrLclRet(0) = "0" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P018", "PROCESS", objTDll.FNReadResource("P018", strlang, "MSG"), "")
-                        StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     Else
 
@@ -202,7 +201,6 @@ Public Class OM_VaultClose
                         If StrLclRet(0) = "-1" Then
                             ' A "-1" from FuncVaultUpdate adds message P017 and leads to commit.
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P017", "PROCESS", objTDll.FNReadResource("P017", strlang, "MSG"), "")
-                            StrLclRet(1) = strerrmsg
                             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                         Else
 
@@ -402,12 +400,11 @@ Public Class OM_VaultClose
 
                     If strvalue(0) = "-1" Then
 
-                        Dim DsDenmDetls1 As New DataSet
+                        Dim DsDenmDetls1 As DataSet
                         Dim DsDenmDetls As New DataSet
                         Dim nRowCnt As Integer
 
 
-                        DsDenmDetls = New DataSet  'Data Set Creation
                         DsDenmDetls.Tables.Add("Table")
 
 
@@ -461,7 +458,7 @@ Public Class OM_VaultClose
                 strvalue(0) = "-1"
                 ds.Tables("TBLCONTROL").Rows(0)("CSHDenmDetl_DenomXml") = ""
             End If
-            Return (strvalue(0))
+            Return strvalue(0)
         Catch
             Throw
         Finally
@@ -469,7 +466,7 @@ Public Class OM_VaultClose
         End Try
     End Function
 
-#Region "A-2. XMLSchema Property"
+#Region "XMLSchema Property"
 
     ''' <summary>
     ''' Sets XMLSchema, read by FnAsgnXMLToStrVar and by the parse in FnSetToDB, and _ScrXmlSchema,

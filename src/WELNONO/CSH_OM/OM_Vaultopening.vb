@@ -34,13 +34,12 @@ Public Class OM_Vaultopening
 
     Private objdal As New WELNONO.CSH_DAL.DAL_VaultOpening
     Private objxmlmsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-    Dim objsys As New WELNONO.DAL_WELNONO.clsWELNONO
+    Dim objWELNONO As New WELNONO.DAL_WELNONO.clsWELNONO
     Dim objWELNONOGEN As New WELNONO.WELNONOGEN.clsWELNONOGEN
-    Dim objtheysdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
     Dim objdraft As New WELNONOFRW.FRW.TTDraft.DAL_Draft
     Dim objuna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
     Dim objDATxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
-    Dim objthedll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+    Dim objStrManip As New WELNONOFRW.FRW.TTDeveloper.StrManip
     Dim objconfig As New WELNONOFRW.FRW.CBS_Config.CBS_Config
     Dim objbl As New WELNONO.CSH_BL.BL_VaultOpening
     Dim objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
@@ -87,7 +86,7 @@ Public Class OM_Vaultopening
             objDATxn.FuncCreateConnection(strunqid, strconn)
             resarr2 = objdal.FnCsh_sSelStatView(strunqid, strbrid, strbusndt)
             If resarr2(0) = "1" Then
-                dsout = objthedll.FnXMLToDS(resarr2(1), "")
+                dsout = objStrManip.FnXMLToDS(resarr2(1), "")
                 If dsout.Tables.Count <> 0 Then
                     If dsout.Tables(0).Rows.Count <> 0 Then
                         ds.Tables("CSH_tVaultDetls").Rows(0)("Status") = dsout.Tables(0).Rows(0)("Status")
@@ -144,18 +143,18 @@ Public Class OM_Vaultopening
                     strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                     StrRet = objdal.FnCsh_sSelStatHis(strunqid, strPKID)
                     If StrRet(0) <> "-1" Then
-                        dsout = objthedll.FnXMLToDS(StrRet(1), "")
+                        dsout = objStrManip.FnXMLToDS(StrRet(1), "")
                         If dsout.Tables(0).Rows(0)("Status") = "O" Then
                             dsout.Tables(0).Rows(0)("Status") = "Open"
                         End If
                         dsout.DataSetName = "DETAIL"
                         dsout.Tables(0).TableName = "CSH_tVaultDetls"
                         StrLclRet(0) = "-1"
-                        objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, strbrid, "N", "N")
+                        objWELNONO.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, strbrid, "N", "N")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsout, StrErrMsg)
                     Else
                         StrLclRet(0) = "1"
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objthedll.FNReadResource("V017", strLang, "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objStrManip.FNReadResource("V017", strLang, "MSG"), "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsout, StrErrMsg)
                         Return StrLclRet
                     End If
@@ -173,7 +172,7 @@ Public Class OM_Vaultopening
                     End If
                     StrRet = objdal.FnCsh_sSelStatView(strunqid, strbrid, strbusndt)
                     If StrRet(0) = "1" Then
-                        dsout = objthedll.FnXMLToDS(StrRet(1), "")
+                        dsout = objStrManip.FnXMLToDS(StrRet(1), "")
                         If dsout.Tables(0).Rows(0)("Status") = "O" Then
                             dsobj.Tables("CSH_tVaultDetls").Rows(0)("Status") = "Open"
                         End If
@@ -181,7 +180,7 @@ Public Class OM_Vaultopening
                     dsobj.Tables("TBLCONTROL").Rows(0)("CSHDenmDetl_GetDenMode") = "V"
                     FnGetDenomDet(dsobj)
                     StrLclRet(0) = "-1"
-                    objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, "Y", "N", "N")
+                    objWELNONO.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, "Y", "N", "N")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
 
@@ -223,7 +222,6 @@ Public Class OM_Vaultopening
                     StrLclRet = objbl.FnchkStat(strunqid, XMLStr)
                     If AllowOverride = True Then
                         StrLclRet(0) = "-1"
-                    Else
                     End If
                     If StrLclRet(0) <> "0" Then
                         StrRet3 = objuna.FnChkApprv(strunqid, strMnuID)
@@ -244,11 +242,11 @@ Public Class OM_Vaultopening
                         FnAssignToDS(dsobj, "CRTDDT", strCrtdDt)
                         dsobj.Tables("CSH_tVaultDetls").Rows(0)("Status") = "O"
                         dsobj.Tables("TBLCONTROL").Rows(0)("CSHDenmDetl_DenomXml") = ""
-                        strDBXMl = objthedll.FnDSToXML(dsobj)
+                        strDBXMl = objStrManip.FnDSToXML(dsobj)
                         If AllowOverride = True Then
                             FnAssignToDS(dsobj, "LSTMODBY", strUsrID)
                             FnAssignToDS(dsobj, "LSTMODDT", strCrtdDt)
-                            strDBXMl = objthedll.FnDSToXML(dsobj)
+                            strDBXMl = objStrManip.FnDSToXML(dsobj)
                             StrLclRet = objdal.Fn_CSH_tVaultDetls_UPD(strunqid, strMnuID, strDBXMl, AllowOverride)
                             StrErrMsg = StrLclRet(1)
                         Else
@@ -307,9 +305,8 @@ Public Class OM_Vaultopening
                     strres = objdal.Fn_CSH_sSelVaultDenomSum(strunqid, "VLT", strcash, strbrid, strbusndt)
                     If strres(0) = "-1" Then
                         Dim cash As Integer
-                        Dim dsDensum As New DataSet
+                        Dim dsDensum As DataSet
                         Dim ds1 As New DataSet
-                        ds1 = New DataSet
                         ds1.Tables.Add("Table")
                         coll = ds1.Tables(0).Columns
                         ds1.Tables(0).TableName = "ITEMDET"
@@ -320,7 +317,7 @@ Public Class OM_Vaultopening
                             .Add("Amount", System.Type.GetType("System.String"))
                             .Add("DenAmt", System.Type.GetType("System.String"))
                         End With
-                        dsDensum = objthedll.FnXMLToDS(strres(1), "")
+                        dsDensum = objStrManip.FnXMLToDS(strres(1), "")
                         dr = ds1.Tables(0).NewRow
                         ds1.Tables(0).Rows.Add(dr)
                         For i As Integer = 0 To dsDensum.Tables(0).Rows.Count - 1
@@ -332,7 +329,7 @@ Public Class OM_Vaultopening
                             End With
                             cash = cash + 1
                         Next
-                        dsDen.Tables("TBLCONTROL").Rows(0)("CSHDenmDetl_DenomDet") = objthedll.FnXMLInAttrFrmt(ds1)
+                        dsDen.Tables("TBLCONTROL").Rows(0)("CSHDenmDetl_DenomDet") = objStrManip.FnXMLInAttrFrmt(ds1)
                         strres(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     Else
                         strres(0) = "-1"
@@ -357,8 +354,7 @@ Public Class OM_Vaultopening
 
     Private Function FnAssgnEvToStr(ByVal strXML As String, ByRef Coln() As VB.Collection, ByRef DS As DataSet)
         DS = New DataSet
-        Dim appdsUIXML As DataSet
-        appdsUIXML = New DataSet
+        Dim appdsUIXML As New DataSet
         objxmlmsg.FuncGetXMLString(strXML, colnEntVar, DS, StrErrMsg, _ScrXmlSchema)
         objxmlmsg.FuncGetXMLString(strXML, appdsUIXML, DS, StrErrMsg)
         strScrID = appdsUIXML.Tables(0).Rows(0)("evScrId")
@@ -374,7 +370,7 @@ Public Class OM_Vaultopening
         strbrid = appdsUIXML.Tables(0).Rows(0)("evBrId")
         strbusndt = appdsUIXML.Tables(0).Rows(0)("evBusnsDt")
         strScrMVal = strbrid & "|" & strbusndt
-        strscreenxml = objthedll.FnDSToXML(DS)
+        strscreenxml = objStrManip.FnDSToXML(DS)
         strPKID = DS.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
     End Function
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
