@@ -9,9 +9,6 @@ Imports WELNONOFRW.FRW
 Namespace OM
 Partial Public Class OM_CSHInstLdgr
 
-#Region "Variable Declaration"
-#End Region
-
 #Region "BO Functions"
 
     ''' <summary>

@@ -7,8 +7,6 @@ Imports TTDataAccess.FRW.TTDataAccess
 Imports System.Xml
 Namespace OM
     Partial Public Class OM_CSHInstLdgr
-#Region " Local variables of OM_CSHInstLdgr "
-#End Region
 #Region "OM_CSHInstLdgr Functions"
         ''' <summary>
         ''' Returns "-1" when both the operation and the vault account lookups succeed, otherwise

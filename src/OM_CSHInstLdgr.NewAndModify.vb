@@ -335,7 +335,7 @@ Partial Public Class OM_CSHInstLdgr
             BoValdnRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCsh, StrErrMsg)
 
             'Return to Business layer.
-            Return (BoValdnRet)
+            Return BoValdnRet
         Catch
             ' strTxnFlg is set right after the transaction begins, so a failure before that does
             ' not roll back. The Finally closes the connection on every path.
@@ -475,7 +475,7 @@ Partial Public Class OM_CSHInstLdgr
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "Process", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                 DAXMLRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCsh, StrErrMsg)
             End If
-            Return (DAXMLRet)
+            Return DAXMLRet
         Catch
             If strTxnFlg = "Y" Then
                 objTxn.FuncRollbackTransaction(strUniqueID)

@@ -7,10 +7,6 @@ Imports WELNONOFRW
 
 Namespace OM
     Partial Public Class OM_CSHInstLdgr
-#Region "Declaration"
-
-#End Region
-
 #Region "Functions For Misce Screens"
         Private Function FnReturnDenomString(ByVal strxml As String)
             Dim dsDenomGen As DataSet
