@@ -10,10 +10,6 @@ Imports WELNONOFRW.FRW
 Namespace OM
 Partial Public Class OM_CSHInstLdgr_can
 
-#Region "Class level Variable Declaration"
-
-#End Region
-
 #Region "On Event Raise"
     ''' <summary>
     ''' Handles a changed control. Element 0 of the result is "-1" on success or "0" on a validation

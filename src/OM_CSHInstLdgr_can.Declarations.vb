@@ -12,7 +12,7 @@ Namespace OM
 
 Partial Public Class OM_CSHInstLdgr_can
 
-#Region "A-1. Variable Declaration"
+#Region "Variable Declaration"
 
     ''' <summary>
     ''' Every field is created per instance, so each OM_CSHInstLdgr_can object holds its own

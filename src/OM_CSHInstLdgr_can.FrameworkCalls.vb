@@ -1,6 +1,5 @@
 Imports System.Data
 Imports TTDataAccess.FRW.TTDataAccess
-Imports DAL_WELNONOGEN = WELNONO.CASHIERS.DAL.DAL_CSHInstLdgr
 Imports TTRules = WELNONOFRW.FRW.TTRules
 Imports TTDeveloper = WELNONOFRW.FRW.TTDeveloper
 Imports TTXMLMessage = WELNONOFRW.FRW.TTXMLMessage

@@ -2,11 +2,6 @@ Imports System.Xml
 Namespace OM
 Partial Public Class OM_CSHInstLdgr_can
 
-
-#Region "Variable Declaration"
-
-#End Region
-
     Private Function FnReturnDenomString(ByVal strxml As String)
         Try
             Dim CSHdentity As DataColumnCollection
@@ -137,7 +132,7 @@ Partial Public Class OM_CSHInstLdgr_can
                 .Item("CrtdBy") = strUserID
             End With
 
-            Return (objTdll.FnDSToXML(dsApproval))
+            Return objTdll.FnDSToXML(dsApproval)
 
         Catch ex As Exception
             Throw
