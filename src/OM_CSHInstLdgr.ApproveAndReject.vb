@@ -454,7 +454,6 @@ Partial Public Class OM_CSHInstLdgr
             For inti = 0 To strOprtnXML.Length - 1
 
                 dsHdrDet = New DataSet
-                dsSingTxn = New DataSet
                 dsSingTxn = objTdll.FnXMLToDS(strOprtnXML(inti), "")
 
                 If dsSingTxn.Tables.Count <> 0 Then

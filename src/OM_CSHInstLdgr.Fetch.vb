@@ -59,7 +59,6 @@ Namespace OM
                         With objApprval
                             strStat = .FnGETUnAuthTXN(strUniqueID, strPKID)
                         End With
-                        dsApproval = New DataSet
                         dsApproval = objTdll.FnXMLToDS(strStat(1), "")
                         strStat(0) = "0"
                         With dsApproval

@@ -71,7 +71,6 @@ Partial Public Class OM_CSHInstLdgr
             If strValdnRtn(0) = "-1" Or (strValdnRtn(0) <> "-1" And AllowOverride = True And strBRExcepType = "BRExceptions") Then
                 strTemp = objDalTxn.Fn_CSH_sSelCshAcctID(strUniqueID, strOprBrID, dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CshrID"), strMnuId, dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("OprID"), dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CyID"), strBusnDt)
                 If strTemp(0) = "-1" Then
-                    dsDum = New DataSet
                     dsDum = objTdll.FnXMLToDS(strTemp(1), "")
                     If dsDum.Tables.Count <> 0 Then
                         If dsDum.Tables(0).Rows.Count <> 0 Then
@@ -143,7 +142,6 @@ Partial Public Class OM_CSHInstLdgr
     Private Function FnBuildVaultDenomDetl() As String
         Try
             Dim ds As DataSet
-            ds = New DataSet
             ds = objTdll.FnXMLToDS(dsCsh.Tables("TBLCONTROL").Rows(0).Item("CSHDenmDetl_DenomXml"), "")
             ' No denominations (nothing to move) give no table and come back as they are. For HM6,
             ' a row with RecdCnt 5 and RecdAmt 500 becomes IssdCnt 5 and IssdAmt 500, with both

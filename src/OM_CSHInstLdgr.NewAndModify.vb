@@ -95,7 +95,6 @@ Partial Public Class OM_CSHInstLdgr
                 ' loop, so the steps after it see that failure.
                 For inti = 0 To strOprtnXML.Length - 1
                     dsHdrDet = New DataSet
-                    dsDtlXML = New DataSet()
                     dsDtlXML = objTdll.FnXMLToDS(strOprtnXML(inti), "")
                     If dsDtlXML.Tables.Count > 0 Then
                         If dsDtlXML.Tables(0).Rows.Count > 0 Then
@@ -392,7 +391,6 @@ Partial Public Class OM_CSHInstLdgr
                 strOprtnXML = strBsnsXML.Split("|"c)
                 For inti = 0 To strOprtnXML.Length - 1
                     dsCsh.Tables("TBLCONTROL").Rows(0).Item("BOXML") = strOprtnXML(inti)
-                    dsDtlXML = New DataSet()
                     dsDtlXML = objTdll.FnXMLToDS(strOprtnXML(inti), "")
                     If dsDtlXML.Tables.Count <> 0 Then
                         If dsDtlXML.Tables(0).Rows.Count <> 0 Then
