@@ -333,7 +333,6 @@ Partial Public Class OM_CSHInstLdgr_can
                 StrRetArr = objDalTxn.Fn_CSH_sSelCshAcctID(strUniqueID, strOprBrID, dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CshrID"), strMnuId, dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("OprID"), dsCsh.Tables("CSH_tInstLdgrHdr").Rows(0).Item("CyID"), strBusnDt)
 
                 If StrRetArr(0) = "-1" Then
-                    dsDum = New DataSet
                     dsDum = objTdll.FnXMLToDS(StrRetArr(1), "")
                     ' Table 0 carries the product and operation. Table 1 carries the cashier's
                     ' account, which is written to TBLCONTROL, not the header row. Without table 1

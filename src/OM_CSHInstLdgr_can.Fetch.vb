@@ -43,7 +43,6 @@ Partial Public Class OM_CSHInstLdgr_can
 
                     ' The second lookup replaces the first result; its row supplies the operation
                     ' and group IDs used below.
-                    dsApproval = New DataSet
                     dsApproval = objTdll.FnXMLToDS(strValue(1), "")
                     With dsApproval
                         If .Tables(0).Rows.Count <> 0 Then

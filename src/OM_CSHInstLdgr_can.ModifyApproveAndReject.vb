@@ -208,7 +208,6 @@ Namespace OM
                         For inti = 0 To strOprtnXML.Length - 1
                             dsHdrDet = New DataSet
                             dsCsh.Tables("TBLCONTROL").Rows(0).Item("BOXML") = strOprtnXML(inti)
-                            dsTmp = New DataSet
                             dsTmp = objTdll.FnXMLToDS(strOprtnXML(inti), "")
                             If dsTmp.Tables.Count <> 0 Then
 
