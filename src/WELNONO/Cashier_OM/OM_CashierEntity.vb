@@ -44,13 +44,12 @@ Public Class OM_CashierEntity
     Private objdal As New DAL_CashierEntity
     Private objbl As New BL_CashierEntity
     Private objxml As New FRW.TTXMLMessage.clsXMLMessage
-    Private objsys As New DAL_WELNONO.clsWELNONO
+    Private objWELNONO As New DAL_WELNONO.clsWELNONO
     Private objWELNONOGEN As New WELNONOGEN.clsWELNONOGEN
-    Private objtheysdll As New FRW.TTDeveloper.StrManip
+    Private objStrManip As New FRW.TTDeveloper.StrManip
     Private objdraft As New FRW.TTDraft.DAL_Draft
     Private objuna As New FRW.TTUnAuthorized.TTUnAuthorized
     Private objtxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
-    Private objtll As New FRW.TTDeveloper.StrManip
     Private objconfig As New FRW.CBS_Config.CBS_Config
 
 #Region "Properties"
@@ -161,7 +160,7 @@ Public Class OM_CashierEntity
                 ' The branch and account pair is rejected with V098 before approval is checked. No
                 ' transaction has been started yet at this point.
                 If objdal.Fn_CSH_tChkCshAcctID(struniqueid, ds.Tables("CSH_tCashierEntity").Rows(0)("BrID"), ds.Tables("CSH_tCashierEntity").Rows(0)("AcctID")) = "-1" Then
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V098", "Validation", objtll.FNReadResource("V098", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V098", "Validation", objStrManip.FNReadResource("V098", strLang, "MSG"), "")
                     StrLclRet(0) = "0"
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
@@ -197,16 +196,16 @@ Public Class OM_CashierEntity
                     Call FnAssignToDS(dsby, "CrtdDt", strCrtdDt)
                     Call FnAssignToDS(dsby, "CrtdBy", strCrtdBy)
                     Call FnAssignToDS(dsby, "Reject", "N")
-                    StrLclRet = objdal.FuncsCSHInsCashMasDet(struniqueid, objtheysdll.FnDSToXML(dsby), strRecordModStatus, AllowOverride)
+                    StrLclRet = objdal.FuncsCSHInsCashMasDet(struniqueid, objStrManip.FnDSToXML(dsby), strRecordModStatus, AllowOverride)
                     If StrLclRet(0) = "-1" Then
                         ' The queue keeps a snapshot of ds, not dsby. Stored screen XML therefore
                         ' has none of the flag columns added above.
-                        strScrChangXML = objtll.FnDSToXML(ds)
+                        strScrChangXML = objStrManip.FnDSToXML(ds)
 
                         If strRecordModStatus = "Y" Then
-                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P020", "PROCESS", objtll.FNReadResource("P020", strLang, "MSG"), "")
+                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P020", "PROCESS", objStrManip.FNReadResource("P020", strLang, "MSG"), "")
                         Else
-                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P006", "PROCESS", objtll.FNReadResource("P006", strLang, "MSG"), "")
+                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P006", "PROCESS", objStrManip.FNReadResource("P006", strLang, "MSG"), "")
                         End If
                     Else
                         ' A failed insert is normalised to "0". This skips the queue steps and
@@ -253,7 +252,7 @@ Public Class OM_CashierEntity
                 If strmode = "GC" And StrLclRet(0) = "-1" Then
                     StrRet = objdraft.FnDeleteDraft(struniqueid, strPKID)
                     If StrRet(0) = "0" Then
-                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P027", "PROCESS", objtll.FNReadResource("P027", strLang, "MSG"), "")
+                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P027", "PROCESS", objStrManip.FNReadResource("P027", strLang, "MSG"), "")
                         StrLclRet(0) = "0"
                     Else
                         StrLclRet(0) = "-1"
@@ -288,7 +287,7 @@ Public Class OM_CashierEntity
                     ' The account field is cleared and given focus. This writes into the last
                     ' existing TBLOMTASK row, so ds must already have one.
                     Call FnTaskGroup(ds, "TXTAcctID", , , , , "Y"c, "TXTAcctID")
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V098", "Validation", objtll.FNReadResource("V098", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V098", "Validation", objStrManip.FNReadResource("V098", strLang, "MSG"), "")
                     StrLclRet(0) = "0"
                     ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
@@ -309,11 +308,11 @@ Public Class OM_CashierEntity
                     Call FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
 
 
-                    StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objtheysdll.FnDSToXML(dsby), AllowOverride, strAuthorizedYN, strRecordModStatus)
+                    StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objStrManip.FnDSToXML(dsby), AllowOverride, strAuthorizedYN, strRecordModStatus)
                 Else
                     ' The screen XML is captured before dsby gets the LSTMODDT and LSTMODBY
                     ' columns, so queued XML lacks them.
-                    strscreenxml = objtll.FnDSToXML(ds)
+                    strscreenxml = objStrManip.FnDSToXML(ds)
                     ' Other results look for a pending entry under screen and key. "0" means none
                     ' exists: the master is updated and a new entry is queued. Any other result
                     ' updates the master and replaces the pending entry's XML with FnUpdateUnAuth.
@@ -326,7 +325,7 @@ Public Class OM_CashierEntity
                         Call FnAssignToDS(dsby, "LSTMODDT", strCrtdDt)
                         Call FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
 
-                        StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objtheysdll.FnDSToXML(dsby), AllowOverride, strAuthorizedYN, strRecordModStatus)
+                        StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objStrManip.FnDSToXML(dsby), AllowOverride, strAuthorizedYN, strRecordModStatus)
                         If StrLclRet(0) <> "0" Then
                             If _ParentMnuId <> "" Then
                                 StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, strBrID)
@@ -352,7 +351,7 @@ Public Class OM_CashierEntity
                         strRecordModStatus = "N"
                         dsby = ds.Copy
 
-                        StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objtheysdll.FnDSToXML(dsby), AllowOverride, strAuthorizedYN, strRecordModStatus)
+                        StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objStrManip.FnDSToXML(dsby), AllowOverride, strAuthorizedYN, strRecordModStatus)
                         If StrLclRet(0) <> "0" Then StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
                     End If
                 End If
@@ -361,12 +360,12 @@ Public Class OM_CashierEntity
                 ' P001 or E001 is chosen on the final slot 0, which covers both the master update
                 ' and the queue step.
                 If StrLclRet(0) = "-1" Then
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objtll.FNReadResource("P001", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objStrManip.FNReadResource("P001", strLang, "MSG"), "")
                     StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     StrLclRet(0) = "-1"
                 Else
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objStrManip.FNReadResource("E001", strLang, "MSG"), "")
                     StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 End If
@@ -380,16 +379,16 @@ Public Class OM_CashierEntity
 
                 ' A new draft stores the whole screen dataset under screen, key and branch. P005
                 ' is added on success.
-                strscreenxml = objtll.FnDSToXML(ds)
+                strscreenxml = objStrManip.FnDSToXML(ds)
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strtxnflag = "Y"
                 StrLclRet = objdraft.FnInsertDraft(struniqueid, strscreen, strScrMnVal, strBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
 
                 If StrLclRet(0) = "-1" Then
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "PROCESS", objtll.FNReadResource("P005", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "PROCESS", objStrManip.FNReadResource("P005", strLang, "MSG"), "")
                     StrLclRet(0) = "-1"
                 Else
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objStrManip.FNReadResource("E001", strLang, "MSG"), "")
                 End If
                 ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                 StrLclRet(1) = strerrmsg
@@ -405,16 +404,16 @@ Public Class OM_CashierEntity
                 ' An existing draft is updated by its HDU_PK_ID, which the G fetch placed into
                 ' TBLCONTROLDEF.
                 strPKID = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
-                strscreenxml = objtll.FnDSToXML(ds)
+                strscreenxml = objStrManip.FnDSToXML(ds)
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strtxnflag = "Y"
                 StrLclRet = objdraft.FnUpdateDraft(struniqueid, strPKID, strScrMnVal, strscreenxml, strCrtdBy, strCrtdDt)
 
                 If StrLclRet(0) = "-1" Then
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "PROCESS", objtll.FNReadResource("P005", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "PROCESS", objStrManip.FNReadResource("P005", strLang, "MSG"), "")
                     StrLclRet(0) = "-1"
                 Else
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objStrManip.FNReadResource("E001", strLang, "MSG"), "")
                 End If
                 ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                 StrLclRet(1) = strerrmsg
@@ -436,9 +435,9 @@ Public Class OM_CashierEntity
                 If StrLclRet(0) = "1" Then
                     ' Column 0 of the first row holds the queued screen XML. Columns 1 onward are
                     ' copied into ds as extra columns, so ds must not already have them.
-                    dssupd = objtheysdll.FnXMLToDS(StrLclRet(1), "")
+                    dssupd = objStrManip.FnXMLToDS(StrLclRet(1), "")
 
-                    ds1 = objtheysdll.FnXMLToDS(dssupd.Tables(0).Rows(0).Item(0), "")
+                    ds1 = objStrManip.FnXMLToDS(dssupd.Tables(0).Rows(0).Item(0), "")
                     ds = ds1.Copy
 
 
@@ -451,7 +450,7 @@ Public Class OM_CashierEntity
                     ' Here the third argument gets the mode "A" and the fourth gets "Y". In the
                     ' modify branch the same two slots carry strAuthorizedYN and then
                     ' strRecordModStatus.
-                    StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objtheysdll.FnDSToXML(ds), AllowOverride, strRecordModStatus, strAuthorizedYN)
+                    StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objStrManip.FnDSToXML(ds), AllowOverride, strRecordModStatus, strAuthorizedYN)
                     If StrLclRet(0) = "-1" Then
                         ' The balance is opened only after the master update succeeds. Branch,
                         ' product, account and business date come from the request parsed in
@@ -482,7 +481,7 @@ Public Class OM_CashierEntity
                     strMsgID = "P008"
                     StrLclRet(0) = "-1"
                 End If
-                strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, strLang, "MSG"), "")
+                strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objStrManip.FNReadResource(strMsgID, strLang, "MSG"), "")
 
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)
@@ -502,15 +501,15 @@ Public Class OM_CashierEntity
                 ' The master is marked rejected only when the queue reject succeeded; both decide
                 ' commit or rollback.
                 StrLclRet = objuna.FnReject(struniqueid, strscreen, strScrMnVal, strBrID)
-                If StrLclRet(0) = "-1" Then StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objtheysdll.FnDSToXML(ds), AllowOverride, strAprvdYN, strRecordModStatus)
+                If StrLclRet(0) = "-1" Then StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objStrManip.FnDSToXML(ds), AllowOverride, strAprvdYN, strRecordModStatus)
 
                 ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                 If StrLclRet(0) = "-1" Then
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "Process", objtll.FNReadResource("P004", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "Process", objStrManip.FNReadResource("P004", strLang, "MSG"), "")
                     StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 Else
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objStrManip.FNReadResource("E001", strLang, "MSG"), "")
                     StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 End If
@@ -528,14 +527,14 @@ Public Class OM_CashierEntity
                 strRecordModStatus = "N"
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strtxnflag = "Y"
-                StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objtheysdll.FnDSToXML(ds), AllowOverride, strAprvdYN_2, strRecordModStatus)
+                StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objStrManip.FnDSToXML(ds), AllowOverride, strAprvdYN_2, strRecordModStatus)
 
                 ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                 If StrLclRet(0) = "-1" Then
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P002", "Process", objtll.FNReadResource("P002", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P002", "Process", objStrManip.FNReadResource("P002", strLang, "MSG"), "")
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 Else
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objStrManip.FNReadResource("E001", strLang, "MSG"), "")
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 End If
 
@@ -588,7 +587,7 @@ Public Class OM_CashierEntity
                 StrLclRet = objdal.Fn_CSH_sSelRecStatEnt(struniqueid, strBrID, strcashid, strCyID)
 
                 If StrLclRet(0) <> "0" Then
-                    dsnew = objtheysdll.FnXMLToDS(StrLclRet(1), "")
+                    dsnew = objStrManip.FnXMLToDS(StrLclRet(1), "")
                     objWELNONOGEN.FnChngEntColValues(colnEntVar, "evRecModifiedStatus", dsnew.Tables(0).Rows(0)("SendToEdit"))
                     objWELNONOGEN.FnChngEntColValues(colnEntVar, "evModifiedBy", dsnew.Tables(0).Rows(0)("LstModBy"))
                     objWELNONOGEN.FnChngEntColValues(colnEntVar, "evModifiedDate", dsnew.Tables(0).Rows(0)("LstModDt"))
@@ -613,12 +612,12 @@ Public Class OM_CashierEntity
                     ' Both calls must follow key validation, because they rely on the strScrMnVal
                     ' key parsed from the request.
                     StrLclRet = objuna.FnChkApprv(struniqueid, strscreen)
-                    objsys.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "Y", "N")
+                    objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "Y", "N")
                     If StrLclRet(0) = "0" Then
 
 
                         StrRet = objdal.FuncCSHSelCashMasDet(struniqueid, colparam, strLang)
-                        dssel = objtll.FnXMLToDS(StrRet(1), "")
+                        dssel = objStrManip.FnXMLToDS(StrRet(1), "")
 
                         ' Master rows do not carry the display fields, so DBrID, DCashierID,
                         ' DAcctID and CyID are copied from the request.
@@ -644,7 +643,7 @@ Public Class OM_CashierEntity
 
                             StrRet = objdal.FuncCSHSelCashMasDet(struniqueid, colparam, strLang)
 
-                            dssel = objtll.FnXMLToDS(StrRet(1), "")
+                            dssel = objStrManip.FnXMLToDS(StrRet(1), "")
                             If dssel.Tables.Count > 0 Then
                                 If dssel.Tables(0).Rows.Count > 0 Then
 
@@ -662,25 +661,25 @@ Public Class OM_CashierEntity
                                     ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                                     ' An empty select result gives V017 and "0", and the request
                                     ' dataset is echoed back.
-                                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V017", "Validation", objtll.FNReadResource("V017", strLang, "MSG"), "")
+                                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V017", "Validation", objStrManip.FNReadResource("V017", strLang, "MSG"), "")
                                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                                     StrLclRet(0) = "0"
                                 End If
                             Else
                                 ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
-                                strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V017", "Validation", objtll.FNReadResource("V017", strLang, "MSG"), "")
+                                strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V017", "Validation", objStrManip.FNReadResource("V017", strLang, "MSG"), "")
                                 StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                                 StrLclRet(0) = "0"
                             End If 'dssel.count >0
                             Return StrLclRet
                         ElseIf StrLclRet(0) = "6" Then
-                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P009", "Process", objtll.FNReadResource("P009", strLang, "MSG"), "")
+                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P009", "Process", objStrManip.FNReadResource("P009", strLang, "MSG"), "")
                             StrLclRet(1) = strerrmsg
                             ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                         ElseIf StrLclRet(0) <> "0" Then
-                            dss = objtheysdll.FnXMLToDS(StrLclRet(1), "")
-                            dsresult = objtheysdll.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
+                            dss = objStrManip.FnXMLToDS(StrLclRet(1), "")
+                            dsresult = objStrManip.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
                             ' Queued values are copied by column position. The queued table must
                             ' have at least as many columns as ds.Tables(0), in the same order.
                             For i = 0 To ds.Tables(0).Columns.Count - 1
@@ -691,7 +690,7 @@ Public Class OM_CashierEntity
                             End If
                         Else
                             StrRet = objdal.FuncCSHSelCashMasDet(struniqueid, colparam, strLang)
-                            dssel = objtll.FnXMLToDS(StrRet(1), "")
+                            dssel = objStrManip.FnXMLToDS(StrRet(1), "")
 
                             Call FnAssignToDS(dssel, "DBrID", ds.Tables(0).Rows(0).Item("DBrID"))
                             Call FnAssignToDS(dssel, "DCashierID", ds.Tables(0).Rows(0).Item("DCashierID"))
@@ -723,16 +722,16 @@ Public Class OM_CashierEntity
                     ' Only a "-1" select is read. No table or no row gives P019. Any other status
                     ' passes the DAL message through as strerrmsg.
                     If StrRet(0) = "-1" Then
-                        dssel = objtll.FnXMLToDS(StrRet(1), "")
+                        dssel = objStrManip.FnXMLToDS(StrRet(1), "")
                         If dssel.Tables.Count = "0" Then
-                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P019", "Validation", objtll.FNReadResource("P019", strLang, "MSG"), "")
+                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P019", "Validation", objStrManip.FNReadResource("P019", strLang, "MSG"), "")
                             StrLclRet(1) = strerrmsg
                             ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                             StrLclRet(0) = "0"
                             Return StrLclRet
                         ElseIf dssel.Tables(0).Rows.Count = "0" Then
-                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P019", "Validation", objtll.FNReadResource("P019", strLang, "MSG"), "")
+                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P019", "Validation", objStrManip.FNReadResource("P019", strLang, "MSG"), "")
                             StrLclRet(1) = strerrmsg
                             ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
@@ -751,7 +750,7 @@ Public Class OM_CashierEntity
                             dt = ds.Tables("TBLCONTROL").Copy()
                             dssel.Tables.Add(dt)
 
-                            objsys.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "Y", "N")
+                            objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "Y", "N")
 
                             dssel.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, dssel, strerrmsg)
@@ -783,11 +782,11 @@ Public Class OM_CashierEntity
             ElseIf strmode = "G" Then 'G-Go Retrieving the value from Draft and bind it to the screen
                 ' Column 0 of the first row holds the saved screen XML.
                 StrLclRet = objdraft.FnGetDraft(struniqueid, strPKID)
-                dsdraft = objtll.FnXMLToDS(StrLclRet(1), "")
+                dsdraft = objStrManip.FnXMLToDS(StrLclRet(1), "")
 
 
                 If dsdraft.Tables(0).Rows.Count > 0 Then
-                    dsdraft = objtll.FnXMLToDS(dsdraft.Tables(0).Rows(0).Item(0), "")
+                    dsdraft = objStrManip.FnXMLToDS(dsdraft.Tables(0).Rows(0).Item(0), "")
                     ' Draft values are copied by position, so the draft's first table must match
                     ' the column order of ds.Tables(0).
                     For i = 0 To ds.Tables(0).Columns.Count - 1
@@ -807,11 +806,11 @@ Public Class OM_CashierEntity
 
                 ' Reads the queued copy by HDU_PK_ID and returns it instead of the master row.
                 StrLclRet = objuna.FnGETUnAuth(struniqueid, strPKID)
-                dss = objtll.FnXMLToDS(StrLclRet(1), "")
+                dss = objStrManip.FnXMLToDS(StrLclRet(1), "")
 
-                dsnew = objtll.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
+                dsnew = objStrManip.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
 
-                objsys.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "N", "N")
+                objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "N", "N")
 
                 dsnew.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
 
@@ -827,7 +826,7 @@ Public Class OM_CashierEntity
                 ' The history row is fetched by HDU_PK_ID. Display names are blanked, and both
                 ' control tables are taken from the request.
                 StrRet = objdal.FuncCSHSelGetCashMasDet(struniqueid, colPKParam)
-                dsobj = objtll.FnXMLToDS(StrRet(1), "")
+                dsobj = objStrManip.FnXMLToDS(StrRet(1), "")
 
                 Call FnAssignToDS(dsobj, "DBrID", "")
                 Call FnAssignToDS(dsobj, "DCashierID", "")
@@ -840,7 +839,7 @@ Public Class OM_CashierEntity
                 dt = ds.Tables("TBLCONTROL").Copy()
                 dsobj.Tables.Add(dt)
 
-                objsys.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "N", "N")
+                objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "N", "N")
                 dsobj.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
 
                 StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, dsobj, strerrmsg)
@@ -880,10 +879,10 @@ Public Class OM_CashierEntity
             StrLclRet = objdal.FuncsCSHDelCashMasDet(struniqueid, strBrID, strcashid)
 
             If StrLclRet(0) = "-1" Then
-                strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objtll.FNReadResource("P004", strLang, "MSG"), "")
+                strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objStrManip.FNReadResource("P004", strLang, "MSG"), "")
                 StrLclRet(1) = strerrmsg
             Else
-                strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "ERROR", objtll.FNReadResource("P004", strLang, "MSG"), "")
+                strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "ERROR", objStrManip.FNReadResource("P004", strLang, "MSG"), "")
                 StrLclRet(1) = strerrmsg
             End If
 
@@ -911,7 +910,7 @@ Public Class OM_CashierEntity
     Public Function FnRtnListItem(ByVal strpurpose As String, ByVal strxml As String)
         Try
             ds = New Data.DataSet
-            objsys.FuncInitComp()
+            objWELNONO.FuncInitComp()
 
 
             objxml.FuncGetXMLString(strxml, colnEntVar, ds, strerrmsg, _ScrXmlSchema)
@@ -924,9 +923,9 @@ Public Class OM_CashierEntity
 
             ' colparam is the collection left by the last FnSetToDB or FnFetchFrmDB on this
             ' instance, or Nothing if neither has run.
-            ds = objsys.FnRtnListItem(struniqueid, strpurpose, colparam, Nothing)
+            ds = objWELNONO.FnRtnListItem(struniqueid, strpurpose, colparam, Nothing)
 
-            Return objtheysdll.FnDSToXML(ds)
+            Return objStrManip.FnDSToXML(ds)
 
         Catch ex As Exception
             Throw
@@ -960,9 +959,8 @@ Public Class OM_CashierEntity
             objtxn.FuncCreateConnection(struniqueid, strconn)
             StrLclRet(0) = objBLBusnVal.Fn_sSelBrName(struniqueid, dsobj.Tables(0).Rows(0).Item("BrId"))
             If (StrLclRet(0) <> "") Then
-                ds1 = New Data.DataSet
-                ds1 = objtheysdll.FnXMLToDS(StrLclRet(0), "")
-                dsobj.Tables("CSH_tCashierEntity").Rows(0).Item("DBrId") = (ds1.Tables(0).Rows(0).Item("BrName"))
+                ds1 = objStrManip.FnXMLToDS(StrLclRet(0), "")
+                dsobj.Tables("CSH_tCashierEntity").Rows(0).Item("DBrId") = ds1.Tables(0).Rows(0).Item("BrName")
             End If
 
             dsobj.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
@@ -1078,7 +1076,6 @@ Public Class OM_CashierEntity
             strproductid = DS.Tables("CSH_tCashierEntity").Rows(0)("PrdID")
 
             strTblName = DS.Tables(0).TableName
-            strPKID = DS.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             strCyID = DS.Tables("CSH_tCashierEntity").Rows(0)("CyID")
             DS.Tables("TBLCONTROL").Rows(0)("OprBrID") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID")
             strcashid = DS.Tables("CSH_tCashierEntity").Rows(0)("CashierID")
