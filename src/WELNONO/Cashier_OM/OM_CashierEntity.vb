@@ -29,7 +29,7 @@ Public Class OM_CashierEntity
     ''' </summary>
     Private StrRet(2), strdraft, strstatus, StrLclRet(2) As String
     Private strchanges, strcashname, struniqueid, strmode, strCrtdBy, strCrtdDt As String, strScrChangXML As String
-    Private strScrMnVal, strscreen, strKeyFld, strPKID, strTblName, strid As String
+    Private strScrMnVal, strMnuID, strKeyFld, strPKID, strTblName, strid As String
     Private strMsgID, strlinkid, strprid, strproductid, strtxnflag, strcashid, strLang As String
     Private strDatetime, strBrID, strCyID As String
     Private colnEntVar() As Collection
@@ -168,7 +168,7 @@ Public Class OM_CashierEntity
                 ' The result of FnChkApprv picks the path. "0" writes the record as already
                 ' approved, stamped "AUTO", with no queue entry. Anything else writes it pending
                 ' and adds a maker-checker queue entry.
-                StrLclRet = objuna.FnChkApprv(struniqueid, strscreen)
+                StrLclRet = objuna.FnChkApprv(struniqueid, strMnuID)
                 ' The transaction starts after FnChkApprv, so that check is not part of it.
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strtxnflag = "Y"
@@ -222,7 +222,7 @@ Public Class OM_CashierEntity
                         If StrLclRet(0) = "0" Then
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, _ParentXML)
                             If StrLclRet(0) = "-1" Then
-                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strScrChangXML)
+                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strScrChangXML)
                                 If StrLclRet(0) <> "-1" Then
                                     ' Any queue result other than "-1" becomes "0". The commit
                                     ' test below then rolls back the master insert too.
@@ -232,14 +232,14 @@ Public Class OM_CashierEntity
                                 StrLclRet(0) = "0"
                             End If
                         Else
-                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strScrChangXML)
+                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strScrChangXML)
 
                             If StrLclRet(0) <> "-1" Then
                                 StrLclRet(0) = "0"
                             End If
                         End If
                     Else
-                        StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strScrChangXML)
+                        StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strScrChangXML)
 
                         If StrLclRet(0) <> "-1" Then
                             StrLclRet(0) = "0"
@@ -294,7 +294,7 @@ Public Class OM_CashierEntity
                     Return StrLclRet
                 End If
 
-                StrLclRet = objuna.FnChkApprv(struniqueid, strscreen)
+                StrLclRet = objuna.FnChkApprv(struniqueid, strMnuID)
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strtxnflag = "Y"
                 ' "0" from FnChkApprv updates the master directly with strAuthorizedYN "N" and no
@@ -316,7 +316,7 @@ Public Class OM_CashierEntity
                     ' Other results look for a pending entry under screen and key. "0" means none
                     ' exists: the master is updated and a new entry is queued. Any other result
                     ' updates the master and replaces the pending entry's XML with FnUpdateUnAuth.
-                    StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strscreen, strScrMnVal, strBrID)
+                    StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID)
                     If StrRet(0) = "0" Then
                         strAuthorizedYN = "Y"
                         strRecordModStatus = "N"
@@ -332,17 +332,17 @@ Public Class OM_CashierEntity
                                 If StrLclRet(0) = "0" Then
                                     StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, _ParentXML)
                                     If StrLclRet(0) = "-1" Then
-                                        StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strscreenxml)
+                                        StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strscreenxml)
                                         If StrLclRet(0) <> "-1" Then StrLclRet(0) = "0"
                                     Else
                                         StrLclRet(0) = "0"
                                     End If
                                 Else
-                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strscreenxml)
+                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strscreenxml)
                                     If StrLclRet(0) <> "-1" Then StrLclRet(0) = "0"
                                 End If
                             Else
-                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strscreenxml)
+                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID, "", strCrtdBy, strCrtdDt, strscreenxml)
                                 If StrLclRet(0) <> "-1" Then StrLclRet(0) = "0"
                             End If 'PArentMnuId
                         End If 'strLcl(0)<>"0"
@@ -352,7 +352,7 @@ Public Class OM_CashierEntity
                         dsby = ds.Copy
 
                         StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objStrManip.FnDSToXML(dsby), AllowOverride, strAuthorizedYN, strRecordModStatus)
-                        If StrLclRet(0) <> "0" Then StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strscreen, strScrMnVal, strBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
+                        If StrLclRet(0) <> "0" Then StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
                     End If
                 End If
 
@@ -382,7 +382,7 @@ Public Class OM_CashierEntity
                 strscreenxml = objStrManip.FnDSToXML(ds)
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strtxnflag = "Y"
-                StrLclRet = objdraft.FnInsertDraft(struniqueid, strscreen, strScrMnVal, strBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
+                StrLclRet = objdraft.FnInsertDraft(struniqueid, strMnuID, strScrMnVal, strBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
 
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "PROCESS", objStrManip.FNReadResource("P005", strLang, "MSG"), "")
@@ -430,7 +430,7 @@ Public Class OM_CashierEntity
                 strtxnflag = "Y"
                 ' FnApprove returns "1" to go ahead. "2" to "5" only pick a message: slot 0
                 ' becomes "-1" and the transaction commits without touching the master.
-                StrLclRet = objuna.FnApprove(struniqueid, strscreen, strScrMnVal, strBrID, strCrtdBy, strCrtdDt)
+                StrLclRet = objuna.FnApprove(struniqueid, strMnuID, strScrMnVal, strBrID, strCrtdBy, strCrtdDt)
 
                 If StrLclRet(0) = "1" Then
                     ' Column 0 of the first row holds the queued screen XML. Columns 1 onward are
@@ -461,7 +461,7 @@ Public Class OM_CashierEntity
                     If StrLclRet(0) = "-1" Then
                         ' The queue entry is removed last. A failure in the update, the balance
                         ' insert or this delete rolls back all three.
-                        StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strscreen, strScrMnVal, strBrID)
+                        StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID)
                     End If
                     If StrLclRet(0) = "-1" Then
                         strMsgID = "P003"
@@ -500,7 +500,7 @@ Public Class OM_CashierEntity
 
                 ' The master is marked rejected only when the queue reject succeeded; both decide
                 ' commit or rollback.
-                StrLclRet = objuna.FnReject(struniqueid, strscreen, strScrMnVal, strBrID)
+                StrLclRet = objuna.FnReject(struniqueid, strMnuID, strScrMnVal, strBrID)
                 If StrLclRet(0) = "-1" Then StrLclRet = objdal.FuncsCSHUpdCashMasDet(struniqueid, objStrManip.FnDSToXML(ds), AllowOverride, strAprvdYN, strRecordModStatus)
 
                 ds.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
@@ -611,8 +611,8 @@ Public Class OM_CashierEntity
 
                     ' Both calls must follow key validation, because they rely on the strScrMnVal
                     ' key parsed from the request.
-                    StrLclRet = objuna.FnChkApprv(struniqueid, strscreen)
-                    objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "Y", "N")
+                    StrLclRet = objuna.FnChkApprv(struniqueid, strMnuID)
+                    objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strMnuID, strScrMnVal, colnEntVar, strmode, strBrID, "Y", "N")
                     If StrLclRet(0) = "0" Then
 
 
@@ -638,7 +638,7 @@ Public Class OM_CashierEntity
                     Else
                         ' "0" means nothing is pending and the master row is shown. "6" gives
                         ' P009. Other results show the pending queued version instead.
-                        StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, strscreen, strScrMnVal, strBrID)
+                        StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, strMnuID, strScrMnVal, strBrID)
                         If StrLclRet(0) = "0" Then
 
                             StrRet = objdal.FuncCSHSelCashMasDet(struniqueid, colparam, strLang)
@@ -750,7 +750,7 @@ Public Class OM_CashierEntity
                             dt = ds.Tables("TBLCONTROL").Copy()
                             dssel.Tables.Add(dt)
 
-                            objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "Y", "N")
+                            objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strMnuID, strScrMnVal, colnEntVar, strmode, strBrID, "Y", "N")
 
                             dssel.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, dssel, strerrmsg)
@@ -810,7 +810,7 @@ Public Class OM_CashierEntity
 
                 dsnew = objStrManip.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
 
-                objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "N", "N")
+                objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strMnuID, strScrMnVal, colnEntVar, strmode, strBrID, "N", "N")
 
                 dsnew.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
 
@@ -839,7 +839,7 @@ Public Class OM_CashierEntity
                 dt = ds.Tables("TBLCONTROL").Copy()
                 dsobj.Tables.Add(dt)
 
-                objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, strBrID, "N", "N")
+                objWELNONO.FnReturnRecStatusEnt(struniqueid, strLang, strMnuID, strScrMnVal, colnEntVar, strmode, strBrID, "N", "N")
                 dsobj.Tables("TBLCONTROL").Rows(0)("OprBrId") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrId")
 
                 StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, dsobj, strerrmsg)
@@ -914,12 +914,12 @@ Public Class OM_CashierEntity
 
 
             objxml.FuncGetXMLString(strxml, colnEntVar, ds, strerrmsg, _ScrXmlSchema)
-            strscreen = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evMnuId")
+            strMnuID = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evMnuId")
             strCrtdBy = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evUsrId")
             strCrtdDt = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evLogDt")
             strDatetime = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evDateTime")
 
-            struniqueid = strscreen & strCrtdBy & strDatetime
+            struniqueid = strMnuID & strCrtdBy & strDatetime
 
             ' colparam is the collection left by the last FnSetToDB or FnFetchFrmDB on this
             ' instance, or Nothing if neither has run.
@@ -946,7 +946,7 @@ Public Class OM_CashierEntity
             Dim StrLclRet(2) As String
             dsobj.DataSetName = "DETAIL"
             objxml.FuncGetXMLString(strxml, colnEntVar, dsobj, strerrmsg, _ScrXmlSchema)
-            strscreen = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evMnuId")
+            strMnuID = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evMnuId")
             strCrtdBy = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evUsrId")
             strDatetime = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evDateTime")
             ' The branch defaults to the operator's branch. Its name fills DBrId only when
@@ -955,7 +955,7 @@ Public Class OM_CashierEntity
             strconn = objconfig.GetCnStr
 
             ' Example: menu "M10", user "U1" and time "0930" give "M10U10930".
-            struniqueid = strscreen & strCrtdBy & strDatetime
+            struniqueid = strMnuID & strCrtdBy & strDatetime
             objtxn.FuncCreateConnection(struniqueid, strconn)
             StrLclRet(0) = objBLBusnVal.Fn_sSelBrName(struniqueid, dsobj.Tables(0).Rows(0).Item("BrId"))
             If (StrLclRet(0) <> "") Then
@@ -1060,7 +1060,7 @@ Public Class OM_CashierEntity
         Try
 
             objxml.FuncGetXMLString(strXML, colnEntVar, DS, strerrmsg, ScrXmlSchema)
-            strscreen = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evMnuId")
+            strMnuID = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evMnuId")
             strCrtdBy = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evUsrId")
             strCrtdDt = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evLogDt")
             strLang = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evUsrBrwLang")
@@ -1080,7 +1080,7 @@ Public Class OM_CashierEntity
             DS.Tables("TBLCONTROL").Rows(0)("OprBrID") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID")
             strcashid = DS.Tables("CSH_tCashierEntity").Rows(0)("CashierID")
 
-            struniqueid = strscreen & strCrtdBy & strDatetime
+            struniqueid = strMnuID & strCrtdBy & strDatetime
 
         Catch ex As Exception
             Throw
